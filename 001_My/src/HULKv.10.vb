@@ -87,7 +87,7 @@ Partial Public Class HULKv
 
                     Dim baseball As Boolean = False
 
-                    If Not bPlayer AndAlso Exists(fk) AndAlso getDistance2D(hulk.Position, fk.Position) < 15 AndAlso Exists(Me.baseball) Then
+                    If Not bPlayer AndAlso Exists(ai_targetEntity) AndAlso getDistance2D(hulk.Position, ai_targetEntity.Position) < 15 AndAlso Exists(Me.baseball) Then
                         gt = True
                     End If
 
@@ -100,7 +100,7 @@ Partial Public Class HULKv
 
                     ' B10AA holds the peak downward speed of this fall. It drives hardLanding
                     ' (above 15) and impactScale, and is cleared once the landing branch ends.
-                    B10AA = Math.Max(B10AA, hulk.Velocity.Z * -1)
+                    B10AA = System.Math.Max(B10AA, hulk.Velocity.Z * -1)
 
                     If hulk.Position.Z - groundPos.Z > 5 OrElse Now.Subtract(ki).TotalMilliseconds < 1000 Then
                         If baseball Then
@@ -138,13 +138,13 @@ Partial Public Class HULKv
                         If C70A1.Count < 4 Then
                             ' Pitch follows forward speed, clamped to the range -25 to -15
                             ' degrees. At 20 m/s the pitch is -20, and 5 m/s still gives -15.
-                            hulk.Rotation = New Vector3(Math.Max(-25, Math.Min(-15, C10A1 * -1)), hulk.Rotation.Y, hulk.Rotation.Z)
+                            hulk.Rotation = New Vector3(System.Math.Max(-25, System.Math.Min(-15, C10A1 * -1)), hulk.Rotation.Y, hulk.Rotation.Z)
                         End If
                         If Not baseball Then
                             If hulk.Velocity.Z < 0 Then
                                 ' Fall animation speed is a tenth of the downward speed, clamped
                                 ' to 0.5 to 2. At -12 m/s it plays at 1.2.
-                                anim_setAnimSpeed(hulk, db.dict, "dead_fall_up", Math.Min(2, Math.Max(0.5, hulk.Velocity.Z * -0.1)))
+                                anim_setAnimSpeed(hulk, db.dict, "dead_fall_up", System.Math.Min(2, System.Math.Max(0.5, hulk.Velocity.Z * -0.1)))
                             Else
                                 anim_setAnimSpeed(hulk, db.dict, "dead_fall_up", 1)
                             End If
@@ -287,22 +287,22 @@ Partial Public Class HULKv
                         customModelPropTick(True)
                         ' The effect offset shrinks the same way, with 35 as the base and 1 m as
                         ' the minimum.
-                        ptfx_triggerOnEntity(hulk, "scr_reconstruct_pipe_impact", "scr_reconstructionaccident", Vector3.WorldDown * Math.Max(1, 35 - B10AA), Vector3.Zero, 0.4)
-                        Dim impactScale As Double = Math.Max(0.5, B10AA / 35)
+                        ptfx_triggerOnEntity(hulk, "scr_reconstruct_pipe_impact", "scr_reconstructionaccident", Vector3.WorldDown * System.Math.Max(1, 35 - B10AA), Vector3.Zero, 0.4)
+                        Dim impactScale As Double = System.Math.Max(0.5, B10AA / 35)
                         If gt Then
                             ' A faster fall puts the explosion closer. A peak of 30 m/s puts it 35
                             ' m below, and without gt that depth is multiplied by 5, to 175 m.
-                            addExplosion(hulk.Position + Vector3.WorldDown * Math.Max(1, 65 - B10AA), TExplosionType.Tanker, 0.1, 1, False, True, hulk)
+                            addExplosion(hulk.Position + Vector3.WorldDown * System.Math.Max(1, 65 - B10AA), TExplosionType.Tanker, 0.1, 1, False, True, hulk)
                             madAmount += 0.5 * cg.NextDouble()
                         Else
-                            addExplosion(hulk.Position + Vector3.WorldDown * Math.Max(1, (65 - B10AA) * 5), TExplosionType.Tanker, 0.1, 1, False, True, Nothing)
+                            addExplosion(hulk.Position + Vector3.WorldDown * System.Math.Max(1, (65 - B10AA) * 5), TExplosionType.Tanker, 0.1, 1, False, True, Nothing)
                         End If
                         gy = Now
                         Dim vehForceCoef As Double = 0.3, pedForceCoef As Double = 0.1
                         ' impactScale is the peak fall speed divided by 35, at least 0.5. At 70
                         ' m/s the scale is 2 and the radius is Max(20, 30) = 30, or 15 when gt is
                         ' not set.
-                        Dim radius As Int32 = Math.Max(20, 15 * impactScale)
+                        Dim radius As Int32 = System.Math.Max(20, 15 * impactScale)
                         If gt Then
                             vehForceCoef = 1
                             pedForceCoef = 1
@@ -318,7 +318,7 @@ Partial Public Class HULKv
                                     ' coefficient is 1. At coefficient 0.3 even a vehicle at the
                                     ' centre gets 0.45, so the floor of 0.5 applies to every
                                     ' vehicle.
-                                    Dim force As Double = Math.Max(0.5, (1.5 - C.Position.DistanceTo(hulk.Position) / 15) * vehForceCoef)
+                                    Dim force As Double = System.Math.Max(0.5, (1.5 - C.Position.DistanceTo(hulk.Position) / 15) * vehForceCoef)
                                     ' Five damage points are placed at heights -0.5 to 0.5, each 2
                                     ' m from the vehicle centre toward the ped. SET_VEHICLE_DAMAGE
                                     ' takes offsets in the vehicle's own space, so each world
@@ -405,7 +405,7 @@ Partial Public Class HULKv
 
                         If Not cn Then
 
-                            For Each obj As Entity In World.GetNearbyProps(hulk.Position, Math.Min(20, 10 * impactScale))
+                            For Each obj As Entity In World.GetNearbyProps(hulk.Position, System.Math.Min(20, 10 * impactScale))
                                 Try
                                     If Exists(obj) AndAlso Not C2AA1(obj) Then
                                         Dim attachedTo As Entity = obj.GetEntityAttachedTo

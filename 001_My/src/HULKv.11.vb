@@ -49,7 +49,7 @@ Partial Public Class HULKv
             Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, hulk, kh)
             ' kf is true only while me() holds, the leap began under 1000 ms ago, kj was refreshed
             ' in the last 100 ms and the ped is not falling faster than 1 m/s.
-            kf = me() AndAlso Now.Subtract(ki).TotalMilliseconds < 1000 AndAlso
+            kf = [me]() AndAlso Now.Subtract(ki).TotalMilliseconds < 1000 AndAlso
                 Now.Subtract(kj).TotalMilliseconds < 100 AndAlso hulk.Velocity.Z > -1.0F
             ' The vertical part of the leap force shrinks every tick, more slowly while B20AA is
             ' set. Starting from Z = 5, three ticks give about 2.1 at 0.75 and 3.6 at 0.9.
@@ -144,7 +144,7 @@ Partial Public Class HULKv
         Public Sub jump(pTargetPos As GTA.Math.Vector3, pTargetEnt As GTA.Entity, bForwardJump As Boolean)
             If Not Exists(currentVeh) Then
                 If Not kk Then
-                    If Not me() Then
+                    If Not [me]() Then
                         Return
                     End If
                     If inAir OrElse inAirAux Then
@@ -310,9 +310,9 @@ Partial Public Class HULKv
             Public Sub New(pHandle As Integer)
                 iHandle = pHandle
                 timerIgnore = Now
-                ' The instance is added to fi only when kl returns False for the handle.
-                If Not kl(pHandle) Then
-                    fi.Add(Me)
+                ' The instance is added to listDeferredHandlesIgnore only when isHandleDeferredIgnored returns False for the handle.
+                If Not isHandleDeferredIgnored(pHandle) Then
+                    listDeferredHandlesIgnore.Add(Me)
                 End If
             End Sub
 
@@ -464,6 +464,8 @@ Partial Public Class HULKv
                 End Try
             End Sub
         End Class
+
+        Private Shared iu As New List(Of TDelayedPedKill)
 
         Friend Class TDelayedPedKill
 

@@ -26,87 +26,87 @@ Partial Public Class HULKv
             Try
                 If (Not bPerformingMeleeAttack) Then
                     ' When the attack flag is off, this only waits for the endFinishTime check to
-                    ' fail. my set means cleanup has already run and must not run twice.
-                    If (Not (my OrElse THelper.anim_isPlayingPedAnim(user, mw.dict, anim, endFinishTime))) Then
+                    ' fail. bMeleeHitScheduled set means cleanup has already run and must not run twice.
+                    If (Not (bMeleeHitScheduled OrElse THelper.anim_isPlayingPedAnim(user, attackAnimDict.dict, anim, endFinishTime))) Then
                         endAttack()
                     End If
                     Exit Sub
                 End If
 
                 ' A user that ragdolls, gets up, enters or sits in a vehicle, or dies abandons the
-                ' attack. my keeps the cleanup to one run.
+                ' attack. bMeleeHitScheduled keeps the cleanup to one run.
                 If (user.IsRagdoll OrElse user.IsGettingUp OrElse user.IsGettingIntoAVehicle OrElse user.IsDead OrElse user.IsInVehicle()) Then
                     user.CanRagdoll = True
                     THelper.allowRagdoll(user)
-                    If (Not my) Then
-                        my = True
+                    If (Not bMeleeHitScheduled) Then
+                        bMeleeHitScheduled = True
                         bPerformingMeleeAttack = False
-                        nc.Clear()
-                        user.Task.ClearAnimation(mw.dict, anim)
+                        targetsHit.Clear()
+                        user.Task.ClearAnimation(attackAnimDict.dict, anim)
                         THelper.enablePedAmbAnims(user)
                     End If
                 End If
 
-                Dim bIsPlayingDefaultAnim As Boolean = THelper.anim_isPlayingPedAnim(user, mw.dict, anim, 1)
-                Dim elapsed As Double = DateTime.Now.Subtract(na).TotalMilliseconds
+                Dim bIsPlayingDefaultAnim As Boolean = THelper.anim_isPlayingPedAnim(user, attackAnimDict.dict, anim, 1)
+                Dim elapsed As Double = DateTime.Now.Subtract(timerHitCombo).TotalMilliseconds
                 ' The attack is dropped after 10 s scaled by the time coefficient, or after 1 s if
                 ' the animation is not playing. Ticks in the first 100 ms, or while the animation
                 ' is not playing, do nothing else.
                 If (elapsed > (10000 * THelper.getTimeCoef())) OrElse (elapsed > 1000 AndAlso Not bIsPlayingDefaultAnim) Then
                     bPerformingMeleeAttack = False
-                    my = True
-                    nc.Clear()
-                    user.Task.ClearAnimation(mw.dict, anim)
+                    bMeleeHitScheduled = True
+                    targetsHit.Clear()
+                    user.Task.ClearAnimation(attackAnimDict.dict, anim)
                     THelper.enablePedAmbAnims(user)
                     Exit Sub
                 ElseIf (elapsed < 100 OrElse bIsPlayingDefaultAnim = False) Then
                     Exit Sub
                 End If
 
-                If (THelper.anim_isPlayingPedAnim(user, mw.dict, anim, endAttackTime)) Then
+                If (THelper.anim_isPlayingPedAnim(user, attackAnimDict.dict, anim, endAttackTime)) Then
                     user.CanRagdoll = False
                     THelper.avoidRagdoll(user, 5000, False)
                     If (Not bGroundSpotAttack) Then
-                        user.ApplyForce(ne)
+                        user.ApplyForce(groundSpotTarget)
                     End If
                     If (THelper.Exists(target)) Then
-                        mx = target.Position
+                        targetOrigPos = target.Position
                     End If
-                    ' Effective speed is playSpeed * mz * speedCoef. For example, 1.2 * 0.5 * 1.0
+                    ' Effective speed is playSpeed * meleeSpeedBuffer * speedCoef. For example, 1.2 * 0.5 * 1.0
                     ' gives 0.6.
-                    THelper.anim_setAnimSpeed(user, mw.dict, anim, (playSpeed * mz) * speedCoef)
-                    Dim animTime As Double = THelper.anim_getAnimTime(user, mw.dict, anim)
+                    THelper.anim_setAnimSpeed(user, attackAnimDict.dict, anim, (playSpeed * meleeSpeedBuffer) * speedCoef)
+                    Dim animTime As Double = THelper.anim_getAnimTime(user, attackAnimDict.dict, anim)
                     ' An anim time that has not changed since the last tick is treated as stalled,
-                    ' and the animation is stopped. attack sets nd to -1 so the first tick never
+                    ' and the animation is stopped. attack sets groundSpotSchedule to -1 so the first tick never
                     ' matches.
-                    If (animTime = nd) Then
-                        THelper.anim_stopPedAnim(user, mw.dict, anim, 2)
+                    If (animTime = groundSpotSchedule) Then
+                        THelper.anim_stopPedAnim(user, attackAnimDict.dict, anim, 2)
                         Exit Sub
                     Else
-                        nd = animTime
+                        groundSpotSchedule = animTime
                     End If
                     If (chargeTime > -1) Then
                         ' Near chargeTime the factor falls by 0.1 per tick until at or below 0.05,
                         ' then is set to 0.05, holding the pose. Elsewhere it rises by 0.1 per
                         ' tick back to 1. A chargeTime of -1 skips this.
-                        If (Math.Abs(animTime - chargeTime) < 0.017) Then
-                            If (mz > 0.05) Then
-                                mz -= 0.1
+                        If (System.Math.Abs(animTime - chargeTime) < 0.017) Then
+                            If (meleeSpeedBuffer > 0.05) Then
+                                meleeSpeedBuffer -= 0.1
                             Else
-                                mz = 0.05
+                                meleeSpeedBuffer = 0.05
                             End If
                         Else
-                            If (mz < 1) Then
-                                mz += 0.1
+                            If (meleeSpeedBuffer < 1) Then
+                                meleeSpeedBuffer += 0.1
                             Else
-                                mz = 1.0R
+                                meleeSpeedBuffer = 1.0R
                             End If
                             ' Before the hit, while more than 1 m from the last known target
                             ' position and not touching it, the user is pulled toward it, scaled
                             ' by the FPS coefficient. Otherwise the user is braked to 30% speed
                             ' each tick.
-                            If (animTime < hitTime AndAlso THelper.Exists(target) AndAlso mx.DistanceTo(user.Position) > 1 AndAlso (Not target.IsTouching(user)) AndAlso (Not user.IsTouching(target))) Then
-                                user.ApplyForce((mx - user.Position) * CSng(THelper.getFPSCoef()))
+                            If (animTime < hitTime AndAlso THelper.Exists(target) AndAlso targetOrigPos.DistanceTo(user.Position) > 1 AndAlso (Not target.IsTouching(user)) AndAlso (Not user.IsTouching(target))) Then
+                                user.ApplyForce((targetOrigPos - user.Position) * CSng(THelper.getFPSCoef()))
                                 If (THelper.isPed(target)) Then
                                     target.Velocity *= 0.5F
                                 End If
@@ -117,8 +117,8 @@ Partial Public Class HULKv
                     End If
                     ' Around the hit, the heading turns 5% of the way toward the target each tick
                     ' instead of snapping.
-                    If (Math.Abs(animTime - hitTime) < 0.05 AndAlso THelper.Exists(target)) Then
-                        Dim toTarget As Vector3 = Vector3.Normalize(mx - user.Position)
+                    If (System.Math.Abs(animTime - hitTime) < 0.05 AndAlso THelper.Exists(target)) Then
+                        Dim toTarget As Vector3 = Vector3.Normalize(targetOrigPos - user.Position)
                         Dim facing As Vector3 = THelper.RotationToDirection(user.Rotation)
 
                         facing += (toTarget - facing) * 0.05F
@@ -128,34 +128,34 @@ Partial Public Class HULKv
                     ' Same slowdown as the charge phase, but with a 0.01 floor. A holdTime of -1
                     ' skips it.
                     If (holdTime > -1) Then
-                        If (Math.Abs(animTime - holdTime) < 0.017) Then
-                            If (mz > 0.01) Then
-                                mz -= 0.1
+                        If (System.Math.Abs(animTime - holdTime) < 0.017) Then
+                            If (meleeSpeedBuffer > 0.01) Then
+                                meleeSpeedBuffer -= 0.1
                             Else
-                                mz = 0.01
+                                meleeSpeedBuffer = 0.01
                             End If
                         Else
-                            If (mz < 1) Then
-                                mz += 0.1
+                            If (meleeSpeedBuffer < 1) Then
+                                meleeSpeedBuffer += 0.1
                             Else
-                                mz = 1.0R
+                                meleeSpeedBuffer = 1.0R
                             End If
                         End If
                     End If
 
                     ' The hit window (within 0.017 of hitTime) can hold for several ticks in a
-                    ' row. nc keeps the handles already struck, so each entity is hit once per
-                    ' attack, and C30A1 lets the sound play only once.
-                    If (Math.Abs(animTime - hitTime) < 0.017) Then
-                        If (C30A1) Then
-                            C30A1 = False
+                    ' row. targetsHit keeps the handles already struck, so each entity is hit once per
+                    ' attack, and bRegisteredHit lets the sound play only once.
+                    If (System.Math.Abs(animTime - hitTime) < 0.017) Then
+                        If (bRegisteredHit) Then
+                            bRegisteredHit = False
                             getHulkInstance().playAttackSound()
                         End If
                         ' The target is struck if it is within 2 m or passes the isEntityInFront
                         ' check with 2.
                         If (THelper.Exists(target) AndAlso (target.Position.DistanceTo(user.Position) < 2 OrElse THelper.isEntityInFront(user, target, 2))) Then
-                            If (Not nc.Contains(target.Handle)) Then
-                                nc.Add(target.Handle)
+                            If (Not targetsHit.Contains(target.Handle)) Then
+                                targetsHit.Add(target.Handle)
                                 If (THelper.isVehicle(target)) Then
                                     hitVehicle(CType(target, Vehicle))
                                 ElseIf (THelper.isPed(target)) Then
@@ -169,7 +169,7 @@ Partial Public Class HULKv
                             If (getHulkInstance().bPlayer) Then
                                 GameplayCamera.Shake(CameraShake.MediumExplosion, 0.05F)
                             End If
-                            Dim toTarget As Vector3 = Vector3.Normalize(mx - user.Position)
+                            Dim toTarget As Vector3 = Vector3.Normalize(targetOrigPos - user.Position)
                             Dim facing As Vector3 = THelper.RotationToDirection(user.Rotation)
                             facing += (toTarget - facing) * 0.05F
                             user.Heading = CSng(THelper.directionToHeading(facing))
@@ -181,8 +181,8 @@ Partial Public Class HULKv
                         For Each nearPed As Ped In World.GetNearbyPeds(user, 2)
                             ' Each ped gets its own Try, so one failure does not stop the loop.
                             Try
-                                If (THelper.Exists(nearPed) AndAlso (Not nc.Contains(nearPed.Handle)) AndAlso nearPed.Position.DistanceTo(hitPoint) < 1 AndAlso (Not THelper.Exists(nearPed.CurrentVehicle)) AndAlso nearPed.Handle <> user.Handle) Then
-                                    nc.Add(nearPed.Handle)
+                                If (THelper.Exists(nearPed) AndAlso (Not targetsHit.Contains(nearPed.Handle)) AndAlso nearPed.Position.DistanceTo(hitPoint) < 1 AndAlso (Not THelper.Exists(nearPed.CurrentVehicle)) AndAlso nearPed.Handle <> user.Handle) Then
+                                    targetsHit.Add(nearPed.Handle)
                                     hitPed(nearPed)
                                     If (target IsNot Nothing AndAlso nearPed.Handle = target.Handle) Then
                                         target = Nothing
@@ -206,8 +206,8 @@ Partial Public Class HULKv
                             hitEntity = THelper.getTargetedDistEntity(origin - forward * 0.2F + Vector3.WorldUp, reach + (Vector3.WorldUp * CSng(y)), 2.5, user, 0)
                             If (THelper.Exists(hitEntity) AndAlso THelper.isVehicle(hitEntity)) Then
                                 Dim hitCar As Vehicle = CType(hitEntity, Vehicle)
-                                If (THelper.Exists(hitCar) AndAlso (Not nc.Contains(hitCar.Handle))) Then
-                                    nc.Add(hitCar.Handle)
+                                If (THelper.Exists(hitCar) AndAlso (Not targetsHit.Contains(hitCar.Handle))) Then
+                                    targetsHit.Add(hitCar.Handle)
                                     hitVehicle(hitCar)
                                     If (target IsNot Nothing AndAlso hitCar.Handle = target.Handle) Then
                                         target = Nothing
@@ -241,11 +241,11 @@ Partial Public Class HULKv
                 ' stuck in the attack state.
                 user.CanRagdoll = True
                 THelper.allowRagdoll(user)
-                If (Not my) Then
-                    my = True
+                If (Not bMeleeHitScheduled) Then
+                    bMeleeHitScheduled = True
                     bPerformingMeleeAttack = False
-                    nc.Clear()
-                    user.Task.ClearAnimation(mw.dict, anim)
+                    targetsHit.Clear()
+                    user.Task.ClearAnimation(attackAnimDict.dict, anim)
                     THelper.enablePedAmbAnims(user)
                 End If
             End Try
@@ -267,9 +267,9 @@ Partial Public Class HULKv
             THelper.allowRagdoll(user)
             user.Velocity *= 0.5F
             bPerformingMeleeAttack = False
-            my = True
-            nc.Clear()
-            user.Task.ClearAnimation(mw.dict, anim)
+            bMeleeHitScheduled = True
+            targetsHit.Clear()
+            user.Task.ClearAnimation(attackAnimDict.dict, anim)
             THelper.enablePedAmbAnims(user)
 
             Dim found As a
@@ -291,14 +291,14 @@ Partial Public Class HULKv
             Native.Function.Call(CType(13590422653806206188UL, Hash), user)
             Dim hitPos As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, hitDir.X, hitDir.Y, hitDir.Z)
             Dim pushDir As Vector3 = Vector3.Normalize(hitPos - Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, 0, 0, 0))
-            ' B30AA is shared and only reset in attack, so each hit adds its unit push direction
+            ' vOffset is shared and only reset in attack, so each hit adds its unit push direction
             ' and later victims of the same swing fly further along it. For example, with
             ' additionalDir (0,0,1) and a push of (0,1,0), the first victim gets (0,1,1) and the
             ' second (0,2,1).
-            B30AA += pushDir
+            vOffset += pushDir
             Dim victim As THelper.TVictim = New THelper.TVictim(victimPed)
-            victim.flightDir = B30AA
-            victim.hitForceCoef = nb
+            victim.flightDir = vOffset
+            victim.hitForceCoef = MELEE_SPEED_COEF
             HULKv.eo.Add(victim)
 
             Dim veh As Vehicle = victimPed.CurrentVehicle
@@ -320,7 +320,7 @@ Partial Public Class HULKv
         Private Sub hitVehicle(ByVal veh As Vehicle)
             Dim hitPos As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, hitDir.X, hitDir.Y, hitDir.Z)
             Dim pushDir As Vector3 = Vector3.Normalize(hitPos - Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, 0, 0, 0))
-            B30AA += pushDir
+            vOffset += pushDir
             For door As Short = 0 To 7
                 If (HULKv.cg.NextDouble() < 0.5) Then
                     veh.BreakDoor(CType(door, VehicleDoor))
@@ -331,8 +331,8 @@ Partial Public Class HULKv
             veh.SmashWindow(VehicleWindow.FrontLeftWindow)
             veh.SmashWindow(VehicleWindow.FrontRightWindow)
             Dim victim As THelper.TVictim = New THelper.TVictim(veh)
-            victim.flightDir = B30AA
-            victim.hitForceCoef = nb
+            victim.flightDir = vOffset
+            victim.hitForceCoef = MELEE_SPEED_COEF
             HULKv.eo.Add(victim)
             THelper.ptfx_triggerOnPedBone(user, CInt(fxBone), "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 2.5)
 
@@ -364,10 +364,10 @@ Partial Public Class HULKv
 
             Dim hitPos As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, hitDir.X, hitDir.Y, hitDir.Z)
             Dim pushDir As Vector3 = Vector3.Normalize(hitPos - Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, 0, 0, 0))
-            B30AA += pushDir
+            vOffset += pushDir
             Dim victim As THelper.TVictim = New THelper.TVictim(hitObject)
-            victim.flightDir = B30AA
-            victim.hitForceCoef = nb
+            victim.flightDir = vOffset
+            victim.hitForceCoef = MELEE_SPEED_COEF
             HULKv.eo.Add(victim)
             THelper.ptfx_triggerOnPedBone(user, CInt(fxBone), "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 2.5)
         End Sub
@@ -382,38 +382,38 @@ Partial Public Class HULKv
             If (THelper.Exists(target) AndAlso THelper.isPed(target) AndAlso THelper.Exists(CType(target, Ped).CurrentVehicle)) Then
                 target = CType(target, Ped).CurrentVehicle
             End If
-            ne = pAttackDir
-            my = False
+            groundSpotTarget = pAttackDir
+            bMeleeHitScheduled = False
             bPerformingMeleeAttack = True
-            na = DateTime.Now
-            nc.Clear()
+            timerHitCombo = DateTime.Now
+            targetsHit.Clear()
             user.CanRagdoll = False
             THelper.avoidRagdoll(user, 5000, False)
             THelper.disablePedAmbAnims(user)
             ' Tasks are cleared before the animation starts, so nothing overrides it.
             user.Task.ClearAllImmediately()
-            THelper.anim_playPedAnim(user, mw.dict, anim, 8, CType(flags, THelper.animFlags), False)
+            THelper.anim_playPedAnim(user, attackAnimDict.dict, anim, 8, CType(flags, THelper.animFlags), False)
 
             HULKv.B5AAA(user.Handle)
             If (THelper.Exists(target)) Then
-                mx = target.Position
-                Dim toTarget As Vector3 = Vector3.Normalize(mx - user.Position)
+                targetOrigPos = target.Position
+                Dim toTarget As Vector3 = Vector3.Normalize(targetOrigPos - user.Position)
                 user.Heading = CSng(THelper.directionToHeading(toTarget))
             Else
-                user.Heading = CSng(THelper.directionToHeading(ne))
+                user.Heading = CSng(THelper.directionToHeading(groundSpotTarget))
             End If
             If (THelper.Exists(target)) Then
                 ' The starting velocity is half the offset to the target. A target 6 m away gives
                 ' 3 m/s toward it.
                 user.Velocity = (target.Position - user.Position) * 0.5F
             Else
-                user.Velocity = ne
+                user.Velocity = groundSpotTarget
                 target = Nothing
             End If
-            ' Per-attack state is reset here: B30AA, the stall marker and the sound flag.
-            B30AA = additionalDir
-            nd = -1
-            C30A1 = True
+            ' Per-attack state is reset here: vOffset, the stall marker and the sound flag.
+            vOffset = additionalDir
+            groundSpotSchedule = -1
+            bRegisteredHit = True
         End Sub
     End Class
 
@@ -422,6 +422,12 @@ Partial Public Class HULKv
         Public hash As Integer
         Public offset As Vector3
         Public rotation As Vector3
+
+        Public Sub New(pHash As Integer, pOffset As Vector3, pRotation As Vector3)
+            hash = pHash
+            offset = pOffset
+            rotation = pRotation
+        End Sub
 
     End Class
 

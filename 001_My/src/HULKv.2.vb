@@ -8,14 +8,14 @@ Partial Public Class HULKv
 
     Partial Private Class a
         Private tickSinceLastJump As Double
-        Private listHandlesIgnore As List(Of Integer)
+        Private listHandlesIgnore As New List(Of Integer)
         Private ai_targetEntity As Entity
         Private ai_enemyBlip As Blip
         Private listLHandler_tickLastChrTasksUpdate As Date
         Private ai_bPickupEntTarget As Boolean
         Private ai_tickLastPostion As Date
         Private ai_pickupEntTarget As Entity
-        Private ai_eChargeEntTarget As EntTargetType
+        Private ai_eChargeEntTarget As THitTargetType
         Private ai_iWntChargeCount As Integer
         Private ai_bJumpAttack As Boolean
         Private ai_bChargeAttack As Boolean
@@ -36,7 +36,7 @@ Partial Public Class HULKv
         ''' The value -1 means nothing is being lifted. aiTick skips all other AI while this is not
         ''' -1.
         ''' </summary>
-        Private liftEntStep As Short
+        Private liftEntStep As Short = -1
         ''' <summary>
         ''' The value 0 means no pickup is in progress. Any other value makes aiTick return early.
         ''' </summary>
@@ -51,7 +51,7 @@ Partial Public Class HULKv
         ''' Shared by every instance, so an ignore entry applies to all brutes, not just the one
         ''' that recorded it.
         ''' </summary>
-        Shared listDeferredHandlesIgnore As New List(Of siIgnoreEnt)
+        Shared listDeferredHandlesIgnore As New List(Of TIgnoredEntity)
         Shared timerIgnoreExplosions As Date = Now
         Shared listPeds As New List(Of siPedInfo)
         Shared listIgnoredHandles As New List(Of Integer)
@@ -59,6 +59,17 @@ Partial Public Class HULKv
         Shared listThrownEnts As New List(Of siThrownEnt)
         Shared listShockwaves As New List(Of siShockwave)
         Shared listImpacts As New List(Of siImpact)
+
+        Class siPedInfo
+        End Class
+        Class siBullet
+        End Class
+        Class siThrownEnt
+        End Class
+        Class siShockwave
+        End Class
+        Class siImpact
+        End Class
 
         ''' <summary>
         ''' Entries older than 4 seconds are pruned during the lookup, so the list is trimmed only
@@ -80,7 +91,7 @@ Partial Public Class HULKv
         End Function
 
         Private Sub addDeferredIgnore(ByVal handle As Integer)
-            Dim s As New siIgnoreEnt(handle)
+            Dim s As New TIgnoredEntity(handle)
         End Sub
 
         Private Sub drawDebugInfo()
@@ -125,7 +136,7 @@ Partial Public Class HULKv
             m.addItem(
                 "", "bShoutInprogress ", meleeAttack_attackInProgress, -1)
             m.addItem(
-                "", "meleeAttackInProgres ", isMeleeAttackInProgress(), -1)
+                "", "meleeAttackInProgres ", ls(), -1)
             m.addItem(
                 "", "ai_jumpAttack ", ai_bJumpAttack, -1)
 
@@ -278,7 +289,7 @@ Partial Public Class HULKv
             ' v is true when the target looks out of reach. That is when it is in the air, more
             ' than 3 m above the ground 2 m in front of it, or within 5 m horizontally but more
             ' than 1 m higher or lower.
-            Dim v As Boolean = THelper.Exists(ai_targetEntity) AndAlso (ai_targetEntity.IsInAir OrElse ai_targetEntity.Position.Z - THelper.getGroundPos(ai_targetEntity.GetOffsetInWorldCoords(Vector3.RelativeFront * 2.0F)).Z > 3.0F OrElse (THelper.getDistance2D(ai_targetEntity.Position, hulk.Position) < 5 AndAlso Math.Abs(ai_targetEntity.Position.Z - hulk.Position.Z) > 1.0F))
+            Dim v As Boolean = THelper.Exists(ai_targetEntity) AndAlso (ai_targetEntity.IsInAir OrElse ai_targetEntity.Position.Z - THelper.getGroundPos(ai_targetEntity.GetOffsetInWorldCoords(Vector3.RelativeFront * 2.0F)).Z > 3.0F OrElse (THelper.getDistance2D(ai_targetEntity.Position, hulk.Position) < 5 AndAlso System.Math.Abs(ai_targetEntity.Position.Z - hulk.Position.Z) > 1.0F))
             If v AndAlso HULKv.listIgnoredPickupModels.Contains(ent.Model.Hash) Then
                 Return False
             End If
@@ -299,11 +310,11 @@ Partial Public Class HULKv
                 ai_tickLastPostion = Now
 
                 If THelper.isVehicle(ent) Then
-                    ai_eChargeEntTarget = EntTargetType.veh
+                    ai_eChargeEntTarget = THitTargetType.veh
                 ElseIf THelper.isPed(ent) Then
-                    ai_eChargeEntTarget = EntTargetType.ped
+                    ai_eChargeEntTarget = THitTargetType.ped
                 Else
-                    ai_eChargeEntTarget = EntTargetType.prop
+                    ai_eChargeEntTarget = THitTargetType.prop
                 End If
 
                 ' A fresh pickup target restarts the charge count.
@@ -320,7 +331,7 @@ Partial Public Class HULKv
             If bPlayer Then Return
 
             ' iCounter advances by the estimated tick length and wraps to 0 at 20000.
-            iCounter = iCounter + HULKv.iScriptEstimatedTickrate
+            iCounter = iCounter + HULKv.ck
             If iCounter >= 20000 Then iCounter = 0
 
             checkPickupTarget()
@@ -338,7 +349,7 @@ Partial Public Class HULKv
                 If hulk.IsRagdoll Then
                     ai_bChargingThunderClap = False
                     liftEntBone = -1
-                    THelper.anim_stopPedAnim(hulk, HULKv.animThunderClap.dict, "bill_ig_1_a_03_ohiknowwhatyouarethinking_3", 2)
+                    THelper.anim_stopPedAnim(hulk, HULKv.dg.dict, "bill_ig_1_a_03_ohiknowwhatyouarethinking_3", 2)
                 Else
                     ' The clap fires only after ai_iHulkThunderClapMinTime ms have passed since
                     ' ai_tickLastThunderClapTry.
@@ -456,14 +467,14 @@ Partial Public Class HULKv
                             End If
 
                             If ai_bPickupEntTarget = False Then
-                                aiAttackTarget()
+                                ku()
                             Else
-                                aiPickupTarget()
+                                kv()
                             End If
 
 
                         Else
-                            aiSearchTarget()
+                            kq()
                         End If
                     End If
 
@@ -482,5 +493,7 @@ Partial Public Class HULKv
         End Sub
 
     End Class
+
+    Shared listIgnoredPickupModels As New List(Of Integer)
 
 End Class

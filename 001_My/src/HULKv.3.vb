@@ -25,7 +25,7 @@ Partial Public Class HULKv
         ''' </summary>
         Private Sub kq()
 
-            If Not Exists(fk) Then
+            If Not Exists(ai_targetEntity) Then
 
                 Dim nearPeds As New List(Of Entity)
 
@@ -36,7 +36,7 @@ Partial Public Class HULKv
                         ' hulk. Non-human peds in the air are left out. Any ped that errors while
                         ' being checked is skipped.
                         If Exists(nearPed) AndAlso nearPed.IsAlive AndAlso nearPed.IsVisible AndAlso Not nearPed.IsAttached AndAlso
-                           Not kl(nearPed.Handle) AndAlso nearPed.Velocity.Length < 25 AndAlso
+                           Not isHandleDeferredIgnored(nearPed.Handle) AndAlso nearPed.Velocity.Length < 25 AndAlso
                            Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_CLEAR_LOS_TO_ENTITY, hulk, nearPed) AndAlso
                            Native.Function.Call(Of Integer)(Hash.GET_ROOM_KEY_FROM_ENTITY, nearPed) =
                            Native.Function.Call(Of Integer)(Hash.GET_ROOM_KEY_FROM_ENTITY, hulk) AndAlso
@@ -55,20 +55,20 @@ Partial Public Class HULKv
                             ' The last damage record is cleared so the same hit does not make this
                             ' ped the target again.
                             Native.Function.Call(Hash.CLEAR_ENTITY_LAST_DAMAGE_ENTITY, hulk)
-                            fk = attacker
-                            If blipExists(fl) Then fl.Remove()
+                            ai_targetEntity = attacker
+                            If blipExists(ai_enemyBlip) Then ai_enemyBlip.Remove()
                             Exit For
                         End If
                     Catch
                     End Try
                 Next
 
-                If Not Exists(fk) Then 'no target yet
+                If Not Exists(ai_targetEntity) Then 'no target yet
                     For Each candidate As Ped In nearPeds
                         Try
                             If Exists(candidate) Then
-                                fk = candidate
-                                If blipExists(fl) Then fl.Remove()
+                                ai_targetEntity = candidate
+                                If blipExists(ai_enemyBlip) Then ai_enemyBlip.Remove()
                                 Exit For
                             End If
                         Catch
@@ -77,14 +77,14 @@ Partial Public Class HULKv
                 End If
             End If
 
-            If Not Exists(fk) Then
+            If Not Exists(ai_targetEntity) Then
 
                 Dim nearVehicles As New List(Of Entity)
 
                 For Each nearVehicle In GTA.World.GetNearbyVehicles(hulk, 100)
                     Try
                         If Exists(nearVehicle) AndAlso nearVehicle.IsVisible AndAlso Not nearVehicle.IsAttached AndAlso nearVehicle.PetrolTankHealth > 0 AndAlso
-                           Not kl(nearVehicle.Handle) AndAlso nearVehicle.Speed < 20 AndAlso
+                           Not isHandleDeferredIgnored(nearVehicle.Handle) AndAlso nearVehicle.Speed < 20 AndAlso
                            Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_CLEAR_LOS_TO_ENTITY, hulk, nearVehicle) AndAlso
                            Native.Function.Call(Of Integer)(Hash.GET_ROOM_KEY_FROM_ENTITY, nearVehicle) =
                            Native.Function.Call(Of Integer)(Hash.GET_ROOM_KEY_FROM_ENTITY, hulk) Then _
@@ -103,8 +103,8 @@ Partial Public Class HULKv
                     For Each chasingVehicle As Vehicle In nearVehicles
                         Try
                             If Exists(chasingVehicle) AndAlso chasingHandles.Contains(chasingVehicle.Handle) Then
-                                fk = chasingVehicle
-                                If blipExists(fl) Then fl.Remove()
+                                ai_targetEntity = chasingVehicle
+                                If blipExists(ai_enemyBlip) Then ai_enemyBlip.Remove()
                                 Exit For
                             End If
                         Catch
@@ -112,25 +112,25 @@ Partial Public Class HULKv
                     Next
                 End If
 
-                If Not Exists(fk) Then
+                If Not Exists(ai_targetEntity) Then
                     For Each attackerVehicle As Vehicle In nearVehicles
                         Try
                             If Exists(attackerVehicle) AndAlso hulk.HasBeenDamagedBy(attackerVehicle) Then
                                 Native.Function.Call(Hash.CLEAR_ENTITY_LAST_DAMAGE_ENTITY, hulk)
-                                fk = attackerVehicle
-                                If blipExists(fl) Then fl.Remove()
+                                ai_targetEntity = attackerVehicle
+                                If blipExists(ai_enemyBlip) Then ai_enemyBlip.Remove()
                                 Exit For
                             End If
                         Catch
                         End Try
                     Next
 
-                    If Not Exists(fk) Then 'no target yet
+                    If Not Exists(ai_targetEntity) Then 'no target yet
                         For Each candidateVehicle As Vehicle In nearVehicles
                             Try
                                 If Exists(candidateVehicle) Then
-                                    fk = candidateVehicle
-                                    If blipExists(fl) Then fl.Remove()
+                                    ai_targetEntity = candidateVehicle
+                                    If blipExists(ai_enemyBlip) Then ai_enemyBlip.Remove()
                                     Exit For
                                 End If
                             Catch
@@ -141,7 +141,7 @@ Partial Public Class HULKv
             End If
 
             'nothing to chase, wander to nearby street
-            If Not Exists(fk) Then
+            If Not Exists(ai_targetEntity) Then
                 ' With nothing to chase, the hulk jumps to a street point picked around a spot up
                 ' to about 200 m away, and the tick ends here.
                 Dim hulkPos = hulk.Position
@@ -154,17 +154,17 @@ Partial Public Class HULKv
             ' the time, not 50%.
             If cg.NextDouble() < 0.2 Then
 
-                If ((isVehicle(fk) AndAlso DirectCast(fk, Vehicle).IsOnAllWheels) OrElse (isPed(fk) AndAlso Not fk.IsInAir)) AndAlso
-                   Not fk.IsInWater Then
-                    ko(fk, False)
+                If ((isVehicle(ai_targetEntity) AndAlso DirectCast(ai_targetEntity, Vehicle).IsOnAllWheels) OrElse (isPed(ai_targetEntity) AndAlso Not ai_targetEntity.IsInAir)) AndAlso
+                   Not ai_targetEntity.IsInWater Then
+                    setPickupTarget(ai_targetEntity, False)
                 End If
 
             ElseIf cg.NextDouble() < 0.7 Then
 
-                If isPed(fk) AndAlso Not fk.IsInAir AndAlso Not fk.IsInWater Then
-                    fp = THelper.getClosestVehicle(hulk, hulk.Position, 20)
-                    If Exists(fp) AndAlso Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_CLEAR_LOS_TO_ENTITY, hulk, fp) Then
-                        ko(fp, False)
+                If isPed(ai_targetEntity) AndAlso Not ai_targetEntity.IsInAir AndAlso Not ai_targetEntity.IsInWater Then
+                    ai_pickupEntTarget = THelper.getClosestVehicle(hulk, hulk.Position, 20)
+                    If Exists(ai_pickupEntTarget) AndAlso Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_CLEAR_LOS_TO_ENTITY, hulk, ai_pickupEntTarget) Then
+                        setPickupTarget(ai_pickupEntTarget, False)
                     End If
                 End If
             End If
@@ -176,7 +176,7 @@ Partial Public Class HULKv
         ''' </summary>
         Private Function kr(Optional target As Entity = Nothing) As Vector3
 
-            If target Is Nothing Then target = fk
+            If target Is Nothing Then target = ai_targetEntity
 
             If Exists(target) Then
                 Return Vector3.Normalize(target.Position - hulk.Position)
@@ -186,7 +186,7 @@ Partial Public Class HULKv
         End Function
 
         Private Function ks() As Boolean
-            Return [me]() AndAlso Not inAir AndAlso Not jo AndAlso ij = -1 AndAlso Not hm AndAlso Not ls() AndAlso Not hq
+            Return [me]() AndAlso Not inAir AndAlso Not jo AndAlso ij = -1 AndAlso Not hm AndAlso Not ls() AndAlso Not thrownEntInProgress
         End Function
 
         Private Function kt(targetPos As Vector3, target As Entity, jumpFlag As Boolean) As Boolean
@@ -211,19 +211,19 @@ Partial Public Class HULKv
         End Function
 
         Private Sub ku()
-            ' Nothing in this method runs unless hp is 0, ho is -1 and hq is false.
-            If hp <> 0 OrElse ho <> -1 OrElse hq Then Return
+            ' Nothing in this method runs unless bPickingUpEntStep is 0, liftEntStep is -1 and thrownEntInProgress is false.
+            If bPickingUpEntStep <> 0 OrElse liftEntStep <> -1 OrElse thrownEntInProgress Then Return
 
-            Dim targetPos = fk.Position
+            Dim targetPos = ai_targetEntity.Position
             Dim distance As Double = targetPos.DistanceTo(hulk.Position)
-            ' When ly(fk) holds, the distance counts as 2. That skips the chase branch and rules
+            ' When ly(ai_targetEntity) holds, the distance counts as 2. That skips the chase branch and rules
             ' out a thunderclap.
-            If distance > 2 AndAlso ly(fk) Then distance = 2
+            If distance > 2 AndAlso ly(ai_targetEntity) Then distance = 2
 
             ' A queued jump position is used only once. It is then cleared, and the stuck timer
             ' restarts.
-            If fs AndAlso ks() Then
-                fs = False
+            If ai_bJumpAttack AndAlso ks() Then
+                ai_bJumpAttack = False
                 kt(ft, Nothing, False)
                 ft = Vector3.Zero
                 fo = Now
@@ -234,10 +234,10 @@ Partial Public Class HULKv
                     ' The go-to task is re-issued only if the target has moved more than 2 m since
                     ' the last order or the hulk has almost stopped. Otherwise the task would
                     ' restart every tick.
-                    If (THelper.timeSinceLastAnimPlay() > 200 AndAlso (BBAAA.DistanceTo(fk.Position) > 2 OrElse forwardVel.Length < 0.5)) Then
+                    If (THelper.timeSinceLastAnimPlay() > 200 AndAlso (BBAAA.DistanceTo(ai_targetEntity.Position) > 2 OrElse forwardVel.Length < 0.5)) Then
                         hulk.AlwaysKeepTask = True
-                        Native.Function.Call(Hash.TASK_GO_TO_ENTITY, hulk, fk, -1, 0.5, 100.0, 0, 1)
-                        BBAAA = fk.Position
+                        Native.Function.Call(Hash.TASK_GO_TO_ENTITY, hulk, ai_targetEntity, -1, 0.5, 100.0, 0, 1)
+                        BBAAA = ai_targetEntity.Position
                     End If
 
                     If forwardVel.Length < 1 Then
@@ -245,13 +245,13 @@ Partial Public Class HULKv
                         ' target. fo is reset whenever he is moving.
                         If Now.Subtract(fo).TotalMilliseconds > 3000 Then
                             fo = Now
-                            kt(Nothing, fk, False)
+                            kt(Nothing, ai_targetEntity, False)
                         End If
                     Else
                         fo = Now
                         ' This uses the real distance, not the clamped one, so a target more than
                         ' 50 m away is jumped at even while the hulk is walking.
-                        If fk.Position.DistanceTo(hulk.Position) > 50 AndAlso Not isLifting() Then kt(Nothing, fk, False)
+                        If ai_targetEntity.Position.DistanceTo(hulk.Position) > 50 AndAlso Not isLifting() Then kt(Nothing, ai_targetEntity, False)
                     End If
 
                     hb = distance > 6
@@ -267,7 +267,7 @@ Partial Public Class HULKv
             Dim attackRange As Double = 10.0
             ' A thunderclap can happen at most once per 35 s, with a 10% chance per call. When
             ' chosen, it widens the attack range from 10 to 20.
-            If Not isLifting() AndAlso Not Exists(baseball) AndAlso distance > 2 AndAlso (Now.Subtract(gf).TotalMilliseconds > 35000) Then
+            If Not isLifting() AndAlso Not Exists(baseball) AndAlso distance > 2 AndAlso (Now.Subtract(ai_tickLastThunderClapTry).TotalMilliseconds > 35000) Then
                 If cg.NextDouble() < 0.1 Then
                     thunderClap = True
                     attackRange = 20
@@ -275,9 +275,9 @@ Partial Public Class HULKv
             End If
             If (distance < attackRange OrElse isLifting()) AndAlso [me]() Then
                 If thunderClap Then 'thunderclap
-                    If Not gd Then
-                        gd = True
-                        gf = Now
+                    If Not ai_bChargingThunderClap Then
+                        ai_bChargingThunderClap = True
+                        ai_tickLastThunderClapTry = Now
                         thunderClapStart()
                     End If
                 Else
@@ -296,7 +296,7 @@ Partial Public Class HULKv
                 'so baseball does not last forever
                 If Now.Subtract(C9AA1).TotalMilliseconds > 35000 Then
                     C9AA1 = Now
-                    fr = 0
+                    ai_iWntChargeCount = 0
                     discardBaseball()
                 End If
             End If
@@ -308,21 +308,21 @@ Partial Public Class HULKv
             ' The target counts as out of reach when it is in the air, when it stands more than 3
             ' m above the ground 2 m in front of it, or when it is within 5 m horizontally but
             ' more than 1 m higher or lower.
-            Dim outOfReach As Boolean = fk.IsInAir OrElse fk.Position.Z - getGroundPos(fk.GetOffsetInWorldCoords(Vector3.RelativeFront * 2)).Z > 3 OrElse
-                (getDistance2D(fk.Position, hulk.Position) < 5 AndAlso System.Math.Abs(fk.Position.Z - hulk.Position.Z) > 1)
+            Dim outOfReach As Boolean = ai_targetEntity.IsInAir OrElse ai_targetEntity.Position.Z - getGroundPos(ai_targetEntity.GetOffsetInWorldCoords(Vector3.RelativeFront * 2)).Z > 3 OrElse
+                (getDistance2D(ai_targetEntity.Position, hulk.Position) < 5 AndAlso System.Math.Abs(ai_targetEntity.Position.Z - hulk.Position.Z) > 1)
 
             ' The weapon search radius is the target distance times this factor. For a target 30 m
             ' away, vehicles and peds are searched within 9 m and props within 18 m; when out of
             ' reach, within 300 m.
             Dim weaponRange As Double = 0.3
             If outOfReach Then weaponRange = 10
-            If Not Exists(baseball) AndAlso (fr >= 3 OrElse outOfReach) Then
+            If Not Exists(baseball) AndAlso (ai_iWntChargeCount >= 3 OrElse outOfReach) Then
                 Dim candidates As New List(Of Entity)
-                nearVehicle = getClosestVehicle(hulk, hulk.Position, fk.Position.DistanceTo(hulk.Position) * weaponRange)
-                nearPed = getClosestPed(hulk, hulk.Position, fk.Position.DistanceTo(hulk.Position) * weaponRange)
+                nearVehicle = getClosestVehicle(hulk, hulk.Position, ai_targetEntity.Position.DistanceTo(hulk.Position) * weaponRange)
+                nearPed = getClosestPed(hulk, hulk.Position, ai_targetEntity.Position.DistanceTo(hulk.Position) * weaponRange)
                 ' Only the first prop type in dr with a match nearby is used.
                 For Each liftProp In dr
-                    nearProp = getClosestProp(liftProp.hash, hulk.Position, fk.Position.DistanceTo(hulk.Position) * weaponRange * 2, False)
+                    nearProp = getClosestProp(liftProp.hash, hulk.Position, ai_targetEntity.Position.DistanceTo(hulk.Position) * weaponRange * 2, False)
                     If Exists(nearProp) Then
                         candidates.Add(nearProp)
                         Exit For
@@ -340,15 +340,15 @@ Partial Public Class HULKv
                         weaponEntity = candidate
                     End If
                 Next
-                ' Finding a weapon resets fr, so fr >= 3 has to build up again before the next
+                ' Finding a weapon resets ai_iWntChargeCount, so ai_iWntChargeCount >= 3 has to build up again before the next
                 ' search.
-                If Exists(weaponEntity) Then fr = 0
+                If Exists(weaponEntity) Then ai_iWntChargeCount = 0
             End If
 
             ' The counter goes up only when the ped first goes ragdoll, not on every tick it stays
             ' down. It wraps to 0 after 5, so the check gh > 4 holds only on the fifth fall.
-            If isPed(fk) Then
-                If DirectCast(fk, Ped).IsRagdoll Then
+            If isPed(ai_targetEntity) Then
+                If DirectCast(ai_targetEntity, Ped).IsRagdoll Then
                     If Not gi Then gh += 1
                     gi = True
                 Else
@@ -370,22 +370,22 @@ Partial Public Class HULKv
                 If Not Exists(baseball) AndAlso Not isLifting() Then
 
                     If Exists(weaponEntity) AndAlso weaponEntity.IsVisible AndAlso Not weaponEntity.IsAttached AndAlso weaponEntity.Velocity.Length < 10 AndAlso
-                       Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_CLEAR_LOS_TO_ENTITY, hulk, weaponEntity) Then ko(weaponEntity, False)
+                       Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_CLEAR_LOS_TO_ENTITY, hulk, weaponEntity) Then setPickupTarget(weaponEntity, False)
 
-                    If Not B8AAA Then
+                    If Not ai_bPickupEntTarget Then
                         ' If the first search found nothing, it is retried with a wider radius: 4×
                         ' for vehicles and 5× for peds. The hulk and the current target are
                         ' excluded as peds.
-                        If Not Exists(nearVehicle) Then nearVehicle = getClosestVehicle(hulk, hulk.Position, fk.Position.DistanceTo(hulk.Position) * weaponRange * 4)
+                        If Not Exists(nearVehicle) Then nearVehicle = getClosestVehicle(hulk, hulk.Position, ai_targetEntity.Position.DistanceTo(hulk.Position) * weaponRange * 4)
                         If Exists(nearVehicle) AndAlso nearVehicle.IsVisible AndAlso Not nearVehicle.IsAttached AndAlso nearVehicle.Speed < 10 AndAlso
                            Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_CLEAR_LOS_TO_ENTITY, hulk, nearVehicle) Then
-                            ko(nearVehicle, False)
+                            setPickupTarget(nearVehicle, False)
                         Else
-                            If Not Exists(nearPed) Then nearPed = getClosestPed(hulk, hulk.Position, fk.Position.DistanceTo(hulk.Position) * weaponRange * 5)
+                            If Not Exists(nearPed) Then nearPed = getClosestPed(hulk, hulk.Position, ai_targetEntity.Position.DistanceTo(hulk.Position) * weaponRange * 5)
 
                             If Exists(nearPed) AndAlso nearPed.Handle <> hulk.Handle AndAlso nearPed.IsVisible AndAlso Not nearPed.IsAttached AndAlso nearPed.IsAlive AndAlso Not gj.Contains(nearPed.Handle) AndAlso
-                               nearPed.Handle <> fk.Handle AndAlso Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_CLEAR_LOS_TO_ENTITY, hulk, nearPed) Then
-                                ko(nearPed, False)
+                               nearPed.Handle <> ai_targetEntity.Handle AndAlso Native.Function.Call(Of Boolean)(Hash.HAS_ENTITY_CLEAR_LOS_TO_ENTITY, hulk, nearPed) Then
+                                setPickupTarget(nearPed, False)
                             End If
                         End If
                     End If
@@ -393,10 +393,10 @@ Partial Public Class HULKv
 
                 ' A wider weapon search (2.5× the radius) runs only after 25 s without a held
                 ' weapon.
-                If Not B8AAA AndAlso Now.Subtract(fu).TotalSeconds > 25 AndAlso Not Exists(baseball) AndAlso Not isLifting() Then
+                If Not ai_bPickupEntTarget AndAlso Now.Subtract(fu).TotalSeconds > 25 AndAlso Not Exists(baseball) AndAlso Not isLifting() Then
                     '----------------find weapon-----------------
-                    Dim foundWeapon = B0AAA(fk.Position.DistanceTo(hulk.Position) * weaponRange * 2.5)
-                    If Exists(foundWeapon) AndAlso li(foundWeapon) Then ko(foundWeapon, False)
+                    Dim foundWeapon = B0AAA(ai_targetEntity.Position.DistanceTo(hulk.Position) * weaponRange * 2.5)
+                    If Exists(foundWeapon) AndAlso li(foundWeapon) Then setPickupTarget(foundWeapon, False)
                 End If
             End If
         End Sub

@@ -7,23 +7,23 @@ Partial Public Class HULKv
 
     Partial Private Class a
 
-        Private Shared CGAA1 As List(Of ᙅ)
-        Private Shared CHAA1 As List(Of d)
-        Private Shared ix As List(Of g)
+        Private Shared CGAA1 As New List(Of TVehicleImpact)
+        Private Shared CHAA1 As New List(Of TThrownTrain)
+        Private Shared ix As New List(Of TTimedEntity)
 
         Public Sub htick()
 
-            ' ff accumulates ck and resets at 1000. The block below runs once per wrap.
-            ff += ck
+            ' tickSinceLastJump accumulates ck and resets at 1000. The block below runs once per wrap.
+            tickSinceLastJump += ck
 
-            If ff >= 1000 Then
+            If tickSinceLastJump >= 1000 Then
 
-                ff = 0
+                tickSinceLastJump = 0
 
                 If anim_isPlayingPedAnim(hulk, dj.dict, "balcony_fight_female", 1) Then
 
-                    ' The balcony animation is cut unless lifting or gn keeps it.
-                    If Not isLifting() AndAlso Not gn Then
+                    ' The balcony animation is cut unless lifting or meleeAttack_attackInProgress keeps it.
+                    If Not isLifting() AndAlso Not meleeAttack_attackInProgress Then
 
                         anim_stopPedAnim(hulk, dj.dict, "balcony_fight_female", 2)
                         hulk.Task.ClearAnimation(dj.dict, "balcony_fight_female")
@@ -38,9 +38,9 @@ Partial Public Class HULKv
 
                     Dim bSuperHeavy As Boolean = False
 
-                    ' bSuperHeavy is set only for a non-player whose fk is not the player's
+                    ' bSuperHeavy is set only for a non-player whose ai_targetEntity is not the player's
                     ' character.
-                    If bPlayer OrElse Exists(fk) AndAlso fk.Handle = Game.Player.Character.Handle Then
+                    If bPlayer OrElse Exists(ai_targetEntity) AndAlso ai_targetEntity.Handle = Game.Player.Character.Handle Then
                     Else
                         bSuperHeavy = True
                     End If
@@ -134,9 +134,9 @@ Partial Public Class HULKv
 
             End If
 
-            ' A Mod 500 check on the accumulated Double is true only when ff is an exact multiple
+            ' A Mod 500 check on the accumulated Double is true only when tickSinceLastJump is an exact multiple
             ' of 500, which includes the frame it was reset to 0.
-            If bUsingCustomModelProps AndAlso ff Mod 500 = 0 Then
+            If bUsingCustomModelProps AndAlso tickSinceLastJump Mod 500 = 0 Then
                 customModelPropTick(True)
             End If
 
@@ -174,7 +174,7 @@ Partial Public Class HULKv
 
             If bPowersOn Then
 
-                ' On death, release the lifted entity, drop the baseball and reset ij and gd
+                ' On death, release the lifted entity, drop the baseball and reset ij and ai_bChargingThunderClap
                 ' before powers go off. A player instance exits here.
                 If hulk.IsDead Then
 
@@ -194,7 +194,7 @@ Partial Public Class HULKv
 
                     If ij <> -1 Then
                         ij = -1
-                        gd = False
+                        ai_bChargingThunderClap = False
                     End If
 
                     kf = False
@@ -263,13 +263,13 @@ Partial Public Class HULKv
                 gt = Now.Subtract(timerAttacking).TotalMilliseconds < 200
 
                 mf()
-                mj()
+                jumpTick()
                 lt()
                 B3AAA()
                 mc(False)
                 lr()
                 B2AAA()
-                ln()
+                updateLiftedEntity()
                 kx()
                 lj()
                 ld()
@@ -277,11 +277,11 @@ Partial Public Class HULKv
 
                 'YANG NO NECESITAN EJECUTARSE 100%
 
-                If ff Mod 500 = 0 Then
+                If tickSinceLastJump Mod 500 = 0 Then
                     lb()
                 End If
 
-                kp()
+                aiTick()
 
                 For i = ix.Count - 1 To 0 Step -1
 
@@ -303,7 +303,7 @@ Partial Public Class HULKv
 
                 Next
 
-                If ff Mod 100 = 0 Then
+                If tickSinceLastJump Mod 100 = 0 Then
 
                     customModelPropTick(False)
                     hulk.ClearBloodDamage()
@@ -311,7 +311,7 @@ Partial Public Class HULKv
                 End If
 
                 ' madAmount is reset even when the 5000 ms cooldown since gm suppresses the shout.
-                If madAmount >= 1 AndAlso Not jo AndAlso Now.Subtract(gu).TotalMilliseconds > 500 AndAlso ho = -1 AndAlso Not hq AndAlso Not ls() AndAlso [me]() Then
+                If madAmount >= 1 AndAlso Not jo AndAlso Now.Subtract(gu).TotalMilliseconds > 500 AndAlso liftEntStep = -1 AndAlso Not thrownEntInProgress AndAlso Not ls() AndAlso [me]() Then
 
                     madAmount = 0
 
@@ -327,7 +327,7 @@ Partial Public Class HULKv
                     customModelPropTick(True)
                 End If
 
-                If ff Mod 500 = 0 Then
+                If tickSinceLastJump Mod 500 = 0 Then
                     lq()
                     customModelPropTick(True)
                 End If
@@ -382,7 +382,7 @@ Partial Public Class HULKv
 
             If forwardVel.Length() > 0.5 Then
                 ' Shifts the decal forward by up to 1 unit. At speed 2 the shift is 0.7.
-                offF = RotationToDirection(hulk.Rotation) * Math.Min(1, forwardVel.Length() * 0.35)
+                offF = RotationToDirection(hulk.Rotation) * System.Math.Min(1, forwardVel.Length() * 0.35)
             End If
 
             'peds
@@ -422,7 +422,7 @@ Partial Public Class HULKv
                 Dim suggestedHeading As Double = directionToHeading(direction)
                 Dim currentHeading As Double = directionToHeading(Vector3.Normalize(forwardVel))
 
-                Dim difHeading As Double = Math.Abs(suggestedHeading - currentHeading)
+                Dim difHeading As Double = System.Math.Abs(suggestedHeading - currentHeading)
 
                 ' Allowed heading error is 160 degrees for a player and 65 otherwise.
                 If bPlayer AndAlso difHeading < 160 OrElse difHeading < 65 Then
@@ -724,7 +724,7 @@ Partial Public Class HULKv
 
                         customModelPropTick(True)
 
-                        ' This local ff shadows the tick counter field, so it holds the animation
+                        ' This local ff is not the tick counter tickSinceLastJump; it holds the animation
                         ' time and leaves the counter untouched.
                         Dim ff As Double = anim_getAnimTime(hulk, dn.dict, he)
 
@@ -742,7 +742,7 @@ Partial Public Class HULKv
                         ' Slow-motion window: once the time just passes hl by less than 0.005, the
                         ' clip plays at 0.25 speed, otherwise at hi. In ground_attack_0, hl equals
                         ' hg, so the slowdown lands on the hit.
-                        If hl < 1 AndAlso ff > hl AndAlso Math.Abs(ff - hl) < 0.005 Then
+                        If hl < 1 AndAlso ff > hl AndAlso System.Math.Abs(ff - hl) < 0.005 Then
                             anim_setAnimSpeed(hulk, dn.dict, he, 0.25)
                         Else
                             anim_setAnimSpeed(hulk, dn.dict, he, hi)

@@ -9,7 +9,7 @@ Imports Un4seen.Bass.AddOn.Tags
 Partial Public Class HULKv
     Inherits Script
     Partial Private Class a
-        Private Shared ii As List(Of Integer)
+        Private Shared ii As New List(Of Integer)
         Private Sub lk()
             THelper.playSoundFromEntity(-1, "CAR_DROP_WRAP", hulk, "")
             THelper.playSoundFromEntity(-1, "CRASH", hulk, "PAPARAZZO_03A")
@@ -112,10 +112,10 @@ Partial Public Class HULKv
             Next
         End Sub
         Public Sub thrownEnt(dir As Vector3, pTarget As Entity)
-            ' hq blocks a second throw while one is already under way.
-            If (THelper.Exists(entLifted) AndAlso Not hq) Then
+            ' thrownEntInProgress blocks a second throw while one is already under way.
+            If (THelper.Exists(entLifted) AndAlso Not thrownEntInProgress) Then
                 B5AAA(hulk.Handle)
-                hq = True
+                thrownEntInProgress = True
                 hr = True
                 ii.Clear()
                 ig = entLifted
@@ -177,9 +177,9 @@ Partial Public Class HULKv
                         ' Constructed with 0.34 when the projectile is a ped and 1.0 otherwise;
                         ' the instance is not kept.
                         If (THelper.isPed(ig)) Then
-                            Dim hitEffect As New a.ᙅ(v, 0.34)
+                            Dim hitEffect As New a.TVehicleImpact(v, 0.34)
                         Else
-                            Dim hitEffect As New a.ᙅ(v, 1.0)
+                            Dim hitEffect As New a.TVehicleImpact(v, 1.0)
                         End If
                     End If
                 Next
@@ -200,8 +200,8 @@ Partial Public Class HULKv
                 ' Pushes the released entity toward the slammer's upper left so it drops clear of
                 ' the body.
                 entLifted.ApplyForce(Vector3.Normalize(hulk.GetOffsetInWorldCoords(Vector3.RelativeLeft * 3 + Vector3.RelativeTop) - hulk.Position) * 5, Vector3.WorldEast + Vector3.WorldNorth)
-                lp()
-                ' Visibility and alpha are restored one frame after lp().
+                hideHandObject()
+                ' Visibility and alpha are restored one frame after hideHandObject().
                 Script.Wait(0)
                 entLifted.ResetAlpha()
                 entLifted.IsVisible = True
@@ -265,8 +265,8 @@ Partial Public Class HULKv
             hulk.Velocity = ent.Position - hulk.Position
             hulk.Heading = THelper.directionToHeading(Vector3.Normalize(ent.Position - hulk.Position))
             entLifted = ent
-            hp = 0
-            ho = 0
+            bPickingUpEntStep = 0
+            liftEntStep = 0
             ' Peds and lamp poles use the throw animation with its own set of values; everything
             ' else uses the pickup animation.
             If (liftedEntIsped OrElse bLiftEnt_IsLampPole) Then

@@ -34,14 +34,14 @@ Partial Public Class HULKv
             Me.hv = Now.Subtract(Me.hw).TotalMilliseconds < 200
 
             Dim Flag As Boolean = 0
-            ' Watchdog: if ho is not -1 and more than 4000 ms have passed since hw, the whole lift
+            ' Watchdog: if liftEntStep is not -1 and more than 4000 ms have passed since hw, the whole lift
             ' or throw is abandoned and the entity is detached and made visible again.
-            If Me.ho <> -1 AndAlso Now.Subtract(Me.hw).TotalMilliseconds > 4000 Then
+            If Me.liftEntStep <> -1 AndAlso Now.Subtract(Me.hw).TotalMilliseconds > 4000 Then
                 Flag = Not Flag
             End If
             If Flag Then
-                Me.ho = -1
-                Me.hp = 0
+                Me.liftEntStep = -1
+                Me.bPickingUpEntStep = 0
 
                 Try
                     If THelper.Exists(Me.entLifted) Then
@@ -71,7 +71,7 @@ Partial Public Class HULKv
                     Exit Sub
                 End If
 
-                If Me.hq Then
+                If Me.thrownEntInProgress Then
 
                     If THelper.anim_isPlayingPedAnim(Me.hulk, HULKv.dk.dict, "throw_m_fb_forward", 1.0) Then
 
@@ -167,7 +167,7 @@ Partial Public Class HULKv
                     Exit Sub
                 End If
 
-                If Me.ho = 0 Then
+                If Me.liftEntStep = 0 Then
                     Me.fv = Now
 
 
@@ -192,7 +192,7 @@ Partial Public Class HULKv
 
                             Me.BFAAA = Now
 
-                            Me.hp = 0
+                            Me.bPickingUpEntStep = 0
 
                             Dim modelSize As New Vector3(0.5, 0, 0)
                             Try
@@ -211,8 +211,8 @@ Partial Public Class HULKv
                                 ' added to the attach offset, so a difference of 0.4 gives an X
                                 ' offset of 1.35.
                                 Dim vehMinX As Single = Native.Function.Call(Of Vector3)(CType(&H44A8FCB8ED227738L, Hash), New InputArgument() {Me.entLifted, 0}).Z
-                                Dim bootMinX As Single = Native.Function.Call(Of Vector3)(CType(&H44A8FCB8ED227738L, Hash), New InputArgument() {Me.entLifted, Native.Function.Call(Of Integer)(CType(&HFB71170B7E76ACBAL, Hash), New InputArgument() {Me.entLifted, "wheel_lr"})}).Z
-                                Dim diff As Single = Math.Abs(vehMinX - bootMinX)
+                                Dim bootMinX As Single = Native.Function.Call(Of Vector3)(CType(&H44A8FCB8ED227738L, Hash), New InputArgument() {Me.entLifted, Native.Function.Call(Of Integer)(CType(&HFB71170B7E76ACBAUL, Hash), New InputArgument() {Me.entLifted, "wheel_lr"})}).Z
+                                Dim diff As Single = System.Math.Abs(vehMinX - bootMinX)
 
 
                                 THelper.attachEntToEnt(Me.entLifted, Me.hulk, 0, THelper.getPedBoneIndex(Me.hulk, 24818), New Vector3(0.95 + diff, 0, 0), New Vector3(0, 90, 0), False, False, False, False, True)
@@ -251,7 +251,7 @@ Partial Public Class HULKv
                                     ' Yields to the game before the physical attach.
                                     Script.Wait(10)
 
-                                    THelper.attachEntToEntPhysically(Me.entLifted, Me.handObject, THelper.getPedBoneIndex(CType(Me.entLifted, Ped), 14201), Native.Function.Call(Of Integer)(CType(&HFB71170B7E76ACBAL, Hash), New InputArgument() {Me.handObject, "chassis"}), Vector3.Zero, Vector3.Zero, Vector3.Zero, False, 0.0, False, False, False, 0)
+                                    THelper.attachEntToEntPhysically(Me.entLifted, Me.handObject, THelper.getPedBoneIndex(CType(Me.entLifted, Ped), 14201), Native.Function.Call(Of Integer)(CType(&HFB71170B7E76ACBAUL, Hash), New InputArgument() {Me.handObject, "chassis"}), Vector3.Zero, Vector3.Zero, Vector3.Zero, False, 0.0, False, False, False, 0)
 
                                     THelper.playScream(CType(Me.entLifted, Ped))
 
@@ -293,12 +293,12 @@ Partial Public Class HULKv
                                 End If
                             End If
 
-                            ' ho becomes -1 only when the entity is still held after the lift.
-                            Me.ho = -1
+                            ' liftEntStep becomes -1 only when the entity is still held after the lift.
+                            Me.liftEntStep = -1
                         ElseIf AnimTime > Me.hz Then
-                            ' hp goes from 0 to 1, so the sound, particles and nudge fire once per
+                            ' bPickingUpEntStep goes from 0 to 1, so the sound, particles and nudge fire once per
                             ' lift.
-                            If Me.hp = 0 Then
+                            If Me.bPickingUpEntStep = 0 Then
                                 If Not Me.liftedEntIsped Then
 
                                     If THelper.isVehicle(Me.entLifted) OrElse THelper.isObject(Me.entLifted) Then
@@ -332,7 +332,7 @@ Partial Public Class HULKv
                                     Me.entLifted.ApplyForce(Me.hulk.Position - Me.entLifted.Position)
                                 End If
 
-                                Me.hp = 1
+                                Me.bPickingUpEntStep = 1
                             Else
                                 If Not Me.liftedEntIsped Then
                                     If THelper.Exists(Me.entLifted) Then
@@ -358,8 +358,8 @@ Partial Public Class HULKv
                             THelper.anim_playPedAnim(Me.hulk, Me.CFAA1.dict, Me.hx, 8.0, THelper.animFlags.normal, False)
                         End If
                     End If
-                ElseIf Me.ho = -1 Then
-                    Me.hp = 0
+                ElseIf Me.liftEntStep = -1 Then
+                    Me.bPickingUpEntStep = 0
 
                     ' If the entity, or a ped's hand object, has come loose, the handle is
                     ' recorded in gj and the entity is released.
@@ -415,7 +415,7 @@ Partial Public Class HULKv
                         ' check on it returns false.
                         If Not CType(Me.entLifted, GTA.Entity).IsAttached OrElse Not Native.Function.Call(Of Boolean)(CType(&H47E4E977581C5B55L, Hash), New InputArgument() {Me.entLifted}) Then
 
-                            Me.hp = 0
+                            Me.bPickingUpEntStep = 0
 
                             Me.gj.Add(Me.entLifted.Handle)
 
@@ -438,7 +438,7 @@ Partial Public Class HULKv
 
                 End If
             Else
-                If Me.hq Then
+                If Me.thrownEntInProgress Then
                     Me.cancelThrow()
                 End If
             End If
@@ -452,7 +452,7 @@ Partial Public Class HULKv
             THelper.setCollision(Me.hulk, True, True)
 
             Me.hulk.FreezePosition = False
-            Me.hq = False
+            Me.thrownEntInProgress = False
 
             If THelper.Exists(Me.entLifted) Then
                 Try
@@ -538,7 +538,7 @@ Partial Public Class HULKv
         End Sub
 
         Public Sub performThunderClap(ByVal timerToCheck As DateTime)
-            If Me.gn Then
+            If Me.meleeAttack_attackInProgress Then
                 Exit Sub
             End If
 
@@ -546,8 +546,8 @@ Partial Public Class HULKv
 
                 ' The charge time is capped at 3000 ms. il = max(0.5, ms / 1500), so 750 ms gives
                 ' 0.5 and 3000 ms gives 2.0.
-                Dim sec As Double = Math.Min(3000, (Now.Subtract(timerToCheck)).TotalMilliseconds)
-                Me.il = Math.Max(0.5, (sec / 1500))
+                Dim sec As Double = System.Math.Min(3000, (Now.Subtract(timerToCheck)).TotalMilliseconds)
+                Me.il = System.Math.Max(0.5, (sec / 1500))
 
                 THelper.anim_stopPedAnim(Me.hulk, HULKv.dg.dict, "bill_ig_1_a_03_ohiknowwhatyouarethinking_3", 2.0)
 

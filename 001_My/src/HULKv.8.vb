@@ -11,10 +11,10 @@ Partial Public Class HULKv
         ''' Ground-slam state machine driven by ij. -1 is idle, 0 starts the wind-up anim, 1 holds
         ''' the wind-up, 2 plays the slam and applies its effects once, 3 freezes the pose for 300
         ''' ms, and 4 waits a further 500 ms and then ends. Each call advances at most one stage.
-        ''' While gn is set, the state is forced to idle on every call.
+        ''' While meleeAttack_attackInProgress is set, the state is forced to idle on every call.
         ''' </summary>
         Private Sub B2AAA()
-            If Me.gn Then
+            If Me.meleeAttack_attackInProgress Then
                 Me.ij = -1
             ElseIf Me.ij = 0 Then
                 ' The start is retried at most every 100 ms so the anim is not re-requested on
@@ -98,7 +98,7 @@ Partial Public Class HULKv
                                 ' length grows with distance. For example, d = 5, num2 = 2 and il
                                 ' = 1 give roughly 5.4 * 2 * 3 ≈ 32.
                                 nearPed.ApplyForce((nearPed.Position + Vector3.WorldUp * 2.0F - Me.hulk.Position) * CSng(num2) * 3.0F * CSng(Me.il), Vector3.WorldEast + Vector3.WorldNorth)
-                                Dim weaponEntity As Entity = Native.Function.[Call](Of Entity)(CType(-3827535654067986067L, Hash), New InputArgument() {nearPed, 1})
+                                Dim weaponEntity As Entity = Native.Function.[Call](Of Entity)(CType(&HCAE1DC9A0E22A16DUL, Hash), New InputArgument() {nearPed, 1})
                                 ' When the call returns an existing entity, the ped's current
                                 ' weapon is emptied and removed.
                                 If THelper.Exists(weaponEntity) Then
@@ -120,7 +120,7 @@ Partial Public Class HULKv
                                 Do
                                     Dim vector As Vector3 = nearVeh.Position + Vector3.Normalize(Me.hulk.Position - nearVeh.Position) * 2.0F
                                     vector = Native.Function.[Call](Of Vector3)(CType(2482816124249826099L, Hash), New InputArgument() {nearVeh, vector.X, vector.Y, vector.Z + num3})
-                                    Native.Function.[Call](CType(-6783211043679285463L, Hash), New InputArgument() {nearVeh, vector.X, vector.Y, vector.Z, 400.0, 400.0, 1})
+                                    Native.Function.[Call](CType(&HA1DD317EA8FD4F29UL, Hash), New InputArgument() {nearVeh, vector.X, vector.Y, vector.Z, 400.0, 400.0, 1})
                                     num3 += 0.25
                                 Loop While num3 <= 0.5
                                 THelper.ptfx_triggerOnEntity(nearVeh, "scr_carsteal4_tyre_spiked", "scr_carsteal3", Vector3.Zero, Vector3.Zero, 1)
@@ -265,7 +265,7 @@ Partial Public Class HULKv
         Public Sub meleeAttack(ByVal eTarget As Entity, Optional ByVal dSpeedCoef As Double = 1.0, Optional ByVal bAutoCall As Boolean = False)
             If Not THelper.Exists(Me.currentVeh) Then
                 Me.customModelPropTick(True)
-                If Me.gn Then
+                If Me.meleeAttack_attackInProgress Then
                     Return
                 End If
                 If Me.isLifting() Then

@@ -14,7 +14,7 @@ Partial Public Class HULKv
             Dim touchedByHulk As Boolean
             Dim touchesHulk As Boolean
             If ls() Then Exit Sub
-            If Exists(fp) AndAlso fp.Handle = ent.Handle Then Exit Sub
+            If Exists(ai_pickupEntTarget) AndAlso ai_pickupEntTarget.Handle = ent.Handle Then Exit Sub
             If Not Exists(ent) OrElse Not isVehicle(ent) OrElse (Exists(currentVeh) AndAlso currentVeh.Handle = ent.Handle) Then Exit Sub
             Dim veh As Vehicle
             veh = ent
@@ -157,7 +157,7 @@ Partial Public Class HULKv
 
                             BHAAA.Add(newVeh.Handle)
 
-                            Dim effect As New d(veh)
+                            Dim effect As New TThrownTrain(veh)
                         End If
                     Catch ex As Exception
 
@@ -226,7 +226,7 @@ Partial Public Class HULKv
 
                     BHAAA.Add(veh.Handle)
 
-                    Dim effect As New d(veh)
+                    Dim effect As New TThrownTrain(veh)
                 End If
                 ' The native is switched off for exactly one frame, then back on.
                 Native.Function.Call(CType(9284723967894636505UL, Hash), False)
@@ -357,7 +357,7 @@ Partial Public Class HULKv
             lz()
 
             Dim target As Entity
-            Dim tracked As g
+            Dim tracked As TTimedEntity
             Dim found As Boolean = False
             For Each target In iw
                 Try
@@ -374,7 +374,7 @@ Partial Public Class HULKv
                             iv.Add(target)
                             found = True
                         End If
-                        tracked = New g(target, 1000)
+                        tracked = New TTimedEntity(target, 1000)
                     End If
                 Catch
                 End Try
@@ -385,7 +385,7 @@ Partial Public Class HULKv
         End Sub
 
         Private Function C3AA1(ent As Entity) As Boolean
-            Dim entry As g
+            Dim entry As TTimedEntity
             For Each entry In ix
                 If entry.ent.Handle = ent.Handle Then Return True
             Next

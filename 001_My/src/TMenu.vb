@@ -100,7 +100,7 @@ Public Class TMenu
                 index += 1
 
                 ' correct square positioning
-                If index > Math.Min(itens.Count - 1, maxItensOnScreen - 1) Then
+                If index > System.Math.Min(itens.Count - 1, maxItensOnScreen - 1) Then
 
                     ' loop
                     If bLoopList AndAlso index < maxItensOnScreen - 1 Then
@@ -381,6 +381,23 @@ Public Class TMenu
         mInfo.value = sValue
 
         Return latestItemCreated
+    End Function
+
+    ''' <summary>
+    ''' Asks for a number with the game's on-screen keyboard. Returns it, or current when the user
+    ''' cancels or types no number. Keys are then ignored for a while (userInputInProgress).
+    ''' </summary>
+    Public Function getUserInp_Integer(current As Integer, caption As String, defaultText As String, maxLength As Integer) As Integer
+        Native.Function.Call(Hash.DISPLAY_ONSCREEN_KEYBOARD, 0, "FMMC_KEY_TIP8", caption, defaultText, "", "", "", maxLength)
+        Dim state As Integer = 0
+        While state = 0
+            Script.Wait(0)
+            state = Native.Function.Call(Of Integer)(Hash.UPDATE_ONSCREEN_KEYBOARD)
+        End While
+        userInputTimer = Now
+        Dim result As Integer
+        If state = 1 AndAlso Integer.TryParse(Native.Function.Call(Of String)(Hash.GET_ONSCREEN_KEYBOARD_RESULT), result) Then Return result
+        Return current
     End Function
 
     Public Function userInputInProgress() As Boolean

@@ -10,14 +10,14 @@ Partial Public Class HULKv
         Private Sub kv()
             Dim destination As New Vector3
 
-            If B8AAA = False Then
+            If ai_bPickupEntTarget = False Then
                 Return
             End If
 
             fy = Now
 
-            If THelper.Exists(fk) AndAlso ho = 0 Then
-                Dim targetPos = fk.Position
+            If THelper.Exists(ai_targetEntity) AndAlso liftEntStep = 0 Then
+                Dim targetPos = ai_targetEntity.Position
                 Dim targetDist = targetPos.DistanceTo(hulk.Position)
                 If targetDist < 4 AndAlso [me]() Then
                     C0AA1()
@@ -25,34 +25,34 @@ Partial Public Class HULKv
             End If
 
             ' Drops the pickup when the target is gone, the hulk is ragdolling or the target moves
-            ' faster than 15. Resetting fr restarts the baseball and ko hit count in C0AA1.
-            If Not THelper.Exists(fp) OrElse hulk.IsRagdoll OrElse fp.Velocity.Length > 15.0F Then
-                B8AAA = False
-                fp = Nothing
-                fr = 0
+            ' faster than 15. Resetting ai_iWntChargeCount restarts the baseball and setPickupTarget hit count in C0AA1.
+            If Not THelper.Exists(ai_pickupEntTarget) OrElse hulk.IsRagdoll OrElse ai_pickupEntTarget.Velocity.Length > 15.0F Then
+                ai_bPickupEntTarget = False
+                ai_pickupEntTarget = Nothing
+                ai_iWntChargeCount = 0
                 Return
             End If
 
-            Dim pickupPos = fp.Position
+            Dim pickupPos = ai_pickupEntTarget.Position
             Dim pickupDist As Double = pickupPos.DistanceTo(hulk.Position)
 
             ' Contact counts as being in reach, so a large object whose centre is more than 2 away
             ' can still be picked up.
-            If pickupDist > 2 AndAlso (ly(fp) OrElse fp.IsTouching(hulk) OrElse hulk.IsTouching(fp)) Then
+            If pickupDist > 2 AndAlso (ly(ai_pickupEntTarget) OrElse ai_pickupEntTarget.IsTouching(hulk) OrElse hulk.IsTouching(ai_pickupEntTarget)) Then
                 pickupDist = 2.0
             End If
 
             If pickupDist > 2 Then
-                If [me]() AndAlso inAir = False AndAlso jo = False AndAlso ij = -1 AndAlso hm = False AndAlso ls() = False AndAlso hq = False Then
-                    Dim direction = Vector3.Normalize(hulk.Position - fp.Position)
+                If [me]() AndAlso inAir = False AndAlso jo = False AndAlso ij = -1 AndAlso hm = False AndAlso ls() = False AndAlso thrownEntInProgress = False Then
+                    Dim direction = Vector3.Normalize(hulk.Position - ai_pickupEntTarget.Position)
 
                     ' Re-issues the go-to task only when the target has moved more than 2 from
                     ' where the last task was aimed, or the hulk has nearly stopped. Issuing it
                     ' every tick would keep restarting the task.
-                    If THelper.timeSinceLastAnimPlay() > 200 AndAlso (BBAAA.DistanceTo(fp.Position) > 2.0F OrElse forwardVel.Length < 0.5) Then
+                    If THelper.timeSinceLastAnimPlay() > 200 AndAlso (BBAAA.DistanceTo(ai_pickupEntTarget.Position) > 2.0F OrElse forwardVel.Length < 0.5) Then
                         hulk.AlwaysKeepTask = True
-                        Native.Function.Call(CType(7640095384362883202L, Hash), hulk, fp, -1, 0.5, 100.0, 0, 1)
-                        BBAAA = fp.Position
+                        Native.Function.Call(CType(7640095384362883202L, Hash), hulk, ai_pickupEntTarget, -1, 0.5, 100.0, 0, 1)
+                        BBAAA = ai_pickupEntTarget.Position
                     End If
 
                     ' fo is refreshed on every tick with a forward speed of at least 1. Below that
@@ -63,14 +63,14 @@ Partial Public Class HULKv
 
                         If stuckTime.TotalMilliseconds > CDbl(3000) Then
                             fo = Now
-                            kt(destination, fp, False)
+                            kt(destination, ai_pickupEntTarget, False)
                         End If
                     Else
                         fo = Now
 
                         ' A target more than 50 away also calls kt, even while the hulk is moving.
-                        If fp.Position.DistanceTo(hulk.Position) > 50 Then
-                            kt(destination, fp, False)
+                        If ai_pickupEntTarget.Position.DistanceTo(hulk.Position) > 50 Then
+                            kt(destination, ai_pickupEntTarget, False)
                         End If
                     End If
 
@@ -81,25 +81,25 @@ Partial Public Class HULKv
             Else
                 hb = False
                 fo = Now
-                B8AAA = False
+                ai_bPickupEntTarget = False
                 ' Draws a random delay of 35000 to 55000 ms into B9AAA, timed from CBAA1.
                 B9AAA = cg.Next(35000, 55000)
                 CBAA1 = Now
 
                 ' A lamp pole is deleted rather than lifted, unless B1AAA accepts it.
-                If fq = ᙄ.lampPole Then
-                    If Not B1AAA(fp) Then
-                        fp.Delete()
+                If ai_eChargeEntTarget = THitTargetType.lampPole Then
+                    If Not B1AAA(ai_pickupEntTarget) Then
+                        ai_pickupEntTarget.Delete()
                     End If
-                ElseIf fq = ᙄ.veh OrElse fq = ᙄ.ped OrElse fq = ᙄ.prop Then
-                    liftEntity(fp)
+                ElseIf ai_eChargeEntTarget = THitTargetType.veh OrElse ai_eChargeEntTarget = THitTargetType.ped OrElse ai_eChargeEntTarget = THitTargetType.prop Then
+                    liftEntity(ai_pickupEntTarget)
                     ' Sets a 2000 ms window after the lift, which C0AA1 uses through fx.
                     fv = Now
                     fw = 2000
                     fx = True
                 End If
 
-                fp = Nothing
+                ai_pickupEntTarget = Nothing
             End If
         End Sub
 
@@ -121,14 +121,14 @@ Partial Public Class HULKv
         End Function
 
         Private Sub C0AA1()
-            If gd Then
+            If ai_bChargingThunderClap Then
                 Return
             End If
 
             ' While fx is set, this call never attacks. fx stays set only while the target is more
             ' than 15 away and fw ms have not yet passed since fv.
             If fx Then
-                fx = fk.Position.DistanceTo(hulk.Position) > 15.0F AndAlso Now.Subtract(fv).TotalMilliseconds < fw
+                fx = ai_targetEntity.Position.DistanceTo(hulk.Position) > 15.0F AndAlso Now.Subtract(fv).TotalMilliseconds < fw
                 Return
             End If
 
@@ -139,18 +139,18 @@ Partial Public Class HULKv
                 Return
             End If
 
-            ' The cooldown is taken before the hp and ho check, so a blocked attempt still costs
+            ' The cooldown is taken before the bPickingUpEntStep and liftEntStep check, so a blocked attempt still costs
             ' the 1000 ms.
             fn = Now
 
-            If hp <> 0 OrElse ho <> -1 Then
+            If bPickingUpEntStep <> 0 OrElse liftEntStep <> -1 Then
                 Return
             End If
 
             Dim attackedHeli = False
 
             ' While lifting, the first helicopter with a driver within 150, other than the lifted
-            ' entity, is attacked instead of fk. Errors on one vehicle skip only that vehicle.
+            ' entity, is attacked instead of ai_targetEntity. Errors on one vehicle skip only that vehicle.
             If isLifting() Then
                 Dim nearbyVehicles = GTA.World.GetNearbyVehicles(hulk.Position, 150.0F)
 
@@ -169,26 +169,26 @@ Partial Public Class HULKv
             End If
 
             If attackedHeli = False Then
-                meleeAttack(fk, 1.0, False)
+                meleeAttack(ai_targetEntity, 1.0, False)
             End If
 
             'the one holding a baseball throws it at the target from time to time
-            fr = fr + 1
+            ai_iWntChargeCount = ai_iWntChargeCount + 1
 
             If THelper.Exists(baseball) Then
-                ' Every 4th counted hit with a baseball (fr = 4, 8, 12...) sets fs and aims at a
+                ' Every 4th counted hit with a baseball (ai_iWntChargeCount = 4, 8, 12...) sets ai_bJumpAttack and aims at a
                 ' point 15 above the target.
-                If (fr Mod 4) = 0 Then
-                    fs = True
-                    ft = fk.Position + Vector3.WorldUp * 15.0F
-                ElseIf Not fs AndAlso fr > 10 Then
-                    fr = 0
+                If (ai_iWntChargeCount Mod 4) = 0 Then
+                    ai_bJumpAttack = True
+                    ft = ai_targetEntity.Position + Vector3.WorldUp * 15.0F
+                ElseIf Not ai_bJumpAttack AndAlso ai_iWntChargeCount > 10 Then
+                    ai_iWntChargeCount = 0
                     fu = Now
                     discardBaseball()
                 End If
-            ElseIf Not isLifting() AndAlso fr > 16 Then
-                fr = 0
-                ko(fk, True)
+            ElseIf Not isLifting() AndAlso ai_iWntChargeCount > 16 Then
+                ai_iWntChargeCount = 0
+                setPickupTarget(ai_targetEntity, True)
             End If
         End Sub
 
@@ -221,9 +221,9 @@ Partial Public Class HULKv
             Dim sinceLast = nowTime.Subtract(gu)
 
             ' Shouting is skipped within 500 ms of gu, or while any of the listed actions is busy.
-            If Not (sinceLast.TotalMilliseconds < CDbl(500) OrElse jo OrElse ho <> -1 OrElse hq OrElse ls() OrElse [me]() = False) Then
+            If Not (sinceLast.TotalMilliseconds < CDbl(500) OrElse jo OrElse liftEntStep <> -1 OrElse thrownEntInProgress OrElse ls() OrElse [me]() = False) Then
                 gm = Now
-                gn = True
+                meleeAttack_attackInProgress = True
                 gp = "balcony_fight_female"
                 THelper.anim_playPedAnim(hulk, dj.dict, gp, 8.0, THelper.animFlags.normal, False)
                 ' A non-zero gr marks that kx has not yet started the sound and facial animation
@@ -233,7 +233,7 @@ Partial Public Class HULKv
         End Sub
 
         Private Sub kx()
-            If gn Then
+            If meleeAttack_attackInProgress Then
                 Dim animTime = THelper.anim_getAnimTime(hulk, dj.dict, gp)
                 Dim nowTime = Now
                 Dim sinceStart = nowTime.Subtract(gm)
@@ -242,9 +242,9 @@ Partial Public Class HULKv
                 If elapsed > CDbl(100) Then
                     ' The shout ends once the animation stops short of phase 0.6846 or the sound
                     ' stops. The check starts after 100 ms to give both time to start.
-                    gn = THelper.anim_isPlayingPedAnim(hulk, dj.dict, gp, 0.6846) AndAlso go IsNot Nothing AndAlso go.isPlaying() = True
+                    meleeAttack_attackInProgress = THelper.anim_isPlayingPedAnim(hulk, dj.dict, gp, 0.6846) AndAlso go IsNot Nothing AndAlso go.isPlaying() = True
 
-                    If gn = False Then
+                    If meleeAttack_attackInProgress = False Then
                         THelper.anim_stopPedAnim(hulk, dj.dict, gp, 2.0)
 
                         If bPlayer Then
@@ -416,17 +416,17 @@ Partial Public Class HULKv
                 End If
             End If
 
-            Native.Function.Call(CType(-723329614382622253L, Hash), hulk, cp)
+            Native.Function.Call(CType(&HF5F6378C4F3419D3UL, Hash), hulk, cp)
             ' Health is set to gv - 100. For example, gv = 1100 gives 1000.
             hulk.Health = CInt(gv - 100.0)
             Wait(0)
             THelper.disablePedAmbAnims(hulk)
             THelper.setEntityProofs(hulk, False, True, True, True, True, False, False, False)
-            Native.Function.Call(CType(-1452570157180153684L, Hash), hulk, False)
+            Native.Function.Call(CType(&HEBD76F2359F190ACUL, Hash), hulk, False)
             Native.Function.Call(CType(7744612924842995801L, Hash), hulk, False)
-            Native.Function.Call(CType(-1106493818855066473L, Hash), hulk, False)
+            Native.Function.Call(CType(&HF0A4F1BBF4FA7497UL, Hash), hulk, False)
             Native.Function.Call(CType(6255201556019755998L, Hash), hulk, False)
-            Native.Function.Call(CType(-1245736530729130033L, Hash), hulk, False)
+            Native.Function.Call(CType(&HEEB64139BA29A7CFUL, Hash), hulk, False)
             Native.Function.Call(CType(6604407477447426083L, Hash), hulk, False)
             ' Ends the reset with a jump to a random point within 50 and 50 up.
             jump(hulk.Position.Around(50.0F) + Vector3.WorldUp * 50.0F, Nothing, False)
@@ -445,8 +445,8 @@ Partial Public Class HULKv
                     Dim groupPed = gx(i)
 
                     If THelper.Exists(groupPed) Then
-                        Call Native.Function.Call(CType(-4032282232082276974L, Hash), groupPed, du)
-                        Call Native.Function.Call(CType(-4673070063755315283L, Hash), 5, du, dv)
+                        Call Native.Function.Call(CType(&HC80A74AC829DDD92UL, Hash), groupPed, du)
+                        Call Native.Function.Call(CType(&HBF25EB89375A37ADUL, Hash), 5, du, dv)
 
                         If isNewAttacker AndAlso groupPed.Handle = attacker.Handle Then
                             isNewAttacker = False
@@ -461,8 +461,8 @@ Partial Public Class HULKv
 
             If isNewAttacker Then
                 gx.Add(attacker)
-                Call Native.Function.Call(CType(-4032282232082276974L, Hash), attacker, du)
-                Call Native.Function.Call(CType(-4673070063755315283L, Hash), 5, du, dv)
+                Call Native.Function.Call(CType(&HC80A74AC829DDD92UL, Hash), attacker, du)
+                Call Native.Function.Call(CType(&HBF25EB89375A37ADUL, Hash), 5, du, dv)
             End If
         End Sub
 
@@ -475,7 +475,7 @@ Partial Public Class HULKv
             ' player.
             If bPlayer AndAlso C70A1.Count > 1 Then
                 For Each other In C70A1
-                    If Not other.bPlayer AndAlso THelper.Exists(other.hulk) AndAlso THelper.Exists(other.fk) AndAlso other.fk.Handle = GTA.Game.Player.Character.Handle Then
+                    If Not other.bPlayer AndAlso THelper.Exists(other.hulk) AndAlso THelper.Exists(other.ai_targetEntity) AndAlso other.ai_targetEntity.Handle = GTA.Game.Player.Character.Handle Then
                         Return
                     End If
                 Next

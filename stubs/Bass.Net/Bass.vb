@@ -1,0 +1,4 @@
+Namespace Un4seen.Bass
+Public Class Placeholder
+End Class
+End Namespace
