@@ -25,7 +25,7 @@ Partial Public Class HULKv
     Private ci As Date = Now
     Private cj As Keys = Keys.N
     Private B40AA As Keys = Keys.LControlKey
-    Private C40A1 As CustomIniFile
+    Private Shared C40A1 As CustomIniFile
 
     Private cl As Boolean = True
     Private cm As Date
@@ -50,8 +50,8 @@ Partial Public Class HULKv
         Dim C7AA1 As THelper.T3DSoundPlayer
         Private ff As Double
         Private fg As Blip
-        Public shoutSoundList As List(Of String)
-        Public attackSoundList As List(Of String)
+        Public shoutSoundList As New List(Of String)
+        Public attackSoundList As New List(Of String)
         Dim fj As List(Of Integer)
 
         Private fk As Entity
@@ -64,7 +64,7 @@ Partial Public Class HULKv
 
         Private C8AA1 As Date
 
-        Private fq As ᙄ
+        Private fq As THitTargetType
         Private fr As Integer
         Private fs As Boolean
         Private ft As Vector3
@@ -87,10 +87,10 @@ Partial Public Class HULKv
         Private gi As Boolean
         Private BBAAA As Vector3
         Private CBAA1 As Date
-        Dim gj As List(Of Integer)
+        Dim gj As New List(Of Integer)
         Public movementAnimset As String
         Public bUsingCustomModelProps As Boolean
-        Dim gk As List(Of TCustomHulkPropModel)
+        Dim gk As New List(Of TCustomHulkPropModel)
         Private gl As Boolean
 
         Private gm As Date
@@ -115,7 +115,7 @@ Partial Public Class HULKv
         Private gu As Date
         Private gv As Double
         Private gw As Integer
-        Private gx As List(Of Ped)
+        Private gx As New List(Of Ped)
         Private gz As Date
         Private ha As Int16
         Private hb As Boolean
@@ -140,7 +140,7 @@ Partial Public Class HULKv
 
         Private hm As Boolean
 
-        Private BEAAA As List(Of String)
+        Private BEAAA As New List(Of String)
 
         Private CEAA1 As Date
         Private hn As Boolean
@@ -177,7 +177,7 @@ Partial Public Class HULKv
         Private ie As Int16
         Private ig As Entity
         Private ih As Date
-        Dim BGAAA As List(Of Integer)
+        Dim BGAAA As New List(Of Integer)
         Public handObject As Vehicle
         Private ik As Date
         Public timerChargingThunderClap As Date
@@ -185,15 +185,15 @@ Partial Public Class HULKv
         Private il As Double
         Private im As Int16
 
-        Dim io As List(Of Entity)
-        Dim ip As List(Of TMeleeAttack)
-        Dim iq As List(Of TMeleeAttack)
+        Dim io As New List(Of Entity)
+        Dim ip As New List(Of TMeleeAttack)
+        Dim iq As New List(Of TMeleeAttack)
 
 
         Private ir As Entity
         Private it As Date
-        Dim BHAAA As List(Of Integer)
-        Dim iw As List(Of Entity)
+        Dim BHAAA As New List(Of Integer)
+        Dim iw As New List(Of Entity)
         Public timerIgnoreShove As Date
 
         Private jj As Double
@@ -298,6 +298,69 @@ Partial Public Class HULKv
         End If
     End Sub
 
+    ''' <summary>
+    ''' Runs setup once, 200 ms after start, and returns False until then.
+    ''' </summary>
+    Private Function er() As Boolean
+        If cl Then
+            If Now.Subtract(cm).TotalMilliseconds < 200 Then
+                Return False
+            End If
+            cl = False
+
+            cg = New System.Random(Now.Millisecond)
+            ch = New CustomIniFile(".\scripts\FenvoVia.ini")
+            cj = ch.settingsGetKey("hkShowMenu", "hotkeys", cj, True)
+            B40AA = ch.settingsGetKey("hkShowMenuKeyTwo", "hotkeys", B40AA, True)
+
+            Dim scriptStartedIndicator As New System.IO.StreamWriter(".\Scripts\" & THelper.getScriptname() & ".qualanix")
+            scriptStartedIndicator.Write(cc)
+            scriptStartedIndicator.Close()
+
+            C40A1 = New CustomIniFile("")
+            cs = C40A1.settingsGetKey("hkToggle", "hotkeys", cs, True)
+            ct = C40A1.settingsGetKey("hkToggleKeyTwo", "hotkeys", ct, True)
+            B50AA = C40A1.settingsGetKey("hkThunderClap", "hotkeys", B50AA, True)
+            C50A1 = C40A1.settingsGetKey("hkLift", "hotkeys", C50A1, True)
+            co = C40A1.settingsGetInt32("playerHulkHealth", "general", co, True)
+            cp = C40A1.settingsGetInt32("enemyHulkHealth", "general", cp, True)
+            cn = C40A1.settingsGetString("bImpactsLeavePropsAlone", "general", If(cn, "1", "0"), True) = "1"
+            cq = C40A1.settingsGetString("bNoArmyVehicles", "general", If(cq, "1", "0"), True) = "1"
+            Dim defaultModel As String = cu
+            cu = C40A1.settingsGetString("hulkModel", "general", cu, True)
+            dy = C40A1.settingsGetString("bPlayerCustomProps", "general", If(dy, "1", "0"), True) = "1"
+            B80AA = C40A1.settingsGetString("bEnemyCustomProps", "general", If(B80AA, "1", "0"), True) = "1"
+
+            ' An empty hulkModel keeps the player's own character; enemies then use the default.
+            cv = New Model(If(cu = "", defaultModel, cu))
+            cy.Add(New Model("s_m_y_marine_01"))
+            cy.Add(New Model("s_m_y_marine_03"))
+            cy.Add(New Model("s_m_m_marine_01"))
+            dq.Add(New Model("prop_streetlight_01").Hash)
+            dq.Add(New Model("prop_streetlight_03").Hash)
+            dq.Add(New Model("prop_traffic_01a").Hash)
+            liftPropHashList_Add(New Model("prop_dumpster_01a").Hash, New Vector3(1.2, 0, 0), New Vector3(0, 90, 0))
+            liftPropHashList_Add(New Model("prop_dumpster_02a").Hash, New Vector3(1.2, 0, 0), New Vector3(0, 90, 0))
+
+            ' du holds the support troops, dv the enemy hulks.
+            du = World.AddRelationshipGroup("HULKV_TROOPS")
+            dv = World.AddRelationshipGroup("HULKV_HULKS")
+            World.SetRelationshipBetweenGroups(Relationship.Hate, du, dv)
+            World.SetRelationshipBetweenGroups(Relationship.Hate, dv, du)
+
+            ep = THelper.getHashKey("WEAPON_PISTOL")
+            ev()
+
+            ' Item names must match the branches in Form_KeyDown.
+            mMenu = New TMenu(cc)
+            mMenu.addItem("toggle", "Toggle HULK powers", "", -1)
+            mMenu.addItem("spawn", "Spawn enemy HULK", "", -1)
+            mMenu.addItem("model", "HULK model: ", es(), -1)
+            mMenu.addItem("close", "Close", "", -1)
+        End If
+        Return True
+    End Function
+
     Shared dp As Boolean = True
 
     Private Function es()
@@ -340,7 +403,35 @@ Partial Public Class HULKv
         Dim Hulk As a = New a(Nothing)
         UI.ShowSubtitle("Hulk enemy created!")
     End Sub
-    Public Sub keyUp(sender As Object, e As KeyEventArgs) Handles Me.KeyUp
+    Public Sub Form_KeyUp(sender As Object, e As KeyEventArgs) Handles Me.KeyUp
+    End Sub
+    Private Sub Form_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
+        ' With no second key set, the first key alone is enough.
+        If e.KeyCode = cj Then
+            If B40AA = Keys.None OrElse THelper._iskeyPressed(B40AA) Then
+                mMenu.closeMenu()
+            End If
+        End If
+        If e.KeyCode = cs Then
+            If ct = Keys.None OrElse THelper._iskeyPressed(ct) Then
+                et()
+            End If
+        End If
+
+        ' Keys pressed while the menu reads typed input are not passed on to mMenu.keyDown.
+        If mMenu.userInputInProgress() Then
+            Return
+        End If
+        If mMenu.keyDown(e.KeyCode) = TMenu.menuResult.selectItem Then
+            If mMenu.selectedItem().name = "toggle" Then
+                et()
+                mMenu.closeMenu()
+            ElseIf mMenu.selectedItem().name = "spawn" Then
+                eu()
+            ElseIf mMenu.selectedItem().name = "model" Then
+                mMenu.selectedItem().value = es()
+            End If
+        End If
     End Sub
     Private Sub ev()
         Native.Function.Call(CType(&HD3BD40951412FEF6UL, Hash), "move_m@fat@a")
@@ -449,8 +540,8 @@ Partial Public Class HULKv
                                 ' becomes 3 on the first sighting. dt stops growing once it
                                 ' reaches 6.
                                 If dt < 6.0 Then dt += 0.1
-                                If Math.Ceiling(dt) > Game.Player.WantedLevel Then
-                                    Game.Player.WantedLevel = CInt(Math.Ceiling(dt))
+                                If System.Math.Ceiling(dt) > Game.Player.WantedLevel Then
+                                    Game.Player.WantedLevel = CInt(System.Math.Ceiling(dt))
                                 End If
                                 Exit Sub
                             Case Else
@@ -498,7 +589,7 @@ Partial Public Class HULKv
             Dim eDist As Double = eb.Position.DistanceTo(GameplayCamera.Position)
             ' The marker size scales with camera distance, clamped to 0.1..1. Examples: 4 m gives
             ' 0.1, 20 m gives 0.5, and 40 m or more gives 1.
-            Dim radius As Double = Math.Max(0.1, Math.Min(1, eDist * 0.025))
+            Dim radius As Double = System.Math.Max(0.1, System.Math.Min(1, eDist * 0.025))
 
             Dim radiusVect As New Vector3(1, 1, 1)
             radiusVect = radiusVect * radius

@@ -18,7 +18,7 @@ Partial Public Class HULKv
 
         Private ij As Integer
 
-        Private iv As List(Of Entity)
+        Private iv As New List(Of Entity)
         Private iy As String
         Private iz As THelper.TAnimDict
 
@@ -31,7 +31,7 @@ Partial Public Class HULKv
 
         Private Shared gy As Date
 
-        Private Shared ji As List(Of i)
+        Private Shared ji As New List(Of TObjectPush)
 
         Private Sub mc(Optional ByVal force As Boolean = False)
             Dim GM As Double
@@ -63,14 +63,14 @@ Partial Public Class HULKv
 
                         ' A failing entity is skipped so the rest of the list still gets hit.
                         Try
-                            If THelper.Exists(fp) AndAlso (fp.Handle = l.Handle) Then Continue For
+                            If THelper.Exists(ai_pickupEntTarget) AndAlso (ai_pickupEntTarget.Handle = l.Handle) Then Continue For
 
                             If THelper.isPed(l) Then
                                 Dim r As Ped = l
                                 Dim o As Vector3 = Vector3.Normalize(forwardVel) + Vector3.Normalize(hulk.GetOffsetInWorldCoords(ja) - hulk.Position)
                                 ' Speed 10 gives 1.0 and a ragdoll of 2000 ms; below speed 3 it
                                 ' stays at 0.3.
-                                Dim p As Double = Math.Max(3.0F, velocity.Length) * 0.1#
+                                Dim p As Double = System.Math.Max(3.0F, velocity.Length) * 0.1#
 
                                 ' Detached first so the ragdoll and velocity below act on the ped
                                 ' itself.
@@ -146,12 +146,12 @@ Partial Public Class HULKv
         End Sub
 
         Private Sub md(ByVal ent As Entity, ByVal vel As Vector3, ByVal offset As Vector3)
-            ' Entities already in ji or held as fp are not thrown again.
-            For Each c As i In ji
+            ' Entities already in ji or held as ai_pickupEntTarget are not thrown again.
+            For Each c As TObjectPush In ji
                 If c.obj.Handle = ent.Handle Then Exit Sub
             Next
-            If THelper.Exists(ent) AndAlso THelper.Exists(fp) AndAlso (fp.Handle = ent.Handle) Then Exit Sub
-            Dim d As i = New i(ent, vel, offset)
+            If THelper.Exists(ent) AndAlso THelper.Exists(ai_pickupEntTarget) AndAlso (ai_pickupEntTarget.Handle = ent.Handle) Then Exit Sub
+            Dim d As TObjectPush = New TObjectPush(ent, vel, offset)
         End Sub
 
         ''' <summary>
@@ -159,8 +159,118 @@ Partial Public Class HULKv
         ''' </summary>
         Private Function [me]() As Boolean
             Return alive AndAlso Not (isGettingUp OrElse isGettingIntoVeh OrElse isRagdoll OrElse THelper.Exists(currentVeh) OrElse
-                gn)
+                meleeAttack_attackInProgress)
         End Function
+
+        ''' <summary>
+        ''' With the player's ped, gives the player the hulk powers; with Nothing, creates an enemy
+        ''' hulk near the player. Either way the instance registers in C70A1, which htick runs
+        ''' through.
+        ''' </summary>
+        Public Sub New(p As Ped)
+            If p IsNot Nothing Then
+                ' The model, clothes and weapons are stored under the player's own model hash,
+                ' which disablePowers restores by.
+                cx = p.Model
+                THelper.storeUserClothes(p, p.Model.Hash)
+                THelper.storePedWeapons(p, p.Model.Hash)
+                ' An empty hulkModel keeps the player's own character.
+                If cu <> "" Then
+                    cv.Request()
+                    Native.Function.Call(Native.Hash.SET_PLAYER_MODEL, Game.Player, cv.Hash)
+                    Script.Wait(500)
+                End If
+                hulk = Game.Player.Character
+                bPlayer = True
+                Native.Function.Call(Native.Hash.SET_PED_MAX_HEALTH, hulk, co)
+                hulk.Health = co
+            Else
+                cv.Request()
+                hulk = World.CreatePed(cv, THelper.getGroundPos(Game.Player.Character.Position.Around(20) + Vector3.WorldUp * 50) + Vector3.WorldUp)
+                Script.Wait(10)
+                If Not THelper.Exists(hulk) Then Return
+                fg = hulk.AddBlip()
+                If THelper.blipExists(fg) Then
+                    fg.Color = BlipColor.Green
+                End If
+                Native.Function.Call(Native.Hash.SET_PED_RELATIONSHIP_GROUP_HASH, hulk, dv)
+                bPlayer = False
+                Native.Function.Call(Native.Hash.SET_PED_MAX_HEALTH, hulk, cp)
+                hulk.Health = cp
+            End If
+            gv = hulk.Health
+            bPowersOn = True
+
+            THelper.disablePedAmbAnims(hulk)
+            THelper.setEntityProofs(hulk, False, True, True, True, True, False, False, False)
+            movementAnimset = "move_m@fat@a"
+            Native.Function.Call(Native.Hash.SET_PED_MOVEMENT_CLIPSET, hulk, movementAnimset, 1.0F)
+
+            ' Start values: -1 is idle for ij and kb, kd is no sound yet, im is the ping-pong
+            ' direction of the thunder-clap hold, and hu rocks the lift hold pose around ht.
+            ij = -1
+            im = 1
+            kb = -1
+            kd = -1
+            gl = True
+            gw = 1000
+            kh = 80
+            ht = 0.6716
+            hu = 0.001
+            BDAAA = New Vector3(0.1, 0, 0)
+            iz = C60A1
+            iy = "plyr_stealth_kill_unarmed_hook_r"
+            ai_iHulkThunderClapMinTime = 1500
+
+            ' Sound files: .\scripts\HULKv\shout*.wav and attack*.wav.
+            If System.IO.Directory.Exists(".\scripts\HULKv") Then
+                shoutSoundList.AddRange(System.IO.Directory.GetFiles(".\scripts\HULKv", "shout*.wav"))
+                attackSoundList.AddRange(System.IO.Directory.GetFiles(".\scripts\HULKv", "attack*.wav"))
+            End If
+
+            If bPlayer Then
+                loadCustomHulkProp(dy)
+            Else
+                loadCustomHulkProp(B80AA)
+            End If
+
+            C70A1.Add(Me)
+        End Sub
+
+        ''' <summary>
+        ''' Makes ent (a lamp pole or other prop) the hand-held baseball. False when it is gone.
+        ''' </summary>
+        Private Function B1AAA(ent As Entity) As Boolean
+            If Not THelper.Exists(ent) Then Return False
+            ent.Detach()
+            baseball = ent
+            THelper.attachEntToEnt(baseball, hulk, 0, THelper.getPedBoneIndex(hulk, Bone.SKEL_R_Hand), BDAAA, New Vector3(-80, 90, 0), False, False, False, False, True)
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' When b is set, builds gk from the own INI's [customHulkProps]: propCount entries
+        ''' prop1..propN, each "model,bone,offX,offY,offZ,rotX,rotY,rotZ,hideInFPS(0/1)".
+        ''' </summary>
+        Public Sub loadCustomHulkProp(b As Boolean)
+            If Not b Then Return
+            For n As Integer = 1 To C40A1.settingsGetInt32("propCount", "customHulkProps", 0, True)
+                Dim s() As String = C40A1.settingsGetString("prop" & n, "customHulkProps", "", True).Split(","c)
+                If s.Length < 9 Then Continue For
+                Dim m As New Model(s(0))
+                m.Request()
+                Dim propModel As New TCustomHulkPropModel(World.CreateProp(m, hulk.Position, False, False), CInt(Val(s(1))),
+                                                          New Vector3(CSng(Val(s(2))), CSng(Val(s(3))), CSng(Val(s(4)))),
+                                                          New Vector3(CSng(Val(s(5))), CSng(Val(s(6))), CSng(Val(s(7)))))
+                propModel.hideInFPS = s(8).Trim() = "1"
+                If THelper.Exists(propModel.obj) Then
+                    propModel.attach(hulk)
+                    gk.Add(propModel)
+                End If
+            Next
+            ' With no prop created the ped keeps its own look.
+            If gk.Count > 0 Then bUsingCustomModelProps = True
+        End Sub
 
 
     End Class
