@@ -250,7 +250,7 @@ Namespace GTA
     End Class
 
     Public Class Player
-        Private _wanted As Integer
+        Friend _wanted As Integer
         Friend Ped As Ped
 
         Public ReadOnly Property Character As Ped

@@ -297,6 +297,7 @@ Namespace GTA.Native
                     Case Hash.SET_ENTITY_HEALTH : e.Health = I(a, 1)
                     Case Hash.SET_PED_MAX_HEALTH : e.MaxHealth = I(a, 1)
                     Case Hash.SET_ENTITY_COLLISION : e.Collision = B(a, 1)
+                    Case Hash.SET_OBJECT_PHYSICS_PARAMS : e.Mass = F(a, 1)
                     Case Hash.SET_ENTITY_PROOFS : e.ExplosionProof = B(a, 3)
                     Case Hash.IS_ENTITY_IN_AIR : Return e.IsInAir
                     Case Hash.GET_ENTITY_HEIGHT_ABOVE_GROUND : Return e.Position.Z - World.GroundZ

@@ -42,6 +42,7 @@ Namespace GTA
         Friend Deleted As Boolean
         Friend Collision As Boolean = True
         Friend Collided As Boolean
+        Friend Mass As Single
         Friend ExplosionProof As Boolean
         Friend ReadOnly Damagers As New HashSet(Of Entity)
 
@@ -187,6 +188,7 @@ Namespace GTA
                 Case ModelKind.Train : mass = 20
             End Select
             If TypeOf Me Is Ped Then mass = 1
+            If Me.Mass > 0 Then mass = Me.Mass
             _vel = _vel + direction * (1 / mass)
         End Sub
 
@@ -510,7 +512,7 @@ Namespace GTA
             End SyncLock
             Native.Function.ResetState()
             _renderingCamera = Nothing
-            Game.Player.WantedLevel = 0
+            Game.Player._wanted = 0
             LastAdvance = Game.Clock.ElapsedMilliseconds
             MakePlayerPed()
         End Sub

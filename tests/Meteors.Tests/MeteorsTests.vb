@@ -64,19 +64,27 @@ Public Class MeteorsTests
     End Sub
 
     <Fact>
-    Public Sub RainFromMenuDropsRocksThatDetonateAndStopsWhenToggledOff()
-        Dim m As Meteors = Start()
-        World.CreatePed(New Model("a_m_y_hipster_01"), New Vector3(3, 3, 0))
+    Public Sub RainFromMenuDetonatesRocksReplacesAHitTrainAndStopsWhenToggledOff()
+        NewGame()
+        ' Rocks fall from low, close in front of the player.
+        File.WriteAllText("scripts/Meteors.ini", "[general]" & vbLf & "heightOfGround=50" & vbLf & "radiusMinDist=0" & vbLf & "radiusMaxDist=3" & vbLf & "bCreateDistantRocks=0" & vbLf)
+        Dim m As New Meteors()
+        Thread.Sleep(220)
+        m.RaiseTick()
+        Thread.Sleep(520)
+        Dim train As Vehicle = World.CreateVehicle(New Model("freight"), New Vector3(0, 15, 0))
         Choose(m, "toggle")
         Assert.False(m.mMenu.bMenuOn)
-        Run(m, 4000)
+        Run(m, 7000)
         Assert.NotEmpty(World.Explosions)
-        Assert.True(World.GetAllProps().Length > 0)
+        Assert.False(Entity.Exists(train))
+        Assert.Contains(World.GetAllVehicles(), Function(v) v.Model.Hash = train.Model.Hash)
         Choose(m, "toggle")
         Run(m, 4000)
         Dim newest As Integer = NewestProp()
         Run(m, 1200)
         Assert.Equal(newest, NewestProp())
+        Choose(m, "preset1")
     End Sub
 
     <Fact>
@@ -107,7 +115,8 @@ Public Class MeteorsTests
             Assert.Contains(line, ini)
         Next
         Assert.Equal("200", m.mMenu.findItem("radiusMaxDist").value)
-        Assert.Contains("Preset 3 loaded...", UI.Messages)
+        Assert.Contains("[host] subtitle: Preset 3 loaded...", UI.Messages)
+        Choose(m, "preset1")
     End Sub
 
     <Fact>
@@ -150,5 +159,7 @@ Public Class MeteorsTests
         Game.KeyboardText = "10"
         Choose(m, "heightOfGround")
         Assert.Equal("50", m.mMenu.findItem("heightOfGround").value)
+        Thread.Sleep(550)
+        Choose(m, "preset1")
     End Sub
 End Class
