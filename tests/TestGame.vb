@@ -17,13 +17,34 @@ Public Module TestGame
         World.Reset()
     End Sub
 
-    ' Ticks the script at its Interval for ms milliseconds of real time.
+    ' A script started as the host starts it: its first tick, 200 ms after load, runs the init.
+    ' ini, when given, is the script's own INI file before the start.
+    Public Function Start(Of T As {Script, New})(Optional ini As String = Nothing) As T
+        NewGame()
+        If ini IsNot Nothing Then File.WriteAllText(Path.Combine("scripts", GetType(T).Name & ".ini"), ini)
+        Dim s As New T()
+        Threading.Thread.Sleep(220)
+        s.RaiseTick()
+        ' The menu ignores keys for 500 ms after it is built.
+        Threading.Thread.Sleep(520)
+        Return s
+    End Function
+
+    ' Opens the script's menu and selects the named item.
+    Public Sub Choose(s As Script, menu As TMenu, name As String)
+        menu.showMenu()
+        menu.index = CShort(menu.itens.IndexOf(menu.findItem(name)))
+        Press(s, Keys.Return)
+    End Sub
+
+    ' Ticks the script for ms milliseconds of real time, at its Interval but, like the game, at
+    ' most once a frame (60 frames a second).
     Public Sub Run(s As Script, ms As Integer)
         Dim clock As Stopwatch = Stopwatch.StartNew()
         Do
             World.Advance()
             s.RaiseTick()
-            Threading.Thread.Sleep(s.Interval)
+            Threading.Thread.Sleep(System.Math.Max(s.Interval, 16))
         Loop While clock.ElapsedMilliseconds < ms
     End Sub
 

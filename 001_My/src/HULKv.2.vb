@@ -21,7 +21,7 @@ Partial Public Class HULKv
         Private ai_bChargeAttack As Boolean
         Private ai_iTickHulkGotTooRagdollTime As Integer
         Private ai_bWasRagdollLastTick As Boolean
-        Private timer_ai_bWasThrownBy_positionChanged As Date
+        Private timer_ai_bWasThrownBy_positionChanged As Date = Now
         Private ai_bWasThrownBy_startPos As Vector3
         Private ai_bChargingThunderClap As Boolean
         Private ai_iHulkThunderClapMinTime As Integer

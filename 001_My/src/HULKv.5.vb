@@ -462,9 +462,9 @@ Partial Public Class HULKv
 
         Private Sub lf(ByVal target As Entity)
 
-            ' Starts at most once per 500 ms, never while an attack is flagged by hm, and only
+            ' Starts at most once per 500 ms, never while an attack is flagged by hm, and never
             ' while inAir.
-            If Now.Subtract(gu).TotalMilliseconds < 500 OrElse hm OrElse Not inAir Then
+            If Now.Subtract(gu).TotalMilliseconds < 500 OrElse hm OrElse inAir Then
                 Exit Sub
             End If
 

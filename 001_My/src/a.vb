@@ -199,6 +199,7 @@ Partial Public Class HULKv
                 hulk.Health = cp
             End If
             gv = hulk.Health
+            alive = hulk.IsAlive
             bPowersOn = True
 
             THelper.disablePedAmbAnims(hulk)

@@ -52,7 +52,8 @@ Module Program
         Return True
     End Function
 
-    ' Ticks every script at its Interval for ms milliseconds of real time.
+    ' Ticks every script for ms milliseconds of real time, at its Interval but, like the game, at
+    ' most once a frame (60 frames a second).
     Private Sub Tick(ms As Integer)
         Dim clock As Stopwatch = Stopwatch.StartNew()
         Dim last As New Dictionary(Of Script, Long)
@@ -64,7 +65,7 @@ Module Program
                     Guard(s, Sub() s.RaiseTick())
                 End If
             Next
-            Threading.Thread.Sleep(1)
+            Threading.Thread.Sleep(16)
         Loop While clock.ElapsedMilliseconds < ms
     End Sub
 

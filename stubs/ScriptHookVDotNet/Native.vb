@@ -308,8 +308,8 @@ Namespace GTA.Native
                     Case Hash.GET_WORLD_POSITION_OF_ENTITY_BONE : Return e.Position + Vector3.WorldUp * If(p Is Nothing, 0, 1)
                     Case Hash.GET_PED_BONE_INDEX : Return I(a, 1)
                     Case Hash.GET_ENTITY_BONE_INDEX_BY_NAME, Hash.GET_ROOM_KEY_FROM_ENTITY, Hash.GET_INTERIOR_FROM_ENTITY : Return 0
-                    Case Hash.ATTACH_ENTITY_TO_ENTITY : e.AttachTo(Ent(a, 1), I(a, 2), V(a, 3), V(a, 6))
-                    Case Hash.ATTACH_ENTITY_TO_ENTITY_PHYSICALLY : e.AttachTo(Ent(a, 1), I(a, 2), V(a, 4), V(a, 10))
+                    Case Hash.ATTACH_ENTITY_TO_ENTITY : e.AttachTo(Ent(a, 1), I(a, 2), V(a, 3), V(a, 6)) : e.AttachCollision = B(a, 11)
+                    Case Hash.ATTACH_ENTITY_TO_ENTITY_PHYSICALLY : e.AttachTo(Ent(a, 1), I(a, 2), V(a, 4), V(a, 10)) : e.AttachCollision = B(a, 16)
                     Case Hash.DETACH_ENTITY : e.Detach()
                     Case Hash.IS_PED_IN_VEHICLE
                         If a.Length > 1 AndAlso Ent(a, 1) IsNot Nothing Then Return p.CurrentVehicle Is Ent(a, 1)

@@ -38,6 +38,8 @@ Namespace GTA
         Friend AttachedTo As Entity
         Friend AttachOffset As Vector3
         Friend AttachRotation As Vector3
+        ' Whether the attachment keeps collision (ATTACH_ENTITY_TO_ENTITY's collision argument); shape tests miss an attached entity without it.
+        Friend AttachCollision As Boolean
         Friend Carrier As Vehicle
         Friend Deleted As Boolean
         Friend Collision As Boolean = True
@@ -502,6 +504,7 @@ Namespace GTA
 
         Public Shared Sub Reset()
             SyncLock Gate
+                For Each e As Entity In Entities : e.Deleted = True : Next
                 Entities.Clear()
                 Explosions.Clear()
                 Cameras.Clear()
@@ -703,11 +706,12 @@ Namespace GTA
             Dim best As Single = 2
             Dim hit As Entity = Nothing
             If source.Z > GroundZ AndAlso target.Z <= GroundZ Then best = (source.Z - GroundZ) / (source.Z - target.Z)
-            If options <> IntersectOptions.Map AndAlso len2 > 0 Then
+            ' A zero-length capsule is a sphere test at source.
+            If options <> IntersectOptions.Map Then
                 For Each e As Entity In Snapshot()
-                    If e Is ignoreEntity OrElse Not e.Collision Then Continue For
+                    If e Is ignoreEntity OrElse Not e.Collision OrElse (e.AttachedTo IsNot Nothing AndAlso Not e.AttachCollision) Then Continue For
                     Dim d As Vector3 = e.Position - source
-                    Dim t As Single = System.Math.Max(0, System.Math.Min(1, (d.X * dir.X + d.Y * dir.Y + d.Z * dir.Z) / len2))
+                    Dim t As Single = If(len2 > 0, System.Math.Max(0, System.Math.Min(1, (d.X * dir.X + d.Y * dir.Y + d.Z * dir.Z) / len2)), 0)
                     If t < best AndAlso (source + dir * t).DistanceTo(e.Position) <= radius + e.Radius Then
                         best = t
                         hit = e

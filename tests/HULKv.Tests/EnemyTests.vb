@@ -1,47 +1,153 @@
 Imports System.Threading
-Imports System.Reflection
 Imports System.Windows.Forms
 Imports GTA
 Imports GTA.Math
+Imports GTA.Native
 Imports Xunit
 
+' The enemy hulk's fight, driven through HULKv as the host does. The player stands at the origin.
 Public Class EnemyTests
-    Private Shared Function Spawn(ByRef h As HULKv) As Ped
+    Implements IDisposable
+    Private h As HULKv
+    Private hulk As Ped
+
+    ' Starts HULKv, spawns an enemy hulk from the menu and places it at pos.
+    Private Sub SpawnEnemy(pos As Vector3)
         NewGame()
+        Dispose()
         h = New HULKv()
         Thread.Sleep(220) : h.RaiseTick() : Thread.Sleep(520)
         h.mMenu.showMenu()
         h.mMenu.index = 1
         Press(h, Keys.Return)
-        Return World.GetAllPeds().Last(Function(p) p.Handle <> Game.Player.Character.Handle)
+        hulk = World.GetAllPeds().Single(Function(p) p.Handle <> Game.Player.Character.Handle)
+        hulk.Position = pos
+    End Sub
+
+    ' Drops the hulks registered by this or an earlier test, so they do not run in the next one.
+    Public Sub Dispose() Implements IDisposable.Dispose
+        HulkvState.Clear()
+    End Sub
+
+    Private Shared Function NewPed(x As Single, y As Single, z As Single) As Ped
+        Return World.CreatePed(New Model("a_m_y_skater_01"), New Vector3(x, y, z))
     End Function
 
-    Private Shared Function Fld(o As Object, n As String) As Object
-        Return o.GetType().GetField(n, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.Static).GetValue(o)
+    ' True when the hulk has been tasked to go to target.
+    Private Function GoesTo(target As Entity) As Boolean
+        Return Native.Function.Calls.ToList().Any(Function(c) c.Hash = Hash.TASK_GO_TO_ENTITY AndAlso c.Args(0) Is hulk AndAlso c.Args(1) Is target)
     End Function
 
     <Fact>
-    Public Sub Explore()
-        Dim h As HULKv = Nothing
-        Dim hulk = Spawn(h)
-        Dim hx = Single.Parse(Environment.GetEnvironmentVariable("HX"))
-        Dim sx = Single.Parse(Environment.GetEnvironmentVariable("SX"))
-        hulk.Position = New Vector3(hx, 0, 0)
-        Dim skater = World.CreatePed(New Model("a_m_y_skater_01"), New Vector3(sx, 0, 0))
-        Dim n0 = Native.Function.Calls.Count
-        Dim lst = CType(GetType(HULKv).GetField("C70A1", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), IList)
-        Dim en = lst(0)
-        Dim sw = Stopwatch.StartNew()
-        Do While sw.ElapsedMilliseconds < 4000
-            Run(h, 100)
-            Dim t = CType(Fld(en, "ai_targetEntity"), Entity)
-            Dim pk = CType(Fld(en, "ai_pickupEntTarget"), Entity)
-            Console.WriteLine($"pk {If(pk Is Nothing, "-", pk.Handle.ToString())} lifted {Fld(en, "entLifted")} bb {Fld(en, "baseball")} cnt {Fld(en, "ai_iWntChargeCount")} skrag {skater.IsRagdoll}")
-            Console.WriteLine($"{sw.ElapsedMilliseconds} hulk {hulk.Position} tgt {If(t Is Nothing, "-", t.Handle.ToString())} pick {Fld(en, "ai_bPickupEntTarget")} lift {Fld(en, "liftEntStep")} pstep {Fld(en, "bPickingUpEntStep")} alive {Fld(en, "alive")} rag {Fld(en, "isRagdoll")} inAir {Fld(en, "inAir")} skater {skater.Position} {skater.Health} player {Game.Player.Character.Health}")
+    Public Sub NearestPedIsAttacked()
+        SpawnEnemy(New Vector3(30, 0, 0))
+        Dim ped As Ped = NewPed(28.5, 0, 0)
+        Dim hit As Boolean = False
+        Dim clock As Stopwatch = Stopwatch.StartNew()
+        Do While Not hit AndAlso clock.ElapsedMilliseconds < 2500
+            Run(h, 50)
+            hit = ped.IsRagdoll OrElse ped.Health < 200
         Loop
-        Console.WriteLine(World.Describe())
-        For Each c In Native.Function.Calls.Skip(n0).ToList()
-            If c.Hash.ToString().StartsWith("TASK") Then Console.WriteLine("CALL " & c.Hash.ToString() & " " & String.Join(",", c.Args.Select(Function(a) If(TypeOf a Is Entity, "#" & CType(a, Entity).Handle, CStr(a)))))
+        Assert.True(hit)
+        Assert.Equal(200, Game.Player.Character.Health)
+    End Sub
+
+    <Fact>
+    Public Sub PedOutOfReachIsChased()
+        SpawnEnemy(New Vector3(30, 0, 0))
+        Dim ped As Ped = NewPed(22, 0, 0)
+        Run(h, 700)
+        Assert.True(GoesTo(ped))
+    End Sub
+
+    <Fact>
+    Public Sub PlayerWithin15mIsTarget()
+        SpawnEnemy(New Vector3(12, 0, 0))
+        Dim nearer As Ped = NewPed(14, 0, 0)
+        Run(h, 700)
+        Assert.True(GoesTo(Game.Player.Character))
+        Assert.False(GoesTo(nearer))
+    End Sub
+
+    <Fact>
+    Public Sub NothingToChaseLeapsAway()
+        SpawnEnemy(New Vector3(300, 0, 0))
+        Run(h, 800)
+        Assert.True(hulk.Position.DistanceTo(New Vector3(300, 0, 0)) > 3)
+    End Sub
+
+    <Fact>
+    Public Sub VehicleIsPickedUp()
+        SpawnEnemy(New Vector3(30, 0, 0))
+        ' A target the hulk cannot reach makes him look for something to throw.
+        Dim ped As Ped = NewPed(30, 14, 8)
+        ped.FreezePosition = True
+        Dim car As Vehicle = World.CreateVehicle(New Model("blista"), New Vector3(32, 0, 0))
+        Dim held As Boolean = False
+        Dim clock As Stopwatch = Stopwatch.StartNew()
+        Do While Not held AndAlso clock.ElapsedMilliseconds < 5000
+            Run(h, 50)
+            held = car.IsAttached() AndAlso car.Position.DistanceTo(hulk.Position) < 3
+        Loop
+        Assert.True(held)
+    End Sub
+
+    <Fact>
+    Public Sub KilledAtOneBlowRespawnsNearBy()
+        SpawnEnemy(New Vector3(30, 0, 0))
+        Run(h, 200)
+        Dim old As Ped = hulk
+        Native.Function.Call(Hash.SET_ENTITY_HEALTH, old, 0)
+        Run(h, 300)
+        Assert.False(Entity.Exists(old))
+        Dim newHulk As Ped = World.GetAllPeds().Single(Function(p) p.Model = old.Model)
+        Assert.True(newHulk.IsAlive)
+        Assert.True(newHulk.Health > 4000)
+        Assert.True(newHulk.Position.DistanceTo(New Vector3(30, 0, 0)) < 15)
+    End Sub
+
+    <Fact>
+    Public Sub DeadEnemyIsRemovedAndArmyCalledOff()
+        SpawnEnemy(New Vector3(30, 0, 0))
+        Run(h, 3600)
+        Assert.NotEmpty(THelper.getHeavyCarsList(hulk))
+        ' Blows of at most 1000 kill him without a respawn.
+        Do While hulk.IsAlive
+            hulk.Health = System.Math.Max(0, hulk.Health - 900)
+            Run(h, 20)
+        Loop
+        Run(h, 100)
+        Dim n As Integer = Native.Function.Calls.Count
+        Run(h, 300)
+        Assert.Empty(THelper.getHeavyCarsList(hulk))
+        Assert.DoesNotContain(Native.Function.Calls.Skip(n).ToList(), Function(c) c.Hash = Hash.SET_ENTITY_MAX_SPEED AndAlso c.Args(0) Is hulk)
+    End Sub
+
+    <Fact>
+    Public Sub TroopsAndArmyVehiclesHuntEnemy()
+        SpawnEnemy(New Vector3(30, 0, 0))
+        Run(h, 3600)
+        Dim troop As Ped = World.GetAllPeds().First(Function(p) p.Model.ToString().Contains("marine") AndAlso p.CurrentVehicle Is Nothing)
+        Assert.True(troop.Weapons.HasWeapon(WeaponHash.CarbineRifle) OrElse troop.Weapons.HasWeapon(WeaponHash.AssaultRifle))
+        Assert.NotEqual(hulk.RelationshipGroup, troop.RelationshipGroup)
+        Assert.Equal(5, Native.Function.Call(Of Integer)(Hash.GET_RELATIONSHIP_BETWEEN_GROUPS, troop.RelationshipGroup, hulk.RelationshipGroup))
+        Dim army As Vehicle = World.GetAllVehicles().First(Function(v) v.Model = New Model("insurgent"))
+        Assert.Contains(Native.Function.Calls.ToList(), Function(c) c.Hash = Hash.TASK_VEHICLE_CHASE AndAlso c.Args(0) Is army.GetPedOnSeat(VehicleSeat.Driver) AndAlso c.Args(1) Is hulk)
+    End Sub
+
+    <Fact>
+    Public Sub BreaksFreeAfterFiveRagdolls()
+        SpawnEnemy(New Vector3(300, 0, 0))
+        hulk.FreezePosition = True
+        Run(h, 300)
+        For i As Integer = 1 To 5
+            hulk.CanRagdoll = True
+            Native.Function.Call(Hash.SET_PED_TO_RAGDOLL, hulk, 100, 100, 0, False, False, False)
+            Run(h, 300)
         Next
+        Assert.False(hulk.CanRagdoll)
+        hulk.FreezePosition = False
+        Run(h, 300)
+        Assert.True(hulk.Position.Z > 3)
     End Sub
 End Class

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Reflection
 Imports System.Threading
 Imports System.Windows.Forms
 Imports GTA
@@ -6,23 +7,24 @@ Imports GTA.Math
 Imports GTA.Native
 Imports Xunit
 
+' HULKv keeps the player's hulk (B70AA) and every hulk (C70A1) in Shared fields, as the one script
+' of a game session does; tests of one run empty them so a hulk of one test does not act in the next.
+Public Module HulkvState
+    Public Sub Clear()
+        Dim f As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Static
+        GetType(HULKv).GetField("B70AA", f).SetValue(Nothing, Nothing)
+        CType(GetType(HULKv).GetField("C70A1", f).GetValue(Nothing), IList).Clear()
+    End Sub
+End Module
+
 Public Class HulkvTests
-    ' A started script: 200 ms after load its first tick runs the init.
     Private Function Start(Optional ini As String = Nothing) As HULKv
-        NewGame()
-        If ini IsNot Nothing Then File.WriteAllText("scripts/HULKv.ini", ini)
-        Dim h As New HULKv()
-        Thread.Sleep(220)
-        h.RaiseTick()
-        ' The menu ignores keys for 500 ms after it is built.
-        Thread.Sleep(520)
-        Return h
+        HulkvState.Clear()
+        Return TestGame.Start(Of HULKv)(ini)
     End Function
 
     Private Sub Choose(h As HULKv, name As String)
-        h.mMenu.showMenu()
-        h.mMenu.index = CShort(h.mMenu.itens.IndexOf(h.mMenu.findItem(name)))
-        Press(h, Keys.Return)
+        TestGame.Choose(h, h.mMenu, name)
     End Sub
 
     Private Function HulkHash() As Integer

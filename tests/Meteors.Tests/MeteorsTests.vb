@@ -6,22 +6,12 @@ Imports GTA.Math
 Imports Xunit
 
 Public Class MeteorsTests
-    ' A started script: 200 ms after load its first tick runs the init.
-    Private Function Start() As Meteors
-        NewGame()
-        Dim m As New Meteors()
-        Thread.Sleep(220)
-        m.RaiseTick()
-        ' The menu ignores keys for 500 ms after it is built.
-        Thread.Sleep(520)
-        Return m
+    Private Function Start(Optional ini As String = Nothing) As Meteors
+        Return TestGame.Start(Of Meteors)(ini)
     End Function
 
-    ' Opens the menu and selects the named item.
     Private Sub Choose(m As Meteors, name As String)
-        m.mMenu.showMenu()
-        m.mMenu.index = CShort(m.mMenu.itens.IndexOf(m.mMenu.findItem(name)))
-        Press(m, Keys.Return)
+        TestGame.Choose(m, m.mMenu, name)
     End Sub
 
     Private Function NewestProp() As Integer
@@ -65,13 +55,8 @@ Public Class MeteorsTests
 
     <Fact>
     Public Sub RainFromMenuDetonatesRocksReplacesAHitTrainAndStopsWhenToggledOff()
-        NewGame()
         ' Rocks fall from low, close in front of the player.
-        File.WriteAllText("scripts/Meteors.ini", "[general]" & vbLf & "heightOfGround=50" & vbLf & "radiusMinDist=0" & vbLf & "radiusMaxDist=3" & vbLf & "bCreateDistantRocks=0" & vbLf)
-        Dim m As New Meteors()
-        Thread.Sleep(220)
-        m.RaiseTick()
-        Thread.Sleep(520)
+        Dim m As Meteors = Start("[general]" & vbLf & "heightOfGround=50" & vbLf & "radiusMinDist=0" & vbLf & "radiusMaxDist=3" & vbLf & "bCreateDistantRocks=0" & vbLf)
         Dim train As Vehicle = World.CreateVehicle(New Model("freight"), New Vector3(0, 15, 0))
         Choose(m, "toggle")
         Assert.False(m.mMenu.bMenuOn)
@@ -89,12 +74,7 @@ Public Class MeteorsTests
 
     <Fact>
     Public Sub ToggleHotkeyFromIniStartsTheRainAndPlayerDeathStopsIt()
-        NewGame()
-        File.WriteAllText("scripts/Meteors.ini", "[hotkeys]" & vbLf & "hkToggle=F5" & vbLf)
-        Dim m As New Meteors()
-        Thread.Sleep(220)
-        m.RaiseTick()
-        Thread.Sleep(520)
+        Dim m As Meteors = Start("[hotkeys]" & vbLf & "hkToggle=F5" & vbLf)
         Dim before As Integer = NewestProp()
         Press(m, Keys.F5)
         Run(m, 700)
