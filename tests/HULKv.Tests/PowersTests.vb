@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Reflection
 Imports System.Threading
 Imports System.Windows.Forms
 Imports GTA
@@ -12,9 +11,7 @@ Public Class PowersTests
     Private Function Start(Optional fresh As Boolean = True) As HULKv
         If fresh Then NewGame()
         ' A fresh game has no hulk from an earlier test in the Shared fields.
-        Dim f As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Static
-        GetType(HULKv).GetField("B70AA", f).SetValue(Nothing, Nothing)
-        CType(GetType(HULKv).GetField("C70A1", f).GetValue(Nothing), IList).Clear()
+        HulkvState.Clear()
         File.WriteAllText("scripts/HULKv.ini", "[hotkeys]" & vbLf & "hkToggle=F5" & vbLf)
         Dim h As New HULKv()
         Thread.Sleep(220)
@@ -100,7 +97,8 @@ Public Class PowersTests
         Try
             Dim h As HULKv = Start(False)
             Spawn("ped", New Vector3(-0.5F, 1.2F, 0))
-            Run(h, 500)
+            ' With shout1.wav the powers-on shout runs until its sound ends (1.5 s) and holds off attacks.
+            Run(h, 1500)
             Game.PressControl(24, 100)
             Run(h, 1500)
         Finally
@@ -116,6 +114,7 @@ Public Class PowersTests
         Dim car As Entity = Spawn("vehicle", New Vector3(1.5F, 2.5F, 0))
         Dim pr As Entity = Spawn("prop_bin_01a", New Vector3(0, 1.6F, 1))
         pr.FreezePosition = True
+        ' The target scan runs every 20th tick (a third of a second at 60 ticks a second).
         Run(h, 500)
         Game.PressControl(24, 100)
         Run(h, 1500)
@@ -148,6 +147,7 @@ Public Class PowersTests
         Dim h As HULKv = Start()
         Dim e As Entity = Spawn(kind, New Vector3(0, dist, 0))
         Dim victim As Ped = Spawn("ped", New Vector3(0, 15, 0))
+        ' The target scan runs every 20th tick (a third of a second at 60 ticks a second).
         Run(h, 500)
         Hold(h, Keys.E, 100)
         Run(h, 2500)
@@ -166,7 +166,7 @@ Public Class PowersTests
         Run(h, 500)
         Assert.DoesNotContain([Function].Calls, Function(c) c.Hash = Hash.ATTACH_ENTITY_TO_ENTITY)
         Dim pole As Entity = Spawn("prop_streetlight_01", New Vector3(0, 1.2F, 0))
-        Run(h, 200)
+        Run(h, 500)
         Hold(h, Keys.E, 100)
         Run(h, 2500)
         Assert.True(pole.IsAttached())

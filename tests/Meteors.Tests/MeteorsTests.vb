@@ -3,6 +3,7 @@ Imports System.Threading
 Imports System.Windows.Forms
 Imports GTA
 Imports GTA.Math
+Imports GTA.Native
 Imports Xunit
 
 Public Class MeteorsTests
@@ -70,6 +71,18 @@ Public Class MeteorsTests
         Run(m, 1200)
         Assert.Equal(newest, NewestProp())
         Choose(m, "preset1")
+    End Sub
+
+    <Fact>
+    Public Sub PedsAroundReactWhenTheRainStarts()
+        Dim m As Meteors = Start()
+        Dim ped As Ped = World.CreatePed(New Model("a_f_y_hipster_01"), New Vector3(4, 4, 0))
+        ' Only peds weaker than the player react.
+        Dim strong As Ped = World.CreatePed(New Model("a_m_y_hipster_01"), New Vector3(-4, 4, 0))
+        [Function].Call(Hash.SET_PED_MAX_HEALTH, ped, 150)
+        Choose(m, "toggle")
+        Assert.True(ped.Task.Calls.Any(Function(c) c.StartsWith("Cower") OrElse c.StartsWith("FleeFrom")))
+        Assert.Empty(strong.Task.Calls)
     End Sub
 
     <Fact>
