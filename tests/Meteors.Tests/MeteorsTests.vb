@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Reflection
 Imports System.Threading
 Imports System.Windows.Forms
 Imports GTA
@@ -7,6 +8,16 @@ Imports GTA.Native
 Imports Xunit
 
 Public Class MeteorsTests
+    ' Meteors keeps its settings in Shared fields, as the one script of a game session does; each
+    ' test starts from the values they had before any test ran.
+    Private Shared ReadOnly Defaults As Dictionary(Of FieldInfo, Object) = GetType(Meteors).GetFields(BindingFlags.NonPublic Or BindingFlags.Static).Where(Function(f) f.FieldType.IsValueType).ToDictionary(Function(f) f, Function(f) f.GetValue(Nothing))
+
+    Public Sub New()
+        For Each d As KeyValuePair(Of FieldInfo, Object) In Defaults
+            d.Key.SetValue(Nothing, d.Value)
+        Next
+    End Sub
+
     Private Function Start(Optional ini As String = Nothing) As Meteors
         Return TestGame.Start(Of Meteors)(ini)
     End Function
@@ -15,8 +26,12 @@ Public Class MeteorsTests
         TestGame.Choose(m, m.mMenu, name)
     End Sub
 
-    Private Function NewestProp() As Integer
-        Return World.GetAllProps().Select(Function(p) p.Handle).DefaultIfEmpty(0).Max()
+    ' Rocks fall from low, close in front of the player, and none from afar.
+    Private Const QuickRain As String = "[general]" & vbLf & "heightOfGround=50" & vbLf & "radiusMinDist=0" & vbLf & "radiusMaxDist=3" & vbLf & "bCreateDistantRocks=0" & vbLf
+
+    ' Rock batches made so far: each creation pass first releases the effect assets.
+    Private Function Batches() As Integer
+        Return [Function].Calls.ToArray().Count(Function(c) c.Hash = CType(&H88C6814073DD4A73UL, Hash))
     End Function
 
     <Fact>
@@ -56,21 +71,26 @@ Public Class MeteorsTests
 
     <Fact>
     Public Sub RainFromMenuDetonatesRocksReplacesAHitTrainAndStopsWhenToggledOff()
-        ' Rocks fall from low, close in front of the player.
-        Dim m As Meteors = Start("[general]" & vbLf & "heightOfGround=50" & vbLf & "radiusMinDist=0" & vbLf & "radiusMaxDist=3" & vbLf & "bCreateDistantRocks=0" & vbLf)
-        Dim train As Vehicle = World.CreateVehicle(New Model("freight"), New Vector3(0, 15, 0))
+        Dim m As Meteors = Start(QuickRain)
+        ' Trains all around where the rocks fall.
+        Dim trains As New List(Of Vehicle)
+        For x As Integer = -30 To 30 Step 30
+            For y As Integer = -15 To 45 Step 30
+                trains.Add(World.CreateVehicle(New Model("freight"), New Vector3(x, y, 0)))
+            Next
+        Next
         Choose(m, "toggle")
         Assert.False(m.mMenu.bMenuOn)
         Run(m, 7000)
         Assert.NotEmpty(World.Explosions)
-        Assert.False(Entity.Exists(train))
-        Assert.Contains(World.GetAllVehicles(), Function(v) v.Model.Hash = train.Model.Hash)
+        ' A hit train and every train near it are replaced by new ones.
+        Assert.DoesNotContain(trains, Function(t) Entity.Exists(t))
+        Assert.Equal(trains.Count, World.GetAllVehicles().Count(Function(v) v.Model = trains(0).Model))
         Choose(m, "toggle")
-        Run(m, 4000)
-        Dim newest As Integer = NewestProp()
+        Run(m, 100)
+        Dim made As Integer = Batches()
         Run(m, 1200)
-        Assert.Equal(newest, NewestProp())
-        Choose(m, "preset1")
+        Assert.Equal(made, Batches())
     End Sub
 
     <Fact>
@@ -87,16 +107,15 @@ Public Class MeteorsTests
 
     <Fact>
     Public Sub ToggleHotkeyFromIniStartsTheRainAndPlayerDeathStopsIt()
-        Dim m As Meteors = Start("[hotkeys]" & vbLf & "hkToggle=F5" & vbLf)
-        Dim before As Integer = NewestProp()
+        Dim m As Meteors = Start(QuickRain & "[hotkeys]" & vbLf & "hkToggle=F5" & vbLf)
         Press(m, Keys.F5)
         Run(m, 700)
-        Assert.True(NewestProp() > before)
+        Assert.True(Batches() > 0)
         Game.Player.Character.Kill()
-        Run(m, 4000)
-        Dim newest As Integer = NewestProp()
+        Run(m, 100)
+        Dim made As Integer = Batches()
         Run(m, 1200)
-        Assert.Equal(newest, NewestProp())
+        Assert.Equal(made, Batches())
     End Sub
 
     <Fact>
@@ -109,7 +128,6 @@ Public Class MeteorsTests
         Next
         Assert.Equal("200", m.mMenu.findItem("radiusMaxDist").value)
         Assert.Contains("[host] subtitle: Preset 3 loaded...", UI.Messages)
-        Choose(m, "preset1")
     End Sub
 
     <Fact>
@@ -152,7 +170,5 @@ Public Class MeteorsTests
         Game.KeyboardText = "10"
         Choose(m, "heightOfGround")
         Assert.Equal("50", m.mMenu.findItem("heightOfGround").value)
-        Thread.Sleep(550)
-        Choose(m, "preset1")
     End Sub
 End Class
