@@ -437,7 +437,11 @@ Namespace GTA.Native
                         End SyncLock
                     Case Hash.START_PARTICLE_FX_NON_LOOPED_ON_ENTITY, Hash.START_PARTICLE_FX_NON_LOOPED_ON_PED_BONE : Return True
                     Case Hash.ADD_DECAL : UI.Print("decal type " & I(a, 0) & " at " & V(a, 1).ToString())
-                    Case Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS : UI.Print("bullet from " & V(a, 0).ToString() & " to " & V(a, 3).ToString())
+                    Case Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS
+                        UI.Print("bullet from " & V(a, 0).ToString() & " to " & V(a, 3).ToString())
+                        ' The bullet hurts the first entity on its way, on behalf of its owner.
+                        Dim hit As Entity = World.RaycastCapsule(V(a, 0), V(a, 3), 0.3F, IntersectOptions.Everything, Ent(a, 9)).HitEntity
+                        If hit IsNot Nothing Then hit.Damage(I(a, 6), Ent(a, 9))
                     Case Hash.GET_GAME_TIMER : Return Game.GameTime
                     Case Hash.GET_FRAME_TIME : Return Game.LastFrameTime
                     Case Hash.GET_FOLLOW_PED_CAM_VIEW_MODE : Return 1

@@ -60,6 +60,34 @@ Public Class EnemyTests
         Assert.True(GoesTo(ped))
     End Sub
 
+    ' A bullet from shooter hits the hulk.
+    Private Sub Shoot(shooter As Ped)
+        Dim from As Vector3 = shooter.Position + Vector3.WorldUp
+        Dim [to] As Vector3 = hulk.Position + Vector3.WorldUp
+        Native.Function.Call(Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS, from.X, from.Y, from.Z, [to].X, [to].Y, [to].Z, 10, True, 0, shooter, True, False, 1000.0F)
+    End Sub
+
+    <Fact>
+    Public Sub PedThatHurtItIsTargetedBeforeTheNearest()
+        SpawnEnemy(New Vector3(30, 0, 0))
+        Dim nearest As Ped = NewPed(28, 0, 0)
+        Dim shooter As Ped = NewPed(30, 20, 0)
+        Shoot(shooter)
+        Run(h, 700)
+        Assert.True(GoesTo(shooter))
+        Assert.False(GoesTo(nearest))
+    End Sub
+
+    <Fact>
+    Public Sub PlayerWhoHurtItFromAfarIsTarget()
+        SpawnEnemy(New Vector3(30, 0, 0))
+        Dim nearer As Ped = NewPed(28, 2, 0)
+        Run(h, 100)
+        Shoot(Game.Player.Character)
+        Run(h, 700)
+        Assert.True(GoesTo(Game.Player.Character))
+    End Sub
+
     <Fact>
     Public Sub PlayerWithin15mIsTarget()
         SpawnEnemy(New Vector3(12, 0, 0))
