@@ -19,8 +19,8 @@ Public Module TestGame
 
     ' A script started as the host starts it: its first tick, 200 ms after load, runs the init.
     ' ini, when given, is the script's own INI file before the start.
-    Public Function Start(Of T As {Script, New})(Optional ini As String = Nothing) As T
-        NewGame()
+    Public Function Start(Of T As {Script, New})(Optional ini As String = Nothing, Optional freshGame As Boolean = True) As T
+        If freshGame Then NewGame()
         If ini IsNot Nothing Then File.WriteAllText(Path.Combine("scripts", GetType(T).Name & ".ini"), ini)
         Dim s As New T()
         Threading.Thread.Sleep(220)
@@ -46,6 +46,13 @@ Public Module TestGame
             s.RaiseTick()
             Threading.Thread.Sleep(System.Math.Max(s.Interval, 16))
         Loop While clock.ElapsedMilliseconds < ms
+    End Sub
+
+    ' Holds a key down for ms of ticks.
+    Public Sub Hold(s As Script, k As Keys, ms As Integer)
+        Game.PressKey(k) : s.RaiseKeyDown(k)
+        Run(s, ms)
+        Game.ReleaseKey(k) : s.RaiseKeyUp(k)
     End Sub
 
     ' Presses and releases a key.

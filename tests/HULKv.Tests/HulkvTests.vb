@@ -15,6 +15,15 @@ Public Module HulkvState
         GetType(HULKv).GetField("B70AA", f).SetValue(Nothing, Nothing)
         CType(GetType(HULKv).GetField("C70A1", f).GetValue(Nothing), IList).Clear()
     End Sub
+
+    ' A started HULKv with the player's powers on, toggled with F5 as a player would.
+    Public Function StartWithPowers(Optional freshGame As Boolean = True) As HULKv
+        Clear()
+        Dim h As HULKv = TestGame.Start(Of HULKv)("[hotkeys]" & vbLf & "hkToggle=F5" & vbLf, freshGame)
+        Press(h, Keys.F5)
+        Run(h, 300)
+        Return h
+    End Function
 End Module
 
 Public Class HulkvTests

@@ -7,26 +7,9 @@ Imports GTA.Native
 Imports Xunit
 
 Public Class PowersTests
-    ' A started script with the player's powers on (toggled with F5).
-    Private Function Start(Optional fresh As Boolean = True) As HULKv
-        If fresh Then NewGame()
-        ' A fresh game has no hulk from an earlier test in the Shared fields.
-        HulkvState.Clear()
-        File.WriteAllText("scripts/HULKv.ini", "[hotkeys]" & vbLf & "hkToggle=F5" & vbLf)
-        Dim h As New HULKv()
-        Thread.Sleep(220)
-        h.RaiseTick()
-        Thread.Sleep(520)
-        Press(h, Keys.F5)
-        Run(h, 300)
-        Return h
+    Private Function Start(Optional freshGame As Boolean = True) As HULKv
+        Return StartWithPowers(freshGame)
     End Function
-
-    Private Sub Hold(h As HULKv, k As Keys, ms As Integer)
-        Game.PressKey(k) : h.RaiseKeyDown(k)
-        Run(h, ms)
-        Game.ReleaseKey(k) : h.RaiseKeyUp(k)
-    End Sub
 
     Private Function Spawn(kind As String, pos As Vector3) As Entity
         Select Case kind

@@ -8,23 +8,13 @@ Imports Xunit
 Public Class ShoveAndTargetTests
     ' A started script with the player's powers on (toggled with F5).
     Private Function Start() As HULKv
-        HulkvState.Clear()
-        Dim h As HULKv = TestGame.Start(Of HULKv)("[hotkeys]" & vbLf & "hkToggle=F5" & vbLf)
-        Press(h, Keys.F5)
-        Run(h, 300)
-        Return h
+        Return StartWithPowers()
     End Function
 
     ' Turns the powers off again, so the next test's toggle turns them on.
     Private Sub Finish(h As HULKv)
         Press(h, Keys.F5)
         Run(h, 300)
-    End Sub
-
-    Private Sub Hold(h As HULKv, k As Keys, ms As Integer)
-        Game.PressKey(k) : h.RaiseKeyDown(k)
-        Run(h, ms)
-        Game.ReleaseKey(k) : h.RaiseKeyUp(k)
     End Sub
 
     <Fact>

@@ -34,6 +34,14 @@ Public Class MeteorsTests
         Return [Function].Calls.ToArray().Count(Function(c) c.Hash = CType(&H88C6814073DD4A73UL, Hash))
     End Function
 
+    ' The rain has stopped: no creation pass comes after the next tick.
+    Private Sub AssertNoMoreBatches(m As Meteors)
+        Run(m, 100)
+        Dim made As Integer = Batches()
+        Run(m, 1200)
+        Assert.Equal(made, Batches())
+    End Sub
+
     <Fact>
     Public Sub StartWritesDefaultsMarkerAndMenu()
         Dim m As Meteors = Start()
@@ -87,10 +95,7 @@ Public Class MeteorsTests
         Assert.DoesNotContain(trains, Function(t) Entity.Exists(t))
         Assert.Equal(trains.Count, World.GetAllVehicles().Count(Function(v) v.Model = trains(0).Model))
         Choose(m, "toggle")
-        Run(m, 100)
-        Dim made As Integer = Batches()
-        Run(m, 1200)
-        Assert.Equal(made, Batches())
+        AssertNoMoreBatches(m)
     End Sub
 
     <Fact>
@@ -112,10 +117,7 @@ Public Class MeteorsTests
         Run(m, 700)
         Assert.True(Batches() > 0)
         Game.Player.Character.Kill()
-        Run(m, 100)
-        Dim made As Integer = Batches()
-        Run(m, 1200)
-        Assert.Equal(made, Batches())
+        AssertNoMoreBatches(m)
     End Sub
 
     <Fact>
