@@ -140,7 +140,6 @@ Namespace GTA
         End Sub
 
         Public Sub RaiseTick()
-            Game.TickNumber += 1
             RaiseEvent Tick(Me, EventArgs.Empty)
         End Sub
 
@@ -155,11 +154,10 @@ Namespace GTA
 
     Public NotInheritable Class Game
         Friend Shared ReadOnly Clock As Stopwatch = Stopwatch.StartNew()
-        Friend Shared TickNumber As Integer
         Friend Shared KeyboardCancelled As Boolean
         Friend Shared FrameTime As Single = 1.0F / 60
         Private Shared ReadOnly Held As New HashSet(Of Keys)
-        Private Shared ReadOnly Controls As New Dictionary(Of Integer, Long())
+        Private Shared ReadOnly Controls As New Dictionary(Of Integer, Long)
         Private Shared ReadOnly ThePlayer As New Player()
 
         Public Shared Property UsingPad As Boolean
@@ -224,23 +222,14 @@ Namespace GTA
         ' Per control: {held until (ms), tick its press was first seen (-1 none), tick its release was first seen (-1 none)}
         Public Shared Sub PressControl(id As Integer, ms As Integer)
             SyncLock Controls
-                Controls(id) = New Long() {Clock.ElapsedMilliseconds + ms, -1, -1}
+                Controls(id) = Clock.ElapsedMilliseconds + ms
             End SyncLock
         End Sub
 
-        Friend Shared Function ControlState(id As Integer, which As Integer) As Boolean
+        Friend Shared Function ControlPressed(id As Integer) As Boolean
             SyncLock Controls
-                Dim c As Long() = Nothing
-                If Not Controls.TryGetValue(id, c) Then Return False
-                Dim down As Boolean = Clock.ElapsedMilliseconds < c(0)
-                If which = 0 Then Return down
-                If which = 1 Then
-                    If Not down Then Return False
-                ElseIf down Then
-                    Return False
-                End If
-                If c(which) = -1 Then c(which) = TickNumber
-                Return c(which) = TickNumber
+                Dim until As Long
+                Return Controls.TryGetValue(id, until) AndAlso Clock.ElapsedMilliseconds < until
             End SyncLock
         End Function
 
@@ -286,10 +275,6 @@ Namespace GTA
 
         Public Shared Sub ShowSubtitle(message As String)
             Print("subtitle: " & message)
-        End Sub
-
-        Public Shared Sub Notify(message As String)
-            Print("notify: " & message)
         End Sub
 
         Public Shared Function WorldToScreen(position As Vector3) As Point

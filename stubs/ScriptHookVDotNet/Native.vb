@@ -8,17 +8,14 @@ Namespace GTA.Native
         ADD_DECAL = &HB302244A1839BDADUL
         ADD_EXPLOSION = &HE3AD2BDBAEE269ACUL
         ADD_OWNED_EXPLOSION = &H172AA1B624FA1013UL
-        ADD_RELATIONSHIP_GROUP = &HF372BC22FCB88606UL
         APPLY_DAMAGE_TO_PED = &H697157CED63F18D4UL
         APPLY_PED_DAMAGE_PACK = &H46DF918788CB093FUL
         ATTACH_ENTITY_TO_ENTITY = &H6B9BBD38AB0796DFUL
         ATTACH_ENTITY_TO_ENTITY_PHYSICALLY = &HC3675780C92F90F9UL
-        CAN_PED_RAGDOLL = &H128F79EDCECE4FD5UL
         CLEAR_ENTITY_LAST_DAMAGE_ENTITY = &HA72CD9CA74A5ECBAUL
         CLEAR_PED_PROP = &H0943E5B8E078E76EUL
         CREATE_PED_INSIDE_VEHICLE = &H7DD959874C1FD534UL
         DELETE_ALL_TRAINS = &H736A718577F39C7DUL
-        DETACH_ENTITY = &H961AC54BF0613F5DUL
         DISABLE_CONTROL_ACTION = &HFE99B66D079CF6BCUL
         DISPLAY_ONSCREEN_KEYBOARD = &H00DC833F2568DBF6UL
         DOES_CAM_EXIST = &HA7A932170592B50EUL
@@ -29,12 +26,8 @@ Namespace GTA.Native
         GET_AMMO_IN_PED_WEAPON = &H015A522136D7F951UL
         GET_ENTITY_ANIM_CURRENT_TIME = &H346D81500D088F42UL
         GET_ENTITY_BONE_INDEX_BY_NAME = &HFB71170B7E76ACBAUL
-        GET_ENTITY_HEALTH = &HEEF059FAD016D209UL
         GET_ENTITY_HEIGHT_ABOVE_GROUND = &H1DD55701034110E5UL
-        GET_ENTITY_MODEL = &H9F47B058362C84B5UL
         GET_FOLLOW_PED_CAM_VIEW_MODE = &H8D4D46230B2C353AUL
-        GET_FRAME_TIME = &H15C40837039FFAF7UL
-        GET_GAME_TIMER = &H9CD27B0045628463UL
         GET_HASH_KEY = &HD24D37CC275948CCUL
         GET_INTERIOR_FROM_ENTITY = &H2107BA504071A6BBUL
         GET_OBJECT_FRAGMENT_DAMAGE_HEALTH = &HB6FBFD079B8D0596UL
@@ -47,7 +40,6 @@ Namespace GTA.Native
         GET_PED_PALETTE_VARIATION = &HE3DD5F2A84B42281UL
         GET_PED_PROP_INDEX = &H898CC20EA75BACD8UL
         GET_PED_PROP_TEXTURE_INDEX = &HE131A28626F81AB2UL
-        GET_PED_RELATIONSHIP_GROUP_HASH = &H7DBDD04862D95F04UL
         GET_PED_TEXTURE_VARIATION = &H04A355E041E004E6UL
         GET_PED_TYPE = &HFF059E1E4C01E63CUL
         GET_RELATIONSHIP_BETWEEN_GROUPS = &H9E6B70061662AE5CUL
@@ -57,24 +49,16 @@ Namespace GTA.Native
         GET_WORLD_POSITION_OF_ENTITY_BONE = &H44A8FCB8ED227738UL
         GIVE_WEAPON_TO_PED = &HBF0FD6E56C964FCBUL
         HAS_ANIM_DICT_LOADED = &HD031A9162D01088CUL
-        HAS_ANIM_SET_LOADED = &HC4EA073D86FB29B0UL
-        HAS_ENTITY_BEEN_DAMAGED_BY_ENTITY = &HC86D67D52A707CF8UL
         HAS_ENTITY_CLEAR_LOS_TO_ENTITY = &HFCDFF7B72D23A1ACUL
         HAS_ENTITY_COLLIDED_WITH_ANYTHING = &H8BAD02F0368D9E14UL
         HAS_MODEL_LOADED = &H98A4EB5D89A0C952UL
         HAS_NAMED_PTFX_ASSET_LOADED = &H8702416E512EC454UL
         HAS_PED_GOT_WEAPON = &H8DECB02F88F428BCUL
-        HAS_SOUND_FINISHED = &HFCBDCE714A7C88E5UL
-        IS_CONTROL_JUST_PRESSED = &H580417101DDB492FUL
-        IS_CONTROL_JUST_RELEASED = &H50F940259D3841E6UL
         IS_CONTROL_PRESSED = &HF3A21BCD95725A4AUL
-        IS_DISABLED_CONTROL_JUST_PRESSED = &H91AEF906BCA88877UL
-        IS_DISABLED_CONTROL_JUST_RELEASED = &H305C8DCD79DA8B0FUL
         IS_DISABLED_CONTROL_PRESSED = &HE2587F8CBBD87B1DUL
         IS_ENTITY_IN_AIR = &H886E37EC497200B6UL
         IS_ENTITY_PLAYING_ANIM = &H1F0B79228E461EC9UL
         IS_EXPLOSION_IN_SPHERE = &HAB0F816885B0E483UL
-        IS_MODEL_VALID = &HC0296A2EDF545E92UL
         IS_PED_FLEEING = &HBBCCE00B381F8482UL
         IS_PED_IN_VEHICLE = &HA3EE4A07279BB9DBUL
         IS_PED_RAGDOLL = &H47E4E977581C5B55UL
@@ -83,14 +67,12 @@ Namespace GTA.Native
         PLAY_PAIN = &HBC9AE166038A5CECUL
         PLAY_SOUND_FROM_COORD = &H8D8686B622B88120UL
         PLAY_SOUND_FROM_ENTITY = &HE65F427EB70AB1EDUL
-        RELEASE_SOUND_ID = &H353FC880830B88FAUL
         REMOVE_ALL_PED_WEAPONS = &HF25DF915FA38C5F3UL
         REMOVE_PTFX_ASSET = &H88C6814073DD4A73UL
         REQUEST_ADDITIONAL_COLLISION_AT_COORD = &HC9156DC11411A9EAUL
         REQUEST_ANIM_DICT = &HD3BD40951412FEF6UL
         REQUEST_ANIM_SET = &H6EA47DAE7FAD0EEDUL
         REQUEST_COLLISION_AT_COORD = &H07503F7948F491A7UL
-        REQUEST_MODEL = &H963D27A58DF860ACUL
         REQUEST_NAMED_PTFX_ASSET = &HB80D8756B4668AB6UL
         RESET_PED_MOVEMENT_CLIPSET = &HAA74EC0CB0AAEA2CUL
         SET_ACTIVATE_OBJECT_PHYSICS_AS_SOON_AS_IT_IS_UNFROZEN = &H406137F8EF90EAF5UL
@@ -142,7 +124,6 @@ Namespace GTA.Native
         START_PARTICLE_FX_NON_LOOPED_ON_PED_BONE = &H0E7E72961BA18619UL
         STOP_ANIM_TASK = &H97FF36A1D40EA00AUL
         STOP_CURRENT_PLAYING_AMBIENT_SPEECH = &HB8BEC0CA6F0EDB0FUL
-        STOP_ENTITY_ANIM = &H28004F88151E03E0UL
         STOP_ENTITY_FIRE = &H7F0DD2EBBB651AFFUL
         STOP_PARTICLE_FX_LOOPED = &H8F75998877616996UL
         STOP_SOUND = &HA3B0C41BA5CC0BB5UL
@@ -157,7 +138,6 @@ Namespace GTA.Native
         _ADD_TEXT_COMPONENT_STRING = &H6C188BE134E074AAUL
         _DRAW_TEXT = &HCD015E5BB0D96A57UL
         _IS_INPUT_DISABLED = &HA571D46727E2B718UL
-        _PLAY_AMBIENT_SPEECH1 = &H8E04FEDD28D42462UL
         _SET_PTFX_ASSET_NEXT_CALL = &H6C38AF3693A69A91UL
         _SET_TEXT_ENTRY = &H25FBB336DF1804CBUL
         _SET_VEHICLE_ENGINE_POWER_MULTIPLIER = &H93A3996368C94158UL
@@ -214,7 +194,6 @@ Namespace GTA.Native
     Public NotInheritable Class [Function]
         Public Shared ReadOnly Calls As New List(Of NativeCall)
         Private Shared ReadOnly Loaded As New HashSet(Of String)
-        Private Shared ReadOnly Sounds As New Dictionary(Of Integer, Long)
         Private Shared NextId As Integer
         Private Shared KeyboardOpen As Boolean
         Private Shared KeyboardStatus As Integer
@@ -223,7 +202,6 @@ Namespace GTA.Native
         Friend Shared Sub ResetState()
             SyncLock Calls
                 Loaded.Clear()
-                Sounds.Clear()
                 KeyboardOpen = False
                 KeyboardStatus = 0
             End SyncLock
@@ -293,7 +271,6 @@ Namespace GTA.Native
                     Case Hash.DOES_CAM_EXIST
                         Dim c As Camera = TryCast(a(0), Camera)
                         Return c IsNot Nothing AndAlso Not c.Destroyed
-                    Case Hash.GET_ENTITY_HEALTH : Return e.Health
                     Case Hash.SET_ENTITY_HEALTH : e.Health = I(a, 1)
                     Case Hash.SET_PED_MAX_HEALTH : e.MaxHealth = I(a, 1)
                     Case Hash.SET_ENTITY_COLLISION : e.Collision = B(a, 1)
@@ -310,7 +287,6 @@ Namespace GTA.Native
                     Case Hash.GET_ENTITY_BONE_INDEX_BY_NAME, Hash.GET_ROOM_KEY_FROM_ENTITY, Hash.GET_INTERIOR_FROM_ENTITY : Return 0
                     Case Hash.ATTACH_ENTITY_TO_ENTITY : e.AttachTo(Ent(a, 1), I(a, 2), V(a, 3), V(a, 6)) : e.AttachCollision = B(a, 11)
                     Case Hash.ATTACH_ENTITY_TO_ENTITY_PHYSICALLY : e.AttachTo(Ent(a, 1), I(a, 2), V(a, 4), V(a, 10)) : e.AttachCollision = B(a, 16)
-                    Case Hash.DETACH_ENTITY : e.Detach()
                     Case Hash.IS_PED_IN_VEHICLE
                         If a.Length > 1 AndAlso Ent(a, 1) IsNot Nothing Then Return p.CurrentVehicle Is Ent(a, 1)
                         Return p.IsInVehicle()
@@ -320,7 +296,6 @@ Namespace GTA.Native
                     Case Hash.REQUEST_ANIM_DICT : Loaded.Add("DICT:" & S(a, 0))
                     Case Hash.REQUEST_ANIM_SET : Loaded.Add("SET:" & S(a, 0))
                     Case Hash.HAS_ANIM_DICT_LOADED : Return Loaded.Contains("DICT:" & S(a, 0))
-                    Case Hash.HAS_ANIM_SET_LOADED : Return Loaded.Contains("SET:" & S(a, 0))
                     Case Hash.TASK_PLAY_ANIM
                         Dim duration As Integer = I(a, 5)
                         p.Anims(S(a, 1) & "/" & S(a, 2)) = New AnimState With {.Start = now, .Duration = If(duration > 0, duration, 2000), .Loop = duration <= 0 AndAlso (I(a, 6) And 1) <> 0}
@@ -337,20 +312,15 @@ Namespace GTA.Native
                         Dim st As AnimState = Anim(p, S(a, 1), S(a, 2))
                         If st IsNot Nothing Then st.BasePhase = st.Phase(now) : st.Start = now : st.Speed = F(a, 3)
                     Case Hash.STOP_ANIM_TASK : p.Anims.Remove(S(a, 1) & "/" & S(a, 2))
-                    Case Hash.STOP_ENTITY_ANIM
-                        p.Anims.Remove(S(a, 2) & "/" & S(a, 1))
-                        p.Anims.Remove(S(a, 1) & "/" & S(a, 2))
                     Case Hash.SET_PED_TO_RAGDOLL : p.Ragdoll(System.Math.Max(I(a, 1), I(a, 2)))
                     Case Hash.IS_PED_RAGDOLL : Return p.IsRagdoll
                     Case Hash.SET_PED_CAN_RAGDOLL : p.CanRagdoll = B(a, 1)
-                    Case Hash.CAN_PED_RAGDOLL : Return p.CanRagdoll
                     Case Hash.APPLY_DAMAGE_TO_PED
                         Dim owner As Entity = Nothing
                         For n As Integer = 3 To a.Length - 1
                             If owner Is Nothing AndAlso TypeOf a(n) Is Entity Then owner = DirectCast(a(n), Entity)
                         Next
                         e.Damage(I(a, 1), owner)
-                    Case Hash.HAS_ENTITY_BEEN_DAMAGED_BY_ENTITY : Return e.HasBeenDamagedBy(Ent(a, 1))
                     Case Hash.CLEAR_ENTITY_LAST_DAMAGE_ENTITY : e.Damagers.Clear()
                     Case Hash.APPLY_PED_DAMAGE_PACK : UI.Print("ped #" & e.Handle & " damage pack " & S(a, 1))
                     Case Hash.ADD_EXPLOSION : World.AddExplosion(V(a, 0), I(a, 3), F(a, 4), Nothing)
@@ -369,19 +339,15 @@ Namespace GTA.Native
                         End If
                         Return KeyboardStatus
                     Case Hash.GET_ONSCREEN_KEYBOARD_RESULT : Return KeyboardResult
-                    Case Hash.IS_CONTROL_PRESSED, Hash.IS_DISABLED_CONTROL_PRESSED : Return Game.ControlState(I(a, 1), 0)
-                    Case Hash.IS_CONTROL_JUST_PRESSED, Hash.IS_DISABLED_CONTROL_JUST_PRESSED : Return Game.ControlState(I(a, 1), 1)
-                    Case Hash.IS_CONTROL_JUST_RELEASED, Hash.IS_DISABLED_CONTROL_JUST_RELEASED : Return Game.ControlState(I(a, 1), 2)
+                    Case Hash.IS_CONTROL_PRESSED, Hash.IS_DISABLED_CONTROL_PRESSED : Return Game.ControlPressed(I(a, 1))
                     Case Hash._IS_INPUT_DISABLED : Return Not Game.UsingPad
-                    Case Hash.GET_HASH_KEY, Hash.ADD_RELATIONSHIP_GROUP : Return Model.Joaat(S(a, 0))
+                    Case Hash.GET_HASH_KEY : Return Model.Joaat(S(a, 0))
                     Case Hash.SET_PLAYER_MODEL
                         Dim pp As Ped = Game.Player.Character
                         pp._model = New Model(I(a, 1))
                         Model.Learn(pp._model.Hash, ModelKind.Ped)
                         pp.Variations.Clear() : pp.PedProps.Clear() : pp.Weapons.RemoveAll()
                         UI.Print("player model set to " & pp._model.ToString())
-                    Case Hash.GET_ENTITY_MODEL : Return e.Model.Hash
-                    Case Hash.IS_MODEL_VALID : Return I(a, 0) <> 0
                     Case Hash.SET_RELATIONSHIP_BETWEEN_GROUPS
                         SyncLock World.Gate
                             World.Relations(I(a, 1) & ":" & I(a, 2)) = I(a, 0)
@@ -393,7 +359,6 @@ Namespace GTA.Native
                         End SyncLock
                         Return r
                     Case Hash.SET_PED_RELATIONSHIP_GROUP_HASH : p.RelationshipGroup = I(a, 1)
-                    Case Hash.GET_PED_RELATIONSHIP_GROUP_HASH : Return p.RelationshipGroup
                     Case Hash.GET_PED_TYPE : Return Model.Info(p.Model.Hash).PedType
                     Case Hash.GIVE_WEAPON_TO_PED : p.Weapons.Give(Weapon(a, 1), I(a, 2), B(a, 4), True)
                     Case Hash.REMOVE_ALL_PED_WEAPONS : p.Weapons.RemoveAll()
@@ -423,18 +388,6 @@ Namespace GTA.Native
                             NextId += 1
                             Return NextId
                         End SyncLock
-                    Case Hash.PLAY_SOUND_FROM_ENTITY, Hash.PLAY_SOUND_FROM_COORD
-                        SyncLock Calls
-                            Sounds(I(a, 0)) = now + 2000
-                        End SyncLock
-                    Case Hash.STOP_SOUND, Hash.RELEASE_SOUND_ID
-                        SyncLock Calls
-                            Sounds.Remove(I(a, 0))
-                        End SyncLock
-                    Case Hash.HAS_SOUND_FINISHED
-                        SyncLock Calls
-                            Return Not Sounds.ContainsKey(I(a, 0)) OrElse now >= Sounds(I(a, 0))
-                        End SyncLock
                     Case Hash.START_PARTICLE_FX_NON_LOOPED_ON_ENTITY, Hash.START_PARTICLE_FX_NON_LOOPED_ON_PED_BONE : Return True
                     Case Hash.ADD_DECAL : UI.Print("decal type " & I(a, 0) & " at " & V(a, 1).ToString())
                     Case Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS
@@ -442,8 +395,6 @@ Namespace GTA.Native
                         ' The bullet hurts the first entity on its way, on behalf of its owner.
                         Dim hit As Entity = World.RaycastCapsule(V(a, 0), V(a, 3), 0.3F, IntersectOptions.Everything, Ent(a, 9)).HitEntity
                         If hit IsNot Nothing Then hit.Damage(I(a, 6), Ent(a, 9))
-                    Case Hash.GET_GAME_TIMER : Return Game.GameTime
-                    Case Hash.GET_FRAME_TIME : Return Game.LastFrameTime
                     Case Hash.GET_FOLLOW_PED_CAM_VIEW_MODE : Return 1
                 End Select
             Catch ex As NullReferenceException

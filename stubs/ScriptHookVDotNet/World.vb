@@ -692,10 +692,6 @@ Namespace GTA
         Public Shared Function GetAllVehicles(model As Model) As Vehicle()
             Return Snapshot().OfType(Of Vehicle)().Where(Function(v) v.Model = model).ToArray()
         End Function
-        Public Shared Function GetAllProps() As Prop()
-            Return Snapshot().OfType(Of Prop)().ToArray()
-        End Function
-
         Public Shared Function Raycast(source As Vector3, target As Vector3, options As IntersectOptions, ignoreEntity As Entity) As RaycastResult
             Return RaycastCapsule(source, target, 0.5F, options, ignoreEntity)
         End Function
