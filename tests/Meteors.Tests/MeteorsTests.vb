@@ -99,6 +99,17 @@ Public Class MeteorsTests
     End Sub
 
     <Fact>
+    Public Sub APlaneWithAPilotLikeAPedNearByPassesEvery15s()
+        Dim m As Meteors = Start(QuickRain)
+        Dim ped As Ped = World.CreatePed(New Model("a_m_y_hipster_01"), New Vector3(4, 4, 0))
+        Choose(m, "toggle")
+        Run(m, 15500)
+        Dim plane As Vehicle = World.GetAllVehicles().Single(Function(v) v.Model.IsPlane AndAlso v.Position.DistanceTo(Game.Player.Character.Position) < 200)
+        Assert.Equal(35.0F, plane.Position.Z, 0)
+        Assert.Equal(ped.Model, plane.GetPedOnSeat(VehicleSeat.Driver).Model)
+    End Sub
+
+    <Fact>
     Public Sub PedsAroundReactWhenTheRainStarts()
         Dim m As Meteors = Start()
         Dim ped As Ped = World.CreatePed(New Model("a_f_y_hipster_01"), New Vector3(4, 4, 0))
