@@ -15,6 +15,9 @@ Public Module TestGame
         Process.Start("ln", "-s scripts " & Path.Combine(dir, "Scripts")).WaitForExit()
         Environment.CurrentDirectory = dir
         World.Reset()
+        SyncLock UI.Messages
+            UI.Messages.Clear()
+        End SyncLock
     End Sub
 
     ' A script started as the host starts it: its first tick, 200 ms after load, runs the init.

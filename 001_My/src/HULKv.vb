@@ -290,8 +290,8 @@ Partial Public Class HULKv
         ' request opens the menu once and is not repeated every second.
         If Now.Subtract(ci).TotalMilliseconds > 1000 Then
             ci = Now
-            If ch.settingsGetString("display", "menu", "", True) = THelper.getScriptname() Then
-                ch.WriteINI("display", "menu", "")
+            If ch.settingsGetString("menu", "display", "", True) = THelper.getScriptname() Then
+                ch.WriteINI("menu", "display", "")
                 mMenu.closeMenu()
                 mMenu.showMenu()
             End If

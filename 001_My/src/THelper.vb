@@ -172,9 +172,8 @@ Public Module THelper
         Return ent IsNot Nothing AndAlso [Function].Call(Of Boolean)(Hash.DOES_ENTITY_EXIST, ent)
     End Function
 
-    ' The host offers no blip existence test; a removed blip is harmless to remove again.
     Public Function blipExists(b As Blip) As Boolean
-        Return b IsNot Nothing
+        Return b IsNot Nothing AndAlso b.Exists()
     End Function
 
     Public Function isPed(ent As Entity) As Boolean
@@ -921,11 +920,12 @@ Public Module THelper
         heavyCars.Remove(c)
     End Sub
 
-    ' Per tick: spawns the due vehicles, re-tasks the crews and lets go of dead, far or lost ones.
+    ' Per tick: spawns the due vehicles, re-tasks the crews and lets go of dead, far or lost ones
+    ' (clearHeavyEnemy lets go of those whose target died).
     Public Sub heavyCarsTick(tickMs As Double)
         For i As Integer = heavyCars.Count - 1 To 0 Step -1
             Dim c As THeavyCar = heavyCars(i)
-            If Not Exists(c.target) OrElse c.target.IsDead Then
+            If Not Exists(c.target) Then
                 releaseHeavyCar(c)
                 Continue For
             End If

@@ -401,7 +401,7 @@ Public Class TMenu
     End Function
 
     Public Function userInputInProgress() As Boolean
-        ' Keys are ignored for 500 ms after userInputTimer. This class only reads that timer.
+        ' Keys are ignored for 500 ms after userInputTimer.
         Return DateAndTime.Now.Subtract(userInputTimer).TotalMilliseconds < 500
     End Function
 End Class

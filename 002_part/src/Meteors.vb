@@ -92,8 +92,8 @@ Public Class Meteors
         Dim dif As TimeSpan = DateAndTime.Now.Subtract(mLastScriptNameCheck)
         If dif.TotalMilliseconds > 1000 Then
             mLastScriptNameCheck = DateAndTime.Now
-            If mSharedIni.settingsGetString("display", "menu", "", True) = getScriptname() Then
-                mSharedIni.WriteINI("display", "menu", "")
+            If mSharedIni.settingsGetString("menu", "display", "", True) = getScriptname() Then
+                mSharedIni.WriteINI("menu", "display", "")
                 mMenu.closeMenu()
                 mMenu.showMenu()
             End If

@@ -46,6 +46,7 @@ Module Program
             Case "spawn" : Spawn(w)
             Case "state" : Console.Write(World.Describe())
             Case "menu" : RequestMenu(w(1))
+            Case "health" : Game.Player.Character.Health = CInt(w(1))
             Case "quit" : Return False
             Case Else : Console.WriteLine("[host] unknown command: " & w(0))
         End Select
@@ -121,10 +122,10 @@ Module Program
     Private Sub RequestMenu(script As String)
         Dim ini As String = Path.Combine("scripts", "FenvoVia.ini")
         Dim lines As New List(Of String)
-        If File.Exists(ini) Then lines.AddRange(File.ReadAllLines(ini).Where(Function(l) Not l.Trim().StartsWith("display=")))
-        Dim i As Integer = lines.FindIndex(Function(l) l.Trim() = "[menu]")
-        If i < 0 Then lines.Add("[menu]") : i = lines.Count - 1
-        lines.Insert(i + 1, "display=" & script)
+        If File.Exists(ini) Then lines.AddRange(File.ReadAllLines(ini).Where(Function(l) Not l.Trim().StartsWith("menu=")))
+        Dim i As Integer = lines.FindIndex(Function(l) l.Trim() = "[display]")
+        If i < 0 Then lines.Add("[display]") : i = lines.Count - 1
+        lines.Insert(i + 1, "menu=" & script)
         File.WriteAllLines(ini, lines)
     End Sub
 End Module

@@ -7,13 +7,11 @@ Namespace Un4seen.Bass
 
     <Flags>
     Public Enum BASSInit
-        BASS_DEVICE_DEFAULT = 0
         BASS_DEVICE_3D = 4
     End Enum
 
     <Flags>
     Public Enum BASSFlag
-        BASS_DEFAULT = 0
         BASS_SAMPLE_MONO = 2
         BASS_SAMPLE_LOOP = 4
         BASS_SAMPLE_3D = 8

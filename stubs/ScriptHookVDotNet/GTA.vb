@@ -7,63 +7,36 @@ Imports GTA.Math
 Namespace GTA
 
     Public Enum BlipColor
-        White = 0
-        Red = 1
         Green = 2
-        Blue = 3
-        Yellow = 66
     End Enum
 
     Public Enum BlipSprite
         Standard = 1
-        BigBlip = 2
     End Enum
 
     Public Enum Bone
-        SKEL_ROOT = 0
         SKEL_L_Foot = &H3779
         SKEL_R_Foot = &HCC4D
         SKEL_R_Hand = &HDEAD
-        SKEL_L_Hand = &H49D9
-        SKEL_Head = &H796E
     End Enum
 
     Public Enum CameraShake
-        Hand = 0
-        SmallExplosion = 1
         MediumExplosion = 2
-        LargeExplosion = 3
-        Jolt = 4
-        Vibrate = 5
-        RoadVibration = 6
-        Drunk = 7
         SkyDiving = 8
-        FamilyDrugTrip = 9
-        DeathFail = 10
     End Enum
 
     Public Enum IntersectOptions
         Everything = -1
         Map = 1
-        Mission_Entities = 2
-        Peds1 = 12
-        Objects = 16
     End Enum
 
     Public Enum MarkerType
         UpsideDownCone = 0
-        VerticalCylinder = 1
-        ThickChevronUp = 2
-        ThinChevronUp = 3
     End Enum
 
     Public Enum VehicleSeat
-        None = -3
         Any = -2
         Driver = -1
-        Passenger = 0
-        LeftRear = 1
-        RightRear = 2
     End Enum
 
     Public Enum VehicleWindow
@@ -75,57 +48,23 @@ Namespace GTA
 
     Public Enum VehicleDoor
         FrontLeftDoor = 0
-        FrontRightDoor = 1
-        BackLeftDoor = 2
-        BackRightDoor = 3
-        Hood = 4
-        Trunk = 5
     End Enum
 
     Public Enum VehicleColor
         MetallicBlack = 0
-        MetallicGraphiteBlack = 1
-        MetallicBlackSteal = 2
-        MetallicDarkSilver = 3
-        MetallicSilver = 4
     End Enum
 
     Public Enum WeaponHash As UInteger
-        Unarmed = &HA2719263UI
-        Knife = &H99B507EAUI
-        Bat = &H958A4A8FUI
-        Pistol = &H1B06D571UI
         CarbineRifle = &H83BF0278UI
         AssaultRifle = &HBFEFFF6DUI
-        RPG = &HB1CA77B1UI
-        Minigun = &H42BF8A85UI
     End Enum
 
     Public Enum Weather
-        ExtraSunny = 0
-        Clear = 1
-        Clouds = 2
-        Smog = 3
-        Foggy = 4
-        Overcast = 5
-        Raining = 6
         ThunderStorm = 7
-        Clearing = 8
-        Neutral = 9
-        Snowing = 10
-        Blizzard = 11
-        Snowlight = 12
-        Christmas = 13
-        Halloween = 14
     End Enum
 
     Public Enum Relationship
         Hate = 5
-        Dislike = 4
-        Neutral = 3
-        [Like] = 2
-        Respect = 1
-        Companion = 0
     End Enum
 
     Public Class Script
@@ -136,7 +75,7 @@ Namespace GTA
 
         Public Shared Sub Wait(ms As Integer)
             If ms > 0 Then Threading.Thread.Sleep(ms)
-            World.Advance()
+            World.Simulate()
         End Sub
 
         Public Sub RaiseTick()
@@ -394,11 +333,6 @@ Namespace GTA
                 Return Kind = ModelKind.Ped
             End Get
         End Property
-        Public ReadOnly Property IsVehicle As Boolean
-            Get
-                Return Kind <> ModelKind.Ped AndAlso Kind <> ModelKind.Prop
-            End Get
-        End Property
         Public ReadOnly Property IsHelicopter As Boolean
             Get
                 Return Kind = ModelKind.Heli
@@ -468,25 +402,24 @@ Namespace GTA
 
     Public Class Blip
         Public Property Color As BlipColor
-        Public Property Sprite As BlipSprite = BlipSprite.Standard
+        Public Property Sprite As BlipSprite
         Friend Removed As Boolean
 
         Public Sub Remove()
             Removed = True
         End Sub
+
+        Public Function Exists() As Boolean
+            Return Not Removed
+        End Function
     End Class
 
     Public Class Camera
-        Public ReadOnly Property Handle As Integer
         Public Property Position As Vector3
         Public Property Rotation As Vector3
         Public Property FieldOfView As Single
         Public Property IsActive As Boolean
         Friend Destroyed As Boolean
-
-        Friend Sub New(handle As Integer)
-            Me.Handle = handle
-        End Sub
 
         Public Sub Destroy()
             Destroyed = True
@@ -607,7 +540,7 @@ Namespace GTA
 
         Public ReadOnly Property Current As Weapon
             Get
-                If _current Is Nothing OrElse Not Owned.Contains(_current) Then _current = New Weapon(WeaponHash.Unarmed, 0)
+                If _current Is Nothing OrElse Not Owned.Contains(_current) Then _current = New Weapon(Nothing, 0)
                 Return _current
             End Get
         End Property

@@ -198,13 +198,30 @@ Namespace GTA.Native
         Private Shared KeyboardOpen As Boolean
         Private Shared KeyboardStatus As Integer
         Private Shared KeyboardResult As String
+        ' The text drawn during the current frame; EndFrame prints it when it differs from the last printed.
+        Private Shared ReadOnly Drawn As New List(Of String)
+        Private Shared TextEntry As String
+        Private Shared LastScreen As String = ""
 
         Friend Shared Sub ResetState()
             SyncLock Calls
                 Loaded.Clear()
                 KeyboardOpen = False
                 KeyboardStatus = 0
+                Drawn.Clear()
+                LastScreen = ""
             End SyncLock
+        End Sub
+
+        Friend Shared Sub EndFrame()
+            Dim screen As String
+            SyncLock Calls
+                screen = String.Join(" | ", Drawn)
+                Drawn.Clear()
+                If screen = LastScreen Then Return
+                LastScreen = screen
+            End SyncLock
+            UI.Print("screen: " & screen)
         End Sub
 
         Public Shared Sub [Call](hash As Hash, ParamArray arguments As InputArgument())
@@ -292,7 +309,7 @@ Namespace GTA.Native
                         Return p.IsInVehicle()
                     Case Hash.HAS_ENTITY_CLEAR_LOS_TO_ENTITY, Hash.HAS_MODEL_LOADED, Hash.HAS_NAMED_PTFX_ASSET_LOADED : Return True
                     Case Hash.IS_THIS_MODEL_A_TRAIN : Return New Model(I(a, 0)).IsTrain
-                    Case Hash.GET_OBJECT_FRAGMENT_DAMAGE_HEALTH : Return 1.0
+                    Case Hash.GET_OBJECT_FRAGMENT_DAMAGE_HEALTH : Return e.Health / CSng(e.MaxHealth)
                     Case Hash.REQUEST_ANIM_DICT : Loaded.Add("DICT:" & S(a, 0))
                     Case Hash.REQUEST_ANIM_SET : Loaded.Add("SET:" & S(a, 0))
                     Case Hash.HAS_ANIM_DICT_LOADED : Return Loaded.Contains("DICT:" & S(a, 0))
@@ -315,12 +332,7 @@ Namespace GTA.Native
                     Case Hash.SET_PED_TO_RAGDOLL : p.Ragdoll(System.Math.Max(I(a, 1), I(a, 2)))
                     Case Hash.IS_PED_RAGDOLL : Return p.IsRagdoll
                     Case Hash.SET_PED_CAN_RAGDOLL : p.CanRagdoll = B(a, 1)
-                    Case Hash.APPLY_DAMAGE_TO_PED
-                        Dim owner As Entity = Nothing
-                        For n As Integer = 3 To a.Length - 1
-                            If owner Is Nothing AndAlso TypeOf a(n) Is Entity Then owner = DirectCast(a(n), Entity)
-                        Next
-                        e.Damage(I(a, 1), owner)
+                    Case Hash.APPLY_DAMAGE_TO_PED : e.Damage(I(a, 1), Nothing)
                     Case Hash.CLEAR_ENTITY_LAST_DAMAGE_ENTITY : e.Damagers.Clear()
                     Case Hash.APPLY_PED_DAMAGE_PACK : UI.Print("ped #" & e.Handle & " damage pack " & S(a, 1))
                     Case Hash.ADD_EXPLOSION : World.AddExplosion(V(a, 0), I(a, 3), F(a, 4), Nothing)
@@ -392,10 +404,15 @@ Namespace GTA.Native
                     Case Hash.ADD_DECAL : UI.Print("decal type " & I(a, 0) & " at " & V(a, 1).ToString())
                     Case Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS
                         UI.Print("bullet from " & V(a, 0).ToString() & " to " & V(a, 3).ToString())
-                        ' The bullet hurts the first entity on its way, on behalf of its owner.
-                        Dim hit As Entity = World.RaycastCapsule(V(a, 0), V(a, 3), 0.3F, IntersectOptions.Everything, Ent(a, 9)).HitEntity
+                        ' The bullet hurts the first entity it enters on its way, on behalf of its owner.
+                        Dim hit As Entity = World.RaycastCapsule(V(a, 0), V(a, 3), 0.3F, IntersectOptions.Everything, Ent(a, 9), True).HitEntity
                         If hit IsNot Nothing Then hit.Damage(I(a, 6), Ent(a, 9))
                     Case Hash.GET_FOLLOW_PED_CAM_VIEW_MODE : Return 1
+                    Case Hash._ADD_TEXT_COMPONENT_STRING : TextEntry = S(a, 0)
+                    Case Hash._DRAW_TEXT
+                        SyncLock Calls
+                            Drawn.Add(TextEntry)
+                        End SyncLock
                 End Select
             Catch ex As NullReferenceException
             End Try

@@ -8,7 +8,6 @@ Namespace GTA
     Public Class ExplosionInfo
         Public Property Position As Vector3
         Public Property Type As Integer
-        Public Property Owner As Entity
         Public Property Time As Integer
     End Class
 
@@ -449,13 +448,13 @@ Namespace GTA
         Private Shared ReadOnly Entities As New List(Of Entity)
         Private Shared NextHandle As Integer = 1
         Private Shared LastAdvance As Long = -1
-        Private Shared _weather As Weather = Weather.ExtraSunny
+        Private Shared _weather As Weather
         Private Shared _dayTime As TimeSpan = TimeSpan.FromHours(12)
         Private Shared _renderingCamera As Camera
         Friend Shared ReadOnly Cameras As New List(Of Camera)
         Friend Shared ReadOnly Relations As New Dictionary(Of String, Integer)
 
-        Public Shared Property GroundZ As Single
+        Friend Shared Property GroundZ As Single
         Public Shared ReadOnly Explosions As New List(Of ExplosionInfo)
 
         Friend Shared Function NewHandle() As Integer
@@ -520,7 +519,14 @@ Namespace GTA
             MakePlayerPed()
         End Sub
 
+        ' A new frame: the text drawn in the last one is shown, and the world moves on.
         Public Shared Sub Advance()
+            Native.Function.EndFrame()
+            Simulate()
+        End Sub
+
+        ' Moves the world on; a script's Wait does only this, so the text it draws in one tick is one screen.
+        Friend Shared Sub Simulate()
             Dim now As Long = Game.Clock.ElapsedMilliseconds
             Dim dt As Single = If(LastAdvance < 0, 0, (now - LastAdvance) / 1000.0F)
             LastAdvance = now
@@ -531,6 +537,7 @@ Namespace GTA
                 Dim [step] As Single = System.Math.Min(remaining, 0.05F)
                 remaining -= [step]
                 For Each e As Entity In all
+                    If e Is Game.Player.Ped Then Walk(Game.Player.Ped)
                     If e.AttachedTo Is Nothing AndAlso e.Carrier Is Nothing AndAlso Not e.FreezePosition Then Move(e, [step])
                 Next
             Loop
@@ -549,6 +556,16 @@ Namespace GTA
                     Next
                 End If
             Next
+        End Sub
+
+        ' The player's ped walks forward along its heading while INPUT_MOVE_UP_ONLY (32) is held, and runs
+        ' with INPUT_SPRINT (21) too; a faster velocity that a script gave it is kept.
+        Private Shared Sub Walk(p As Ped)
+            If Not Game.ControlPressed(32) OrElse p.IsInAir OrElse p.IsRagdoll OrElse p.IsDead Then Return
+            Dim f As Vector3 = p.ForwardVector
+            Dim speed As Single = If(Game.ControlPressed(21), 7, 1.5F)
+            Dim along As Single = p._vel.X * f.X + p._vel.Y * f.Y
+            If along < speed Then p._vel = p._vel + f * (speed - along)
         End Sub
 
         Private Shared Sub Move(e As Entity, dt As Single)
@@ -575,7 +592,7 @@ Namespace GTA
 
         Friend Shared Sub AddExplosion(pos As Vector3, type As Integer, scale As Single, owner As Entity)
             SyncLock Gate
-                Explosions.Add(New ExplosionInfo With {.Position = pos, .Type = type, .Owner = owner, .Time = Game.GameTime})
+                Explosions.Add(New ExplosionInfo With {.Position = pos, .Type = type, .Time = Game.GameTime})
             End SyncLock
             UI.Print("explosion type " & type & " at " & pos.ToString() & If(owner Is Nothing, "", " owner #" & owner.Handle))
             For Each p As Ped In GetNearbyPeds(pos, 5)
@@ -608,7 +625,7 @@ Namespace GTA
         End Function
 
         Public Shared Function CreateCamera(position As Vector3, rotation As Vector3, fov As Single) As Camera
-            Dim c As New Camera(NewHandle()) With {.Position = position, .Rotation = rotation, .FieldOfView = fov}
+            Dim c As New Camera() With {.Position = position, .Rotation = rotation, .FieldOfView = fov}
             SyncLock Gate
                 Cameras.Add(c)
             End SyncLock
@@ -696,7 +713,8 @@ Namespace GTA
             Return RaycastCapsule(source, target, 0.5F, options, ignoreEntity)
         End Function
 
-        Public Shared Function RaycastCapsule(source As Vector3, target As Vector3, radius As Single, options As IntersectOptions, ignoreEntity As Entity) As RaycastResult
+        ' A bullet (bullet = True) enters bodies on its way, not one that already holds its start.
+        Public Shared Function RaycastCapsule(source As Vector3, target As Vector3, radius As Single, options As IntersectOptions, ignoreEntity As Entity, Optional bullet As Boolean = False) As RaycastResult
             Dim dir As Vector3 = target - source
             Dim len2 As Single = dir.X * dir.X + dir.Y * dir.Y + dir.Z * dir.Z
             Dim best As Single = 2
@@ -706,6 +724,7 @@ Namespace GTA
             If options <> IntersectOptions.Map Then
                 For Each e As Entity In Snapshot()
                     If e Is ignoreEntity OrElse Not e.Collision OrElse (e.AttachedTo IsNot Nothing AndAlso Not e.AttachCollision) Then Continue For
+                    If bullet AndAlso source.DistanceTo(e.Position) <= e.Radius Then Continue For
                     Dim d As Vector3 = e.Position - source
                     Dim t As Single = If(len2 > 0, System.Math.Max(0, System.Math.Min(1, (d.X * dir.X + d.Y * dir.Y + d.Z * dir.Z) / len2)), 0)
                     If t < best AndAlso (source + dir * t).DistanceTo(e.Position) <= radius + e.Radius Then

@@ -81,10 +81,13 @@ Public Class EnemyTests
     <Fact>
     Public Sub PlayerWhoHurtItFromAfarIsTarget()
         SpawnEnemy(New Vector3(30, 0, 0))
-        Dim nearer As Ped = NewPed(28, 2, 0)
-        Run(h, 100)
+        ' Out of his reach, so he walks to it rather than fights it.
+        Dim nearer As Ped = NewPed(21, 6, 0)
         Shoot(Game.Player.Character)
-        Run(h, 700)
+        Dim clock As Stopwatch = Stopwatch.StartNew()
+        Do While Not GoesTo(Game.Player.Character) AndAlso clock.ElapsedMilliseconds < 1500
+            Run(h, 50)
+        Loop
         Assert.True(GoesTo(Game.Player.Character))
     End Sub
 
@@ -134,27 +137,42 @@ Public Class EnemyTests
         Assert.True(newHulk.Position.DistanceTo(New Vector3(30, 0, 0)) < 15)
     End Sub
 
+    ' Runs until the first army vehicle sent after the hulk has come (a few seconds after he
+    ' appears) and returns its crew.
+    Private Function ArmyCrew() As Ped()
+        Dim crew As Ped() = {}
+        Dim clock As Stopwatch = Stopwatch.StartNew()
+        Do While crew.Length = 0 AndAlso clock.ElapsedMilliseconds < 8000
+            Run(h, 100)
+            crew = THelper.getHeavyCarsList(hulk).SelectMany(Function(c) c.crew).ToArray()
+        Loop
+        Return crew
+    End Function
+
     <Fact>
     Public Sub DeadEnemyIsRemovedAndArmyCalledOff()
         SpawnEnemy(New Vector3(30, 0, 0))
-        Run(h, 3600)
-        Assert.NotEmpty(THelper.getHeavyCarsList(hulk))
+        Dim crew As Ped() = ArmyCrew()
+        Assert.NotEmpty(crew)
+        For Each p As Ped In crew : p.Task.Calls.Clear() : Next
         ' Blows of at most 1000 kill him without a respawn.
         Do While hulk.IsAlive
             hulk.Health = System.Math.Max(0, hulk.Health - 900)
             Run(h, 20)
         Loop
         Run(h, 100)
+        Assert.Empty(THelper.getHeavyCarsList(hulk))
+        Assert.All(crew, Sub(p) Assert.Contains("ClearAll", p.Task.Calls))
+        ' His own tick, which asks every time whether he is in the air, runs no more.
         Dim n As Integer = Native.Function.Calls.Count
         Run(h, 300)
-        Assert.Empty(THelper.getHeavyCarsList(hulk))
-        Assert.DoesNotContain(Native.Function.Calls.Skip(n).ToList(), Function(c) c.Hash = Hash.SET_ENTITY_MAX_SPEED AndAlso c.Args(0) Is hulk)
+        Assert.DoesNotContain(Native.Function.Calls.Skip(n).ToList(), Function(c) c.Hash = Hash.IS_ENTITY_IN_AIR AndAlso c.Args(0) Is hulk)
     End Sub
 
     <Fact>
     Public Sub TroopsAndArmyVehiclesHuntEnemy()
         SpawnEnemy(New Vector3(30, 0, 0))
-        Run(h, 3600)
+        ArmyCrew()
         Dim troop As Ped = World.GetAllPeds().First(Function(p) p.Model.ToString().Contains("marine") AndAlso p.CurrentVehicle Is Nothing)
         Assert.True(troop.Weapons.HasWeapon(WeaponHash.CarbineRifle) OrElse troop.Weapons.HasWeapon(WeaponHash.AssaultRifle))
         Assert.NotEqual(hulk.RelationshipGroup, troop.RelationshipGroup)
@@ -165,17 +183,17 @@ Public Class EnemyTests
 
     <Fact>
     Public Sub BreaksFreeAfterFiveRagdolls()
-        SpawnEnemy(New Vector3(300, 0, 0))
+        SpawnEnemy(New Vector3(10, 0, 0))
+        ' Held in place, so the velocities add up where they can be read.
         hulk.FreezePosition = True
         Run(h, 300)
         For i As Integer = 1 To 5
+            Dim before As Single = hulk.Velocity.Z
             hulk.CanRagdoll = True
             Native.Function.Call(Hash.SET_PED_TO_RAGDOLL, hulk, 100, 100, 0, False, False, False)
             Run(h, 300)
+            ' Only the fifth ragdoll throws him up and out of it.
+            Assert.Equal(i = 5, hulk.Velocity.Z - before > 30)
         Next
-        Assert.False(hulk.CanRagdoll)
-        hulk.FreezePosition = False
-        Run(h, 300)
-        Assert.True(hulk.Position.Z > 3)
     End Sub
 End Class

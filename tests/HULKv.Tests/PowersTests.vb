@@ -97,6 +97,8 @@ Public Class PowersTests
         Dim car As Entity = Spawn("vehicle", New Vector3(1.5F, 2.5F, 0))
         Dim pr As Entity = Spawn("prop_bin_01a", New Vector3(0, 1.6F, 1))
         pr.FreezePosition = True
+        ' The melee moves come in random order; one seed gives the same order every run.
+        GetType(HULKv).GetField("cg", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, New Random(0))
         ' The target scan runs every 20th tick (a third of a second at 60 ticks a second).
         Run(h, 500)
         Game.PressControl(24, 100)
@@ -135,11 +137,16 @@ Public Class PowersTests
         Hold(h, Keys.E, 100)
         Run(h, 2500)
         Assert.True(e.IsAttached())
+        ' A lifted vehicle is seen from behind and above it, until it is thrown.
+        Dim cam As Camera = World.RenderingCamera
+        If kind = "vehicle" Then Assert.True(cam.IsActive AndAlso cam.Position.DistanceTo(GameplayCamera.Position) > 1)
         Game.PressControl(24, 100)
         Run(h, 1500)
         Assert.False(e.IsAttached())
         Assert.True(e.Position.Y > 10)
         Assert.True(victim.Health < 200)
+        Assert.Null(World.RenderingCamera)
+        If cam IsNot Nothing Then Assert.False([Function].Call(Of Boolean)(Hash.DOES_CAM_EXIST, cam))
     End Sub
 
     <Fact>
@@ -158,9 +165,11 @@ Public Class PowersTests
         Run(h, 1500)
         Assert.True(v.Health < 200)
         Assert.True(pole.IsAttached())
+        Dim health As Integer = Game.Player.Character.Health
         Hold(h, Keys.E, 100)
         Run(h, 500)
         Assert.False(pole.IsAttached())
+        Assert.Equal(health, Game.Player.Character.Health)
     End Sub
 
 End Class

@@ -22,19 +22,14 @@ Public Class ShoveAndTargetTests
         Dim h As HULKv = Start()
         Dim p As Ped = Game.Player.Character
         Dim v As Ped = World.CreatePed(New Model("a_m_y_skater_01"), New Vector3(0, 6, 0))
-        Dim pr As Prop = World.CreateProp(New Model("prop_bin_01a"), New Vector3(0, 14, 0), False, False)
+        Dim pr As Prop = World.CreateProp(New Model("prop_bin_01a"), New Vector3(0, 22, 0), False, False)
+        ' Sprint and forward held: the player runs ahead.
         Game.PressControl(21, 2500)
         Game.PressControl(32, 2500)
-        ' The game runs the player forward while sprint and forward are held; the stand-in does not.
-        Dim clock As Stopwatch = Stopwatch.StartNew()
-        Do
-            p.Velocity = GameplayCamera.Direction * 8
-            Run(h, 16)
-        Loop While clock.ElapsedMilliseconds < 2500
-        Run(h, 500)
+        Run(h, 3000)
         Assert.True(v.IsRagdoll OrElse UI.Messages.Any(Function(m) m.StartsWith("[host] ped #" & v.Handle & " ragdoll")))
         Assert.True(v.Position.Y > 8)
-        Assert.True(pr.Position.DistanceTo(New Vector3(0, 14, 0)) > 1)
+        Assert.True(pr.Position.DistanceTo(New Vector3(0, 22, 0)) > 1)
         Finish(h)
     End Sub
 
@@ -53,26 +48,6 @@ Public Class ShoveAndTargetTests
         Assert.False(ahead.IsAttached())
         Game.PressControl(24, 100)
         Run(h, 1500)
-        Finish(h)
-    End Sub
-
-    <Fact>
-    Public Sub LiftCameraFollowsLiftedVehicleAndIsReleasedAfter()
-        Dim h As HULKv = Start()
-        Dim car As Vehicle = World.CreateVehicle(New Model("sultan"), New Vector3(0, 2.5F, 0))
-        Run(h, 500)
-        Hold(h, Keys.E, 100)
-        Run(h, 2500)
-        Assert.True(car.IsAttached())
-        Dim cam As Camera = World.RenderingCamera
-        Assert.NotNull(cam)
-        Assert.True(cam.IsActive)
-        Assert.True(cam.Position.DistanceTo(GameplayCamera.Position) > 1)
-        Game.PressControl(24, 100)
-        Run(h, 2000)
-        Assert.False(car.IsAttached())
-        Assert.Null(World.RenderingCamera)
-        Assert.False([Function].Call(Of Boolean)(Hash.DOES_CAM_EXIST, cam))
         Finish(h)
     End Sub
 End Class

@@ -58,10 +58,10 @@ Public Class MeteorsTests
     <Fact>
     Public Sub SharedIniRequestOpensMenuWhichKeysNavigateAndClose()
         Dim m As Meteors = Start()
-        File.AppendAllText("scripts/FenvoVia.ini", "[menu]" & vbLf & "display=Meteors" & vbLf)
+        File.AppendAllText("scripts/FenvoVia.ini", "[display]" & vbLf & "menu=Meteors" & vbLf)
         Run(m, 1100)
         Assert.True(m.mMenu.bMenuOn)
-        Assert.DoesNotContain("display=Meteors", IniText("FenvoVia.ini"))
+        Assert.DoesNotContain("menu=Meteors", IniText("FenvoVia.ini"))
         Press(m, Keys.Up)
         Assert.Equal("close", m.mMenu.selectedItem().name)
         Press(m, Keys.NumPad2)
