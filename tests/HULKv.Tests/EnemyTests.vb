@@ -1,5 +1,3 @@
-Imports System.Threading
-Imports System.Windows.Forms
 Imports GTA
 Imports GTA.Math
 Imports GTA.Native
@@ -13,13 +11,9 @@ Public Class EnemyTests
 
     ' Starts HULKv, spawns an enemy hulk from the menu and places it at pos.
     Private Sub SpawnEnemy(pos As Vector3)
-        NewGame()
         Dispose()
-        h = New HULKv()
-        Thread.Sleep(220) : h.RaiseTick() : Thread.Sleep(520)
-        h.mMenu.showMenu()
-        h.mMenu.index = 1
-        Press(h, Keys.Return)
+        h = Start(Of HULKv)()
+        Choose(h, h.mMenu, "spawn")
         hulk = World.GetAllPeds().Single(Function(p) p.Handle <> Game.Player.Character.Handle)
         hulk.Position = pos
     End Sub

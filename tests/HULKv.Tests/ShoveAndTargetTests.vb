@@ -1,8 +1,6 @@
-Imports System.Threading
 Imports System.Windows.Forms
 Imports GTA
 Imports GTA.Math
-Imports GTA.Native
 Imports Xunit
 
 Public Class ShoveAndTargetTests
