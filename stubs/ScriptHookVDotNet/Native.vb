@@ -348,6 +348,9 @@ Namespace GTA.Native
                             KeyboardOpen = False : KeyboardStatus = 2 : Game.KeyboardCancelled = False
                         ElseIf KeyboardOpen AndAlso Game.KeyboardText IsNot Nothing Then
                             KeyboardOpen = False : KeyboardStatus = 1 : KeyboardResult = Game.KeyboardText : Game.KeyboardText = Nothing
+                        ElseIf KeyboardOpen Then
+                            ' No answer was given before the item: closed unanswered, as Escape would.
+                            KeyboardOpen = False : KeyboardStatus = 2
                         End If
                         Return KeyboardStatus
                     Case Hash.GET_ONSCREEN_KEYBOARD_RESULT : Return KeyboardResult
