@@ -344,13 +344,14 @@ Namespace GTA.Native
                         End SyncLock
                     Case Hash.DISPLAY_ONSCREEN_KEYBOARD : KeyboardOpen = True : KeyboardStatus = 0
                     Case Hash.UPDATE_ONSCREEN_KEYBOARD
-                        If KeyboardOpen AndAlso Game.KeyboardCancelled Then
-                            KeyboardOpen = False : KeyboardStatus = 2 : Game.KeyboardCancelled = False
-                        ElseIf KeyboardOpen AndAlso Game.KeyboardText IsNot Nothing Then
-                            KeyboardOpen = False : KeyboardStatus = 1 : KeyboardResult = Game.KeyboardText : Game.KeyboardText = Nothing
-                        ElseIf KeyboardOpen Then
-                            ' No answer was given before the item: closed unanswered, as Escape would.
+                        If KeyboardOpen Then
+                            ' Cancelled, or no answer given before the item: closed unanswered, as Escape would.
                             KeyboardOpen = False : KeyboardStatus = 2
+                            If Game.KeyboardCancelled Then
+                                Game.KeyboardCancelled = False
+                            ElseIf Game.KeyboardText IsNot Nothing Then
+                                KeyboardStatus = 1 : KeyboardResult = Game.KeyboardText : Game.KeyboardText = Nothing
+                            End If
                         End If
                         Return KeyboardStatus
                     Case Hash.GET_ONSCREEN_KEYBOARD_RESULT : Return KeyboardResult
