@@ -224,12 +224,13 @@ Partial Public Class HULKv
                     End If
                 End If
                 ' Only below 8 m/s is the crouch played. The script is blocked in these wait loops
-                ' until the animation starts and then runs past 0.3.
+                ' until the animation starts (for at most 1 s) and then runs past 0.3.
                 If velocity.Length < 8.0F Then
                     hulk.Task.ClearAllImmediately()
                     customModelPropTick(True)
                     anim_playPedAnim(hulk, HULKv.df.dict, "pickup", 8.0#, animFlags.normal, False)
-                    Do While Not anim_isPlayingPedAnim(hulk, HULKv.df.dict, "pickup", 1.0#)
+                    Dim t As Integer = GTA.Game.GameTime
+                    Do While Not anim_isPlayingPedAnim(hulk, HULKv.df.dict, "pickup", 1.0#) AndAlso GTA.Game.GameTime - t < 1000
                         GTA.Script.Wait(10)
                     Loop
                     If pTargetPos = GTA.Math.Vector3.Zero AndAlso Not Exists(ir) AndAlso Not Exists(gs) Then
@@ -547,13 +548,14 @@ Partial Public Class HULKv
                         Throw New Exception("timeout")
                     End If
                     If obj.Velocity.Length < vTargetForce.Length Then
-                        ' Objects are detached with a small explosion, gy is stamped, and their
+                        ' Objects are detached with a small explosion once, gy is stamped, and their
                         ' velocity is set directly before the force is applied.
                         If isObject(obj) Then
                             If canDetach Then
                                 obj.Detach()
                                 addExplosion(obj.Position, TExplosionType.Car, 0.1, 0, False, False, Nothing)
                                 gy = Now
+                                canDetach = False
                             End If
                             obj.Velocity = vTargetForce
                         End If

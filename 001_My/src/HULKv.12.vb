@@ -86,12 +86,12 @@ Partial Public Class HULKv
                         groundSpotSchedule = animTime
                     End If
                     If (chargeTime > -1) Then
-                        ' Near chargeTime the factor falls by 0.1 per tick until at or below 0.05,
-                        ' then is set to 0.05, holding the pose. Elsewhere it rises by 0.1 per
-                        ' tick back to 1. A chargeTime of -1 skips this.
+                        ' Near chargeTime the factor falls by 0.1 per tick, to no less than 0.05,
+                        ' holding the pose. Elsewhere it rises by 0.1 per tick back to 1. A
+                        ' chargeTime of -1 skips this.
                         If (System.Math.Abs(animTime - chargeTime) < 0.017) Then
                             If (meleeSpeedBuffer > 0.05) Then
-                                meleeSpeedBuffer -= 0.1
+                                meleeSpeedBuffer = System.Math.Max(0.05, meleeSpeedBuffer - 0.1)
                             Else
                                 meleeSpeedBuffer = 0.05
                             End If
@@ -130,7 +130,7 @@ Partial Public Class HULKv
                     If (holdTime > -1) Then
                         If (System.Math.Abs(animTime - holdTime) < 0.017) Then
                             If (meleeSpeedBuffer > 0.01) Then
-                                meleeSpeedBuffer -= 0.1
+                                meleeSpeedBuffer = System.Math.Max(0.01, meleeSpeedBuffer - 0.1)
                             Else
                                 meleeSpeedBuffer = 0.01
                             End If

@@ -423,6 +423,7 @@ Partial Public Class HULKv
                 Dim currentHeading As Double = directionToHeading(Vector3.Normalize(forwardVel))
 
                 Dim difHeading As Double = System.Math.Abs(suggestedHeading - currentHeading)
+                If difHeading > 180 Then difHeading = 360 - difHeading
 
                 ' Allowed heading error is 160 degrees for a player and 65 otherwise.
                 If bPlayer AndAlso difHeading < 160 OrElse difHeading < 65 Then

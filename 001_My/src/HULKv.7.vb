@@ -160,8 +160,8 @@ Partial Public Class HULKv
                             Me.entLifted.IsVisible = True
 
                             Me.entLifted.ResetAlpha()
-                            Me.entLifted = Nothing
                             Me.cancelThrow()
+                            Me.entLifted = Nothing
                         End If
                     End If
                     Exit Sub

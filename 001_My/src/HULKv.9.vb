@@ -34,7 +34,7 @@ Partial Public Class HULKv
                         allowRagdoll(hulk)
                         setPedToRagdoll(hulk, 2000, 2000, 0, True, True, False)
                         hulk.ApplyForce(vehVelocity * 2.0F, Vector3.WorldNorth + Vector3.WorldEast)
-                        lv(veh)
+                        veh = lv(veh)
                     End If
                 End If
                 hulkPos = hulk.Position
@@ -45,7 +45,7 @@ Partial Public Class HULKv
                 force = System.Math.Max(1.0F, velocity.Length) * Vector3.Normalize(veh.Position - hulkPos)
                 fallPoint = Native.Function.Call(Of Vector3)(CType(2482816124249826099UL, Hash), veh, hulkPos.X, hulkPos.Y, hulkPos.Z)
                 direction = Vector3.Normalize(veh.Velocity)
-                If direction.Length > 10.0F AndAlso System.Math.Abs(headingDiff(directionToHeading(direction), directionToHeading(Vector3.Normalize(force)))) > 90 Then
+                If veh.Velocity.Length > 10.0F AndAlso System.Math.Abs(headingDiff(directionToHeading(direction), directionToHeading(Vector3.Normalize(force)))) > 90 Then
                     veh.Velocity = Vector3.Zero
                     If Not hv Then
                         veh.ApplyForce(Vector3.WorldUp, Vector3.WorldNorth * (-20.0F))
@@ -98,7 +98,8 @@ Partial Public Class HULKv
                             vehModel = nearVeh.Model
                             vehVelocity = nearVeh.Velocity
                             livery = nearVeh.Livery
-                            savedColor = nearVeh.SecondaryColor
+                            savedColor = nearVeh.PrimaryColor
+                            otherColor = nearVeh.SecondaryColor
                             customPrimary = nearVeh.CustomPrimaryColor
                             customSecondary = nearVeh.CustomSecondaryColor
 
@@ -157,7 +158,7 @@ Partial Public Class HULKv
 
                             BHAAA.Add(newVeh.Handle)
 
-                            Dim effect As New TThrownTrain(veh)
+                            Dim effect As New TThrownTrain(newVeh)
                         End If
                     Catch ex As Exception
 
@@ -173,7 +174,8 @@ Partial Public Class HULKv
                 vehVelocity = veh.Velocity
                 livery = veh.Livery
                 livery = veh.Livery
-                savedColor = veh.SecondaryColor
+                savedColor = veh.PrimaryColor
+                otherColor = veh.SecondaryColor
                 customPrimary = veh.CustomPrimaryColor
                 customSecondary = veh.CustomSecondaryColor
 
@@ -249,7 +251,7 @@ Partial Public Class HULKv
             fallPoint = Native.Function.Call(Of Vector3)(CType(2482816124249826099UL, Hash), veh, hulkPos.X, hulkPos.Y, hulkPos.Z)
             Dim direction As Vector3
             direction = Vector3.Normalize(veh.Velocity)
-            If direction.Length > 10.0F AndAlso System.Math.Abs(headingDiff(directionToHeading(direction), directionToHeading(Vector3.Normalize(force)))) > 90 Then
+            If veh.Velocity.Length > 10.0F AndAlso System.Math.Abs(headingDiff(directionToHeading(direction), directionToHeading(Vector3.Normalize(force)))) > 90 Then
                 veh.Velocity = Vector3.Zero
                 veh.ApplyForce(Vector3.WorldUp * CSng(getMassCoef(veh)), Vector3.WorldNorth * (-20.0F))
             Else

@@ -379,7 +379,7 @@ Partial Public Class HULKv
         GameplayCamera.StopShaking()
         Try
             ' The powers are swapped while the screen is faded out. If that throws, the Catch
-            ' shows the message but no fade-in is run.
+            ' shows the message and fades the screen back in.
             Game.FadeScreenOut(500)
             Wait(500)
             If B70AA IsNot Nothing Then
@@ -397,6 +397,7 @@ Partial Public Class HULKv
             End If
         Catch ex As Exception
             UI.ShowSubtitle("Error: " & ex.Message)
+            Game.FadeScreenIn(500)
         End Try
     End Sub
     Private Sub eu()
@@ -409,7 +410,7 @@ Partial Public Class HULKv
         ' With no second key set, the first key alone is enough.
         If e.KeyCode = cj Then
             If B40AA = Keys.None OrElse THelper._iskeyPressed(B40AA) Then
-                mMenu.closeMenu()
+                If mMenu.bMenuOn Then mMenu.closeMenu() Else mMenu.showMenu()
             End If
         End If
         If e.KeyCode = cs Then

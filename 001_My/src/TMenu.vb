@@ -111,7 +111,7 @@ Public Class TMenu
 
                         ' if reaches the last item, clean scroll and set back the cursor where it was
                         If mnScrollFirstItem > itens.Count - maxItensOnScreen Then
-                            mnScrollFirstItem = itens.Count - maxItensOnScreen
+                            mnScrollFirstItem = System.Math.Max(0, itens.Count - maxItensOnScreen)
 
                             If index > itens.Count - 1 Then index -= 1
                         End If
@@ -124,7 +124,8 @@ Public Class TMenu
 
             ElseIf e = Keys.Return Or e = Keys.NumPad5 Then
                 ' An item named "close" hides the menu, but its answerMode is still returned to
-                ' the caller.
+                ' the caller. With no items there is nothing to select.
+                If selectedItem() Is Nothing Then Return menuResult.none
                 If selectedItem().name = "close" Then closeMenu()
                 Return itens(index).answerMode
             ElseIf e = Keys.NumPad0 Then

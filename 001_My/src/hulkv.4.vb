@@ -16,7 +16,7 @@ Partial Public Class HULKv
 
             fy = Now
 
-            If THelper.Exists(ai_targetEntity) AndAlso liftEntStep = 0 Then
+            If THelper.Exists(ai_targetEntity) AndAlso liftEntStep = -1 Then
                 Dim targetPos = ai_targetEntity.Position
                 Dim targetDist = targetPos.DistanceTo(hulk.Position)
                 If targetDist < 4 AndAlso [me]() Then

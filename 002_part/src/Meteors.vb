@@ -194,7 +194,7 @@ Public Class Meteors
         If e.KeyCode = mShowMenuHotkey Then
             ' With no second key set, the menu hotkey alone is enough.
             If mShowMenuHotkeyTwo = Keys.None OrElse _iskeyPressed(mShowMenuHotkeyTwo) Then
-                mMenu.closeMenu()
+                If mMenu.bMenuOn Then mMenu.closeMenu() Else mMenu.showMenu()
             End If
         End If
         If e.KeyCode = mToggleHotkey Then
@@ -611,8 +611,9 @@ Public Class Meteors
             mLastPlayerPos = GTA.Game.Player.Character.Position
         End If
 
-        ' Any exception from a rock, including the one it throws when done, leads to detonate,
-        ' remove and RemoveAt. The loop runs backwards so RemoveAt keeps the lower indexes valid.
+        ' Any exception from a rock, including the one it throws when done, leads to detonate
+        ' (which does nothing for a rock that has already detonated), remove and RemoveAt. The
+        ' loop runs backwards so RemoveAt keeps the lower indexes valid.
         For i As Integer = mRocks.Count - 1 To 0 Step -1
 
             Try
@@ -1117,8 +1118,8 @@ Public Class Meteors
             Try
                 If Not bFXPending Then
 
-                    If bUseFireFXOnfall Then ptfx_stop(handlePtfxFall1)
-                    If bUseFireFX2Onfall OrElse mBigMeteorHashes.Contains(obj.Model.Hash) Then ptfx_stop(handlePtfxFall2)
+                    If bUseFireFXOnfall OrElse mBigMeteorHashes.Contains(obj.Model.Hash) Then ptfx_stop(handlePtfxFall1)
+                    If bUseFireFX2Onfall Then ptfx_stop(handlePtfxFall2)
 
                     If mBigMeteorHashes.Contains(obj.Model.Hash) Then
                         ptfx_stop(handlePtfxColl1)
@@ -1176,8 +1177,8 @@ Public Class Meteors
 
         ''' <summary>
         ''' Advances one rock by a frame. Once it has detonated, it throws 50 ms later. The catch in
-        ''' Form_Tick then detonates, removes and drops it from mRocks, so the exception is how a
-        ''' finished rock leaves the list.
+        ''' Form_Tick then removes it and drops it from mRocks (detonate does nothing a second
+        ''' time), so the exception is how a finished rock leaves the list.
         ''' </summary>
         Public Sub tick()
             If bExploded Then
@@ -1279,6 +1280,7 @@ Public Class Meteors
 
         Public Sub detonate()
             Try
+                If bExploded Then Return
 
                 If blipExists(rockBlip) Then rockBlip.Remove()
 
@@ -1441,7 +1443,7 @@ Public Class Meteors
                     Dim chkLowBound As Integer = 2
                     Dim chkHighBound As Integer = 6
                     If bBig Then
-                        chkHighBound = 4
+                        chkLowBound = 4
                         chkHighBound = 8
                     End If
                     ' Next excludes its upper bound and the loop below runs to numP inclusive, so
@@ -1601,6 +1603,7 @@ Public Class Meteors
                     Else
                         train.MarkAsNoLongerNeeded()
                     End If
+                    Throw New Exception("released")
                 End If
 
                 If vel.Length() > 0.2 Then

@@ -118,6 +118,25 @@ Public Class EnemyTests
     End Sub
 
     <Fact>
+    Public Sub TargetInReachIsAttackedOnTheWayToAPickup()
+        SpawnEnemy(New Vector3(30, 0, 0))
+        ' His choices are random; one seed makes them the same every run.
+        GetType(HULKv).GetField("cg", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, New Random(0))
+        Dim ped As Ped = NewPed(30, 14, 8)
+        ped.FreezePosition = True
+        Dim car As Vehicle = World.CreateVehicle(New Model("blista"), New Vector3(45, 0, 0))
+        Dim clock As Stopwatch = Stopwatch.StartNew()
+        Do While Not GoesTo(car) AndAlso clock.ElapsedMilliseconds < 5000
+            Run(h, 50)
+        Loop
+        ' Still out of reach, but within 4 m of him.
+        ped.Position = hulk.Position + New Vector3(0, 1, 3.2F)
+        Dim n As Integer = Native.Function.Calls.Count
+        Run(h, 1500)
+        Assert.Contains(Native.Function.Calls.Skip(n).ToList(), Function(c) c.Hash = Hash.TASK_PLAY_ANIM AndAlso c.Args(0) Is hulk AndAlso CStr(c.Args(1)).StartsWith("melee"))
+    End Sub
+
+    <Fact>
     Public Sub KilledAtOneBlowRespawnsNearBy()
         SpawnEnemy(New Vector3(30, 0, 0))
         Run(h, 200)

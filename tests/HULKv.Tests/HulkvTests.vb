@@ -54,7 +54,7 @@ Public Class HulkvTests
     End Sub
 
     <Fact>
-    Public Sub SharedIniRequestOpensMenuAndOnlyTheFullHotkeyClosesIt()
+    Public Sub SharedIniRequestOpensMenuAndOnlyTheFullHotkeyClosesAndOpensIt()
         Dim h As HULKv = Start()
         File.AppendAllText("scripts/FenvoVia.ini", "[display]" & vbLf & "menu=HULKv" & vbLf)
         Run(h, 1100)
@@ -63,8 +63,31 @@ Public Class HulkvTests
         Assert.True(h.mMenu.bMenuOn)
         Game.PressKey(Keys.LControlKey)
         Press(h, Keys.N)
-        Game.ReleaseKey(Keys.LControlKey)
         Assert.False(h.mMenu.bMenuOn)
+        Press(h, Keys.N)
+        Game.ReleaseKey(Keys.LControlKey)
+        Assert.True(h.mMenu.bMenuOn)
+    End Sub
+
+    <Fact>
+    Public Sub MenuWithoutLoopStopsOnItsLastItemAndAnEmptyMenuSelectsNothing()
+        NewGame()
+        Dim m As New TMenu("title") With {.bLoopList = False, .userInputTimer = Now.AddSeconds(-1)}
+        For Each name As String In {"a", "b", "c"}
+            m.addItem(name, name)
+        Next
+        m.showMenu()
+        For i As Integer = 1 To 3
+            m.keyDown(Keys.Down)
+        Next
+        m.keyDown(Keys.Up)
+        m.menuTick()
+        World.Advance()
+        ' The highlighted item is drawn after the others.
+        Assert.Contains("[host] screen: a | c | b | title", UI.Messages)
+        Dim empty As New TMenu("empty") With {.userInputTimer = Now.AddSeconds(-1)}
+        empty.showMenu()
+        Assert.Equal(TMenu.menuResult.none, empty.keyDown(Keys.Return))
     End Sub
 
     <Fact>

@@ -150,6 +150,22 @@ Public Class PowersTests
     End Sub
 
     <Fact>
+    Public Sub ThrowThatNeverGetsUnderWayDropsTheEntity()
+        Dim h As HULKv = Start()
+        Dim e As Entity = Spawn("prop", New Vector3(0, 1.2F, 0))
+        Run(h, 500)
+        Hold(h, Keys.E, 100)
+        Run(h, 2500)
+        Game.PressControl(24, 100)
+        ' The throw animation is cut off after every frame, so each restart of it fails too.
+        For i As Integer = 1 To 120
+            Run(h, 16)
+            Game.Player.Character.Task.ClearAllImmediately()
+        Next
+        Assert.False(e.IsAttached())
+    End Sub
+
+    <Fact>
     Public Sub LampPoleBecomesHandWeaponAndEDiscardsIt()
         Dim h As HULKv = Start()
         Hold(h, Keys.E, 100)

@@ -75,6 +75,11 @@ Public Class MeteorsTests
         m.mMenu.showMenu()
         Press(m, Keys.NumPad0)
         Assert.False(m.mMenu.bMenuOn)
+        ' The hotkey opens a closed menu.
+        Game.PressKey(Keys.LControlKey)
+        Press(m, Keys.N)
+        Game.ReleaseKey(Keys.LControlKey)
+        Assert.True(m.mMenu.bMenuOn)
     End Sub
 
     <Fact>
@@ -91,6 +96,10 @@ Public Class MeteorsTests
         Assert.False(m.mMenu.bMenuOn)
         Run(m, 7000)
         Assert.NotEmpty(World.Explosions)
+        ' Each rock detonates once: its blast effect is started on it once.
+        Dim blasted As Object() = [Function].Calls.ToArray().Where(Function(c) c.Hash = Hash.START_PARTICLE_FX_NON_LOOPED_ON_ENTITY AndAlso CStr(c.Args(0)) = "scr_agency3b_heli_expl").Select(Function(c) c.Args(1)).ToArray()
+        Assert.NotEmpty(blasted)
+        Assert.Equal(blasted.Length, blasted.Distinct().Count())
         ' A hit train and every train near it are replaced by new ones.
         Assert.DoesNotContain(trains, Function(t) Entity.Exists(t))
         Assert.Equal(trains.Count, World.GetAllVehicles().Count(Function(v) v.Model = trains(0).Model))
