@@ -121,7 +121,7 @@ Public Class EnemyTests
     Public Sub TargetInReachIsAttackedOnTheWayToAPickup()
         SpawnEnemy(New Vector3(30, 0, 0))
         ' His choices are random; one seed makes them the same every run.
-        GetType(HULKv).GetField("cg", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, New Random(0))
+        HulkvState.SeedRandom()
         Dim ped As Ped = NewPed(30, 14, 8)
         ped.FreezePosition = True
         Dim car As Vehicle = World.CreateVehicle(New Model("blista"), New Vector3(45, 0, 0))

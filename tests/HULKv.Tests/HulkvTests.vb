@@ -16,6 +16,11 @@ Public Module HulkvState
         CType(GetType(HULKv).GetField("C70A1", f).GetValue(Nothing), IList).Clear()
     End Sub
 
+    ' HULKv's random choices (cg), seeded so they are the same every run.
+    Public Sub SeedRandom()
+        GetType(HULKv).GetField("cg", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, New Random(0))
+    End Sub
+
     ' A started HULKv with the player's powers on, toggled with F5 as a player would.
     Public Function StartWithPowers(Optional freshGame As Boolean = True) As HULKv
         Clear()

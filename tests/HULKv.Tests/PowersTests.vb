@@ -98,7 +98,7 @@ Public Class PowersTests
         Dim pr As Entity = Spawn("prop_bin_01a", New Vector3(0, 1.6F, 1))
         pr.FreezePosition = True
         ' The melee moves come in random order; one seed gives the same order every run.
-        GetType(HULKv).GetField("cg", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, New Random(0))
+        HulkvState.SeedRandom()
         ' The target scan runs every 20th tick (a third of a second at 60 ticks a second).
         Run(h, 500)
         Game.PressControl(24, 100)

@@ -70,16 +70,13 @@ Public Class MeteorsTests
         Assert.True(m.mMenu.bMenuOn)
         Game.PressKey(Keys.LControlKey)
         Press(m, Keys.N)
-        Game.ReleaseKey(Keys.LControlKey)
-        Assert.False(m.mMenu.bMenuOn)
-        m.mMenu.showMenu()
-        Press(m, Keys.NumPad0)
         Assert.False(m.mMenu.bMenuOn)
         ' The hotkey opens a closed menu.
-        Game.PressKey(Keys.LControlKey)
         Press(m, Keys.N)
         Game.ReleaseKey(Keys.LControlKey)
         Assert.True(m.mMenu.bMenuOn)
+        Press(m, Keys.NumPad0)
+        Assert.False(m.mMenu.bMenuOn)
     End Sub
 
     <Fact>
