@@ -104,6 +104,7 @@ Public Class EnemyTests
     <Fact>
     Public Sub VehicleIsPickedUp()
         SpawnEnemy(New Vector3(30, 0, 0))
+        HulkvState.SeedRandom()
         ' A target the hulk cannot reach makes him look for something to throw.
         Dim ped As Ped = NewPed(30, 14, 8)
         ped.FreezePosition = True
