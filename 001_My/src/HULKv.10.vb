@@ -6,7 +6,7 @@ Imports System.Windows.Forms
 Partial Public Class HULKv
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class THulk
 
         Shared fh As Boolean
 

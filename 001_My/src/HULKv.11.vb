@@ -4,7 +4,7 @@ Imports GTA.Native
 Partial Public Class HULKv
     Inherits GTA.Script
 
-    Partial Private Class a
+    Partial Private Class THulk
 
         Private Sub createAnchorProp()
             If Not Exists(B7AAA) Then

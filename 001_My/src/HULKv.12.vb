@@ -254,8 +254,8 @@ Partial Public Class HULKv
         ''' <summary>
         ''' Returns the entry in HULKv.C70A1 whose hulk is this user, or Nothing if none matches.
         ''' </summary>
-        Private Function getHulkInstance() As a
-            For Each instance As a In HULKv.C70A1
+        Private Function getHulkInstance() As THulk
+            For Each instance As THulk In HULKv.C70A1
                 If (THelper.Exists(instance.hulk) AndAlso instance.hulk.Handle = user.Handle) Then
                     Return instance
                 End If
@@ -272,8 +272,8 @@ Partial Public Class HULKv
             user.Task.ClearAnimation(attackAnimDict.dict, anim)
             THelper.enablePedAmbAnims(user)
 
-            Dim found As a
-            For Each instance As a In HULKv.C70A1
+            Dim found As THulk
+            For Each instance As THulk In HULKv.C70A1
                 If (instance.hulk.Handle = user.Handle) Then
                     found = instance
                     found.madAmount += (0.2 * HULKv.cg.NextDouble())

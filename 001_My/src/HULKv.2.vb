@@ -6,7 +6,7 @@ Imports System.Drawing
 Partial Public Class HULKv
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class THulk
         Private tickSinceLastJump As Double
         Private listHandlesIgnore As New List(Of Integer)
         Private ai_targetEntity As Entity

@@ -16,7 +16,7 @@ Imports Un4seen.Bass
 Partial Public Class HULKv
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class THulk
 
         ''' <summary>
         ''' Keeps the current target if it still exists. Otherwise the order is: a ped that damaged

@@ -5,7 +5,7 @@ Imports GTA
 Partial Public Class HULKv
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class THulk
 
         Private Shared CGAA1 As New List(Of TVehicleImpact)
         Private Shared CHAA1 As New List(Of TThrownTrain)

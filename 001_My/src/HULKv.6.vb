@@ -8,7 +8,7 @@ Imports Un4seen.Bass.AddOn.Tags
 
 Partial Public Class HULKv
     Inherits Script
-    Partial Private Class a
+    Partial Private Class THulk
         Private Shared ii As New List(Of Integer)
         Private Sub lk()
             THelper.playSoundFromEntity(-1, "CAR_DROP_WRAP", hulk, "")
@@ -177,9 +177,9 @@ Partial Public Class HULKv
                         ' Constructed with 0.34 when the projectile is a ped and 1.0 otherwise;
                         ' the instance is not kept.
                         If (THelper.isPed(ig)) Then
-                            Dim hitEffect As New a.TVehicleImpact(v, 0.34)
+                            Dim hitEffect As New THulk.TVehicleImpact(v, 0.34)
                         Else
-                            Dim hitEffect As New a.TVehicleImpact(v, 1.0)
+                            Dim hitEffect As New THulk.TVehicleImpact(v, 1.0)
                         End If
                     End If
                 Next

@@ -5,7 +5,7 @@ Imports GTA.Native
 Partial Public Class HULKv
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class THulk
 
 #Region "Force Unstuck"
 

@@ -5,7 +5,7 @@ Imports GTA.Native
 Partial Public Class HULKv
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class THulk
 
         ''' <summary>
         ''' Ground-slam state machine driven by ij. -1 is idle, 0 starts the wind-up anim, 1 holds

@@ -8,7 +8,7 @@ Imports THelper
 Partial Public Class HULKv
     Inherits Script
 
-    Partial Private Class a
+    Partial Private Class THulk
 
         Private Sub lu(ent As Entity)
             Dim touchedByHulk As Boolean

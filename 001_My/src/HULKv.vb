@@ -38,7 +38,7 @@ Partial Public Class HULKv
     Private C50A1 As Keys = Keys.E
 
 
-    Partial Private Class a
+    Partial Private Class THulk
 
         Public bPlayer As Boolean
 
@@ -251,8 +251,8 @@ Partial Public Class HULKv
 
     Shared B60AA As THelper.TAnimDict
     Shared C60A1 As THelper.TAnimDict
-    Shared B70AA As a = Nothing
-    Shared C70A1 As New List(Of a)
+    Shared B70AA As THulk = Nothing
+    Shared C70A1 As New List(Of THulk)
     Shared cv As Model
     Shared cw As Model
     Shared cx As Model
@@ -387,7 +387,7 @@ Partial Public Class HULKv
                 B70AA = Nothing
                 UI.ShowSubtitle("HULK powers OFF")
             Else
-                B70AA = New a(Game.Player.Character)
+                B70AA = New THulk(Game.Player.Character)
                 UI.ShowSubtitle("HULK powers ON")
             End If
             Wait(300)
@@ -401,7 +401,7 @@ Partial Public Class HULKv
         End Try
     End Sub
     Private Sub eu()
-        Dim Hulk As a = New a(Nothing)
+        Dim Hulk As THulk = New THulk(Nothing)
         UI.ShowSubtitle("Hulk enemy created!")
     End Sub
     Public Sub Form_KeyUp(sender As Object, e As KeyEventArgs) Handles Me.KeyUp

@@ -4,7 +4,7 @@ Imports GTA
 Partial Public Class HULKv
     Inherits Script
 
-    Private Partial Class a
+    Private Partial Class THulk
 
         Public hulk As Ped
         Private fp As Entity
