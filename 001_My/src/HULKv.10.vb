@@ -135,7 +135,7 @@ Partial Public Class HULKv
 
                         jl = True
                         C10A1 = forwardVel.Length()
-                        If C70A1.Count < 4 Then
+                        If hulkList.Count < 4 Then
                             ' Pitch follows forward speed, clamped to the range -25 to -15
                             ' degrees. At 20 m/s the pitch is -20, and 5 m/s still gives -15.
                             hulk.Rotation = New Vector3(System.Math.Max(-25, System.Math.Min(-15, C10A1 * -1)), hulk.Rotation.Y, hulk.Rotation.Z)
@@ -157,10 +157,10 @@ Partial Public Class HULKv
                             Dim facing As Vector3, target As Vector3
                             facing = RotationToDirection(hulk.Rotation)
                             target = RotationToDirection(GameplayCamera.Rotation)
-                            If ew() Then target = RotationToDirection(hulk.Rotation)
+                            If isLookingBehind() Then target = RotationToDirection(hulk.Rotation)
                             ' Each tick turns the heading a quarter of the way toward the camera
-                            ' direction. When ew() is true the target is the ped's own facing, so
-                            ' it does not turn.
+                            ' direction. When isLookingBehind() is true the target is the ped's own
+                            ' facing, so it does not turn.
                             facing += ((target - facing) * 0.25)
                             hulk.Rotation = New Vector3(hulk.Rotation.X, hulk.Rotation.Y, directionToRotation(facing, 0).Z)
                             If isButtonPressed(controls.INPUT_MOVE_DOWN_ONLY) Then
@@ -293,7 +293,7 @@ Partial Public Class HULKv
                             ' A faster fall puts the explosion closer. A peak of 30 m/s puts it 35
                             ' m below, and without gt that depth is multiplied by 5, to 175 m.
                             addExplosion(hulk.Position + Vector3.WorldDown * System.Math.Max(1, 65 - B10AA), TExplosionType.Tanker, 0.1, 1, False, True, hulk)
-                            madAmount += 0.5 * cg.NextDouble()
+                            madAmount += 0.5 * mRandom.NextDouble()
                         Else
                             addExplosion(hulk.Position + Vector3.WorldDown * System.Math.Max(1, (65 - B10AA) * 5), TExplosionType.Tanker, 0.1, 1, False, True, Nothing)
                         End If
@@ -342,7 +342,7 @@ Partial Public Class HULKv
                                         Dim door As Int16 = 0
 
                                         Do
-                                            If cg.NextDouble() < 0.5 Then
+                                            If mRandom.NextDouble() < 0.5 Then
                                                 C.BreakDoor(door)
                                             End If
                                             door += 1
@@ -403,7 +403,7 @@ Partial Public Class HULKv
                             End Try
                         Next
 
-                        If Not cn Then
+                        If Not bImpactsLeavePropsAlone Then
 
                             For Each obj As Entity In World.GetNearbyProps(hulk.Position, System.Math.Min(20, 10 * impactScale))
                                 Try

@@ -156,8 +156,8 @@ Partial Public Class HULKv
                         increaseJump()
                         Return
                     End If
-                    ' The player's target entity is dropped unless HULKv.ed is set.
-                    If bPlayer AndAlso Not HULKv.ed Then pTargetEnt = Nothing
+                    ' The player's target entity is dropped unless HULKv.bAimPressed is set.
+                    If bPlayer AndAlso Not HULKv.bAimPressed Then pTargetEnt = Nothing
                 End If
                 If isLifting() Then leaveLiftedEntity()
                 ' A leap is refused while hm is set or ij is not -1.
@@ -169,7 +169,7 @@ Partial Public Class HULKv
                 jy = 0
                 jj = 0.0#
                 Dim jumpDir As GTA.Math.Vector3 = kr(Nothing)
-                If bPlayer AndAlso Not HULKv.ew() Then jumpDir = GTA.GameplayCamera.Direction
+                If bPlayer AndAlso Not HULKv.isLookingBehind() Then jumpDir = GTA.GameplayCamera.Direction
                 Dim curVel As GTA.Math.Vector3 = velocity
                 ' Speed is capped at 80 before it is used below.
                 If curVel.Length > 80.0F Then curVel = GTA.Math.Vector3.Normalize(curVel) * 80.0F
@@ -234,7 +234,7 @@ Partial Public Class HULKv
                         GTA.Script.Wait(10)
                     Loop
                     If pTargetPos = GTA.Math.Vector3.Zero AndAlso Not Exists(ir) AndAlso Not Exists(gs) Then
-                        If bPlayer AndAlso Not HULKv.ew() Then
+                        If bPlayer AndAlso Not HULKv.isLookingBehind() Then
                             hulk.Heading = CSng(directionToHeading(GTA.GameplayCamera.Direction))
                         Else
                             hulk.Heading = CSng(directionToHeading(kr(Nothing)))
@@ -278,7 +278,7 @@ Partial Public Class HULKv
                 ' The model swap replaces the player's ped. The wait lets it settle before clothes
                 ' and weapons are restored by the new model's hash, and hulk is reassigned to the
                 ' new ped.
-                Native.Function.Call(Hash.SET_PLAYER_MODEL, GTA.Game.Player, HULKv.cx.Hash)
+                Native.Function.Call(Hash.SET_PLAYER_MODEL, GTA.Game.Player, HULKv.originalPlayerModel.Hash)
                 GTA.Script.Wait(500)
                 restoreUserClothes(GTA.Game.Player.Character, GTA.Game.Player.Character.Model.Hash)
                 restorePedWeapons(GTA.Game.Player.Character, GTA.Game.Player.Character.Model.Hash)

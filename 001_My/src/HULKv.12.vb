@@ -252,10 +252,10 @@ Partial Public Class HULKv
         End Sub
 
         ''' <summary>
-        ''' Returns the entry in HULKv.C70A1 whose hulk is this user, or Nothing if none matches.
+        ''' Returns the entry in HULKv.hulkList whose hulk is this user, or Nothing if none matches.
         ''' </summary>
         Private Function getHulkInstance() As THulk
-            For Each instance As THulk In HULKv.C70A1
+            For Each instance As THulk In HULKv.hulkList
                 If (THelper.Exists(instance.hulk) AndAlso instance.hulk.Handle = user.Handle) Then
                     Return instance
                 End If
@@ -273,16 +273,16 @@ Partial Public Class HULKv
             THelper.enablePedAmbAnims(user)
 
             Dim found As THulk
-            For Each instance As THulk In HULKv.C70A1
+            For Each instance As THulk In HULKv.hulkList
                 If (instance.hulk.Handle = user.Handle) Then
                     found = instance
-                    found.madAmount += (0.2 * HULKv.cg.NextDouble())
+                    found.madAmount += (0.2 * HULKv.mRandom.NextDouble())
                 End If
             Next
         End Sub
         Private Sub hitPed(ByVal victimPed As Ped)
             THelper.applyPedBloogDamage(victimPed, "BigRunOverByVehicle")
-            Dim dmg As Integer = damage + HULKv.cg.Next(-10, 11)
+            Dim dmg As Integer = damage + HULKv.mRandom.Next(-10, 11)
             THelper.damagePed(victimPed, dmg * THelper.targetDamCoef(victimPed), 1)
             If (victimPed.IsAttached()) Then
                 victimPed.Detach()
@@ -299,7 +299,7 @@ Partial Public Class HULKv
             Dim victim As THelper.TVictim = New THelper.TVictim(victimPed)
             victim.flightDir = vOffset
             victim.hitForceCoef = MELEE_SPEED_COEF
-            HULKv.eo.Add(victim)
+            HULKv.victimList.Add(victim)
 
             Dim veh As Vehicle = victimPed.CurrentVehicle
             ' Riders of the same bike or bicycle within 15 m of the victim are made to leave it
@@ -322,7 +322,7 @@ Partial Public Class HULKv
             Dim pushDir As Vector3 = Vector3.Normalize(hitPos - Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, 0, 0, 0))
             vOffset += pushDir
             For door As Short = 0 To 7
-                If (HULKv.cg.NextDouble() < 0.5) Then
+                If (HULKv.mRandom.NextDouble() < 0.5) Then
                     veh.BreakDoor(CType(door, VehicleDoor))
                 End If
             Next
@@ -333,7 +333,7 @@ Partial Public Class HULKv
             Dim victim As THelper.TVictim = New THelper.TVictim(veh)
             victim.flightDir = vOffset
             victim.hitForceCoef = MELEE_SPEED_COEF
-            HULKv.eo.Add(victim)
+            HULKv.victimList.Add(victim)
             THelper.ptfx_triggerOnPedBone(user, CInt(fxBone), "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 2.5)
 
             ' Same rider handling as in hitPed, but the 15 m search is centred on the user.
@@ -368,7 +368,7 @@ Partial Public Class HULKv
             Dim victim As THelper.TVictim = New THelper.TVictim(hitObject)
             victim.flightDir = vOffset
             victim.hitForceCoef = MELEE_SPEED_COEF
-            HULKv.eo.Add(victim)
+            HULKv.victimList.Add(victim)
             THelper.ptfx_triggerOnPedBone(user, CInt(fxBone), "bul_carmetal", "scr_fbi5a", Vector3.Zero, Vector3.Zero, 2.5)
         End Sub
 
@@ -394,7 +394,7 @@ Partial Public Class HULKv
             user.Task.ClearAllImmediately()
             THelper.anim_playPedAnim(user, attackAnimDict.dict, anim, 8, CType(flags, THelper.animFlags), False)
 
-            HULKv.B5AAA(user.Handle)
+            HULKv.escalateWantedLevel(user.Handle)
             If (THelper.Exists(target)) Then
                 targetOrigPos = target.Position
                 Dim toTarget As Vector3 = Vector3.Normalize(targetOrigPos - user.Position)

@@ -331,7 +331,7 @@ Partial Public Class HULKv
             If bPlayer Then Return
 
             ' iCounter advances by the estimated tick length and wraps to 0 at 20000.
-            iCounter = iCounter + HULKv.ck
+            iCounter = iCounter + HULKv.mInterval
             If iCounter >= 20000 Then iCounter = 0
 
             checkPickupTarget()

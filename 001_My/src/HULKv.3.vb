@@ -152,14 +152,14 @@ Partial Public Class HULKv
 
             ' The ElseIf makes a second random draw, so this branch runs about 0.8 × 0.7 = 56% of
             ' the time, not 50%.
-            If cg.NextDouble() < 0.2 Then
+            If mRandom.NextDouble() < 0.2 Then
 
                 If ((isVehicle(ai_targetEntity) AndAlso DirectCast(ai_targetEntity, Vehicle).IsOnAllWheels) OrElse (isPed(ai_targetEntity) AndAlso Not ai_targetEntity.IsInAir)) AndAlso
                    Not ai_targetEntity.IsInWater Then
                     setPickupTarget(ai_targetEntity, False)
                 End If
 
-            ElseIf cg.NextDouble() < 0.7 Then
+            ElseIf mRandom.NextDouble() < 0.7 Then
 
                 If isPed(ai_targetEntity) AndAlso Not ai_targetEntity.IsInAir AndAlso Not ai_targetEntity.IsInWater Then
                     ai_pickupEntTarget = THelper.getClosestVehicle(hulk, hulk.Position, 20)
@@ -268,7 +268,7 @@ Partial Public Class HULKv
             ' A thunderclap can happen at most once per 35 s, with a 10% chance per call. When
             ' chosen, it widens the attack range from 10 to 20.
             If Not isLifting() AndAlso Not Exists(baseball) AndAlso distance > 2 AndAlso (Now.Subtract(ai_tickLastThunderClapTry).TotalMilliseconds > 35000) Then
-                If cg.NextDouble() < 0.1 Then
+                If mRandom.NextDouble() < 0.1 Then
                     thunderClap = True
                     attackRange = 20
                 End If
@@ -320,8 +320,8 @@ Partial Public Class HULKv
                 Dim candidates As New List(Of Entity)
                 nearVehicle = getClosestVehicle(hulk, hulk.Position, ai_targetEntity.Position.DistanceTo(hulk.Position) * weaponRange)
                 nearPed = getClosestPed(hulk, hulk.Position, ai_targetEntity.Position.DistanceTo(hulk.Position) * weaponRange)
-                ' Only the first prop type in dr with a match nearby is used.
-                For Each liftProp In dr
+                ' Only the first prop type in liftPropHashList with a match nearby is used.
+                For Each liftProp In liftPropHashList
                     nearProp = getClosestProp(liftProp.hash, hulk.Position, ai_targetEntity.Position.DistanceTo(hulk.Position) * weaponRange * 2, False)
                     If Exists(nearProp) Then
                         candidates.Add(nearProp)

@@ -13,8 +13,9 @@ Partial Public Class HULKv
 
         Public Sub htick()
 
-            ' tickSinceLastJump accumulates ck and resets at 1000. The block below runs once per wrap.
-            tickSinceLastJump += ck
+            ' tickSinceLastJump accumulates mInterval and resets at 1000. The block below runs once per
+            ' wrap.
+            tickSinceLastJump += mInterval
 
             If tickSinceLastJump >= 1000 Then
 
@@ -45,10 +46,11 @@ Partial Public Class HULKv
                         bSuperHeavy = True
                     End If
 
-                    ' AndAlso binds tighter than OrElse. With cp = 1000, a non-player heals below
-                    ' 500 health, or below 950 when bSuperHeavy. A player heals below half of co.
-                    If Not bPlayer AndAlso (hulk.Health < cp * 0.5 OrElse bSuperHeavy AndAlso hulk.Health < cp * 0.95) _
-                            OrElse bPlayer AndAlso hulk.Health < co * 0.5 Then
+                    ' AndAlso binds tighter than OrElse. With enemyHulkHealth = 1000, a non-player heals
+                    ' below 500 health, or below 950 when bSuperHeavy. A player heals below half of
+                    ' playerHulkHealth.
+                    If Not bPlayer AndAlso (hulk.Health < enemyHulkHealth * 0.5 OrElse bSuperHeavy AndAlso hulk.Health < enemyHulkHealth * 0.95) _
+                            OrElse bPlayer AndAlso hulk.Health < playerHulkHealth * 0.5 Then
 
                         ' Base heal is 10 per cycle. The extra 100 below makes it 110.
                         hulk.Health += 10
@@ -64,7 +66,7 @@ Partial Public Class HULKv
                     End If
 
                     If Not bPlayer Then
-                        Native.Function.Call(Hash.SET_PED_RELATIONSHIP_GROUP_HASH, hulk, dv)
+                        Native.Function.Call(Hash.SET_PED_RELATIONSHIP_GROUP_HASH, hulk, relGroupHulks)
                     End If
 
                     If Not bPlayer Then
@@ -84,14 +86,14 @@ Partial Public Class HULKv
                                     eGPos = getGroundPos(eGPos + Vector3.WorldUp * 50) + Vector3.WorldUp
                                 End If
 
-                                Dim newPed As Ped = World.CreatePed(cy(cg.Next(0, cy.Count)), eGPos)
+                                Dim newPed As Ped = World.CreatePed(troopModelList(mRandom.Next(0, troopModelList.Count)), eGPos)
 
                                 If Exists(newPed) Then
 
                                     kz(newPed)
 
                                     ' 30% carbine, 70% assault rifle, each with 1000 rounds.
-                                    If cg.NextDouble() < 0.3 Then
+                                    If mRandom.NextDouble() < 0.3 Then
                                         Native.Function.Call(Hash.GIVE_WEAPON_TO_PED, newPed, getHashKey("WEAPON_CARBINERIFLE"), 1000, False, True)
                                     Else
                                         Native.Function.Call(Hash.GIVE_WEAPON_TO_PED, newPed, getHashKey("WEAPON_ASSAULTRIFLE"), 1000, False, True)
@@ -201,7 +203,7 @@ Partial Public Class HULKv
 
                     If bPlayer Then
                         disablePowers()
-                        B70AA = Nothing
+                        playerHulk = Nothing
 
                         hulk.Kill()
 
@@ -232,7 +234,7 @@ Partial Public Class HULKv
                         clearHeavyEnemy(hulk)
                         ' After deregistering, exit at once so nothing below touches this
                         ' instance.
-                        C70A1.Remove(Me)
+                        hulkList.Remove(Me)
 
                         Exit Sub
 
@@ -334,10 +336,10 @@ Partial Public Class HULKv
 
             End If
 
-            ' dp is a one-shot flag, so these assets are requested only once per set.
-            If dp Then
+            ' bRequestPtfxAssets is a one-shot flag, so these assets are requested only once per set.
+            If bRequestPtfxAssets Then
 
-                dp = False
+                bRequestPtfxAssets = False
 
                 ptfx_requestAsset("scr_finale2")
                 ptfx_requestAsset("scr_reconstructionaccident")
@@ -403,17 +405,17 @@ Partial Public Class HULKv
 
         Private Sub ld()
 
-            ' The boost needs ef and ee for a player, or hb, plus [me](), and the character must
-            ' be on the ground.
-            If (bPlayer AndAlso ef AndAlso ee OrElse hb) AndAlso [me]() AndAlso Not inAir Then
+            ' The boost needs bMoveUpPressed and bSprintPressed for a player, or hb, plus [me](), and
+            ' the character must be on the ground.
+            If (bPlayer AndAlso bMoveUpPressed AndAlso bSprintPressed OrElse hb) AndAlso [me]() AndAlso Not inAir Then
 
                 Dim direction As Vector3 = RotationToDirection(hulk.Rotation)
 
                 If bPlayer Then
                     direction = GameplayCamera.Direction
-                    ' A player steers by camera direction, reversed when ew() is true and
+                    ' A player steers by camera direction, reversed when isLookingBehind() is true and
                     ' flattened to the horizontal plane.
-                    If ew() Then
+                    If isLookingBehind() Then
                         direction *= -1
                     End If
                     direction.Z = 0
@@ -471,7 +473,7 @@ Partial Public Class HULKv
 
             gu = Now
 
-            Dim s As Double = cg.NextDouble()
+            Dim s As Double = mRandom.NextDouble()
 
             attachEntToEnt(baseball, hulk, 0, getPedBoneIndex(hulk, Bone.SKEL_R_Hand), BDAAA, New Vector3(-80, 90, 0), False, False, False, False, True)
 
@@ -516,7 +518,7 @@ Partial Public Class HULKv
                 hk = 0
             End If
 
-            If bPlayer AndAlso Not ew() Then
+            If bPlayer AndAlso Not isLookingBehind() Then
                 hulk.Heading = directionToHeading(GameplayCamera.Direction) + hk
             Else
                 hulk.Heading = directionToHeading(kr(Nothing)) + hk
@@ -647,7 +649,7 @@ Partial Public Class HULKv
                     If BEAAA.Count = 0 Then
                         Do While BEAAA.Count < attackSoundList.Count
 
-                            Dim i As Integer = cg.Next(0, attackSoundList.Count)
+                            Dim i As Integer = mRandom.Next(0, attackSoundList.Count)
 
                             If Not BEAAA.Contains(attackSoundList(i)) Then
                                 BEAAA.Add(attackSoundList(i))
@@ -673,7 +675,7 @@ Partial Public Class HULKv
         Private Function lh() As T3DSoundPlayer
             If shoutSoundList.Count > 0 Then
                 Try
-                    Return play3DSound(shoutSoundList(cg.Next(0, shoutSoundList.Count)), hulk.Position, False, bPlayer)
+                    Return play3DSound(shoutSoundList(mRandom.Next(0, shoutSoundList.Count)), hulk.Position, False, bPlayer)
                 Catch ex As Exception
 
                 End Try

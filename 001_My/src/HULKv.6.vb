@@ -18,9 +18,9 @@ Partial Public Class HULKv
             End If
             If (C1AA1()) Then
                 Dim newpos As Vector3 = (hulk.Position + GameplayCamera.Direction * 3.5)
-                ' NPCs, and the player when ew() is true, use kr's direction instead of the
+                ' NPCs, and the player when isLookingBehind() is true, use kr's direction instead of the
                 ' camera.
-                If (Not bPlayer OrElse ew()) Then
+                If (Not bPlayer OrElse isLookingBehind()) Then
                     newpos = (hulk.Position + kr(Nothing) * 3.5)
                 End If
                 ' Height is fixed at 3 m above the slammer whatever the camera pitch.
@@ -79,7 +79,7 @@ Partial Public Class HULKv
                                     pAttachedTo.Detach()
                                 End If
                                 THelper.setPedToRagdoll(pAttachedTo, 1000, 1000, 0, True, True, False)
-                                THelper.damagePed(pAttachedTo, cg.Next(100, 200) * THelper.targetDamCoef(pAttachedTo), 1)
+                                THelper.damagePed(pAttachedTo, mRandom.Next(100, 200) * THelper.targetDamCoef(pAttachedTo), 1)
                             ElseIf (THelper.isObject(pAttachedTo)) Then
                                 If (pAttachedTo.IsAttached()) Then
                                     pAttachedTo.Detach()
@@ -91,7 +91,7 @@ Partial Public Class HULKv
                                 ' are still tried.
                                 For o As Short = 0 To 7
                                     Try
-                                        If (cg.NextDouble() < 0.5) Then
+                                        If (mRandom.NextDouble() < 0.5) Then
                                             CType(pAttachedTo, Vehicle).BreakDoor(CType(o, VehicleDoor))
                                         End If
                                     Catch
@@ -114,7 +114,7 @@ Partial Public Class HULKv
         Public Sub thrownEnt(dir As Vector3, pTarget As Entity)
             ' thrownEntInProgress blocks a second throw while one is already under way.
             If (THelper.Exists(entLifted) AndAlso Not thrownEntInProgress) Then
-                B5AAA(hulk.Handle)
+                escalateWantedLevel(hulk.Handle)
                 thrownEntInProgress = True
                 hr = True
                 ii.Clear()
@@ -164,7 +164,7 @@ Partial Public Class HULKv
                         If (p.IsAttached()) Then
                             p.Detach()
                         End If
-                        THelper.damagePed(p, cg.Next(100, 200) * THelper.targetDamCoef(p), 1)
+                        THelper.damagePed(p, mRandom.Next(100, 200) * THelper.targetDamCoef(p), 1)
                         p.CanRagdoll = True
                         THelper.setPedToRagdoll(p, 2000, 2000, 0, True, True, False)
                     End If
@@ -208,7 +208,7 @@ Partial Public Class HULKv
                 entLifted = Nothing
                 THelper.anim_stopPedAnim(hulk, dj.dict, "balcony_fight_female", 2.0)
                 If (bPlayer) Then
-                    fa(True)
+                    releaseLiftCam(True)
                 End If
             End If
         End Sub
@@ -230,7 +230,7 @@ Partial Public Class HULKv
                 Return
             End If
             bLiftEnt_IsProp = THelper.isObject(ent)
-            bLiftEnt_IsLampPole = (bLiftEnt_IsProp AndAlso dq.Contains(ent.Model.Hash))
+            bLiftEnt_IsLampPole = (bLiftEnt_IsProp AndAlso lampPoleHashList.Contains(ent.Model.Hash))
             bLiftEnt_IsProToLift = (bLiftEnt_IsProp AndAlso Not bLiftEnt_IsLampPole AndAlso liftPropHashList_Contains(ent.Model.Hash))
             ' Props are liftable only when they are lamp poles or in the lift list.
             If (bLiftEnt_IsProp AndAlso Not bLiftEnt_IsLampPole AndAlso Not bLiftEnt_IsProToLift) Then

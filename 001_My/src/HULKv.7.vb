@@ -94,7 +94,7 @@ Partial Public Class HULKv
                         If animTime > 0.6542 Then
                             Me.cancelThrow()
 
-                            Me.madAmount += (0.5 * HULKv.cg.NextDouble)
+                            Me.madAmount += (0.5 * HULKv.mRandom.NextDouble)
                         ElseIf animTime > 0.1652 Then
                             ' hr makes the release happen only once, even though this branch runs
                             ' on every tick between 0.1652 and 0.6542.
@@ -127,11 +127,11 @@ Partial Public Class HULKv
                                     Dim affectedObject As New THelper.TVictim(Me.entLifted)
 
                                     ' Non-ped entities are not launched here. They are queued in
-                                    ' eo with a direction and a target speed of 50.
+                                    ' victimList with a direction and a target speed of 50.
                                     affectedObject.flightDir = Me.hs
                                     affectedObject.desiredSpeed = 50
 
-                                    HULKv.eo.Add(affectedObject)
+                                    HULKv.victimList.Add(affectedObject)
 
                                 End If
                             End If
@@ -553,7 +553,7 @@ Partial Public Class HULKv
 
                 ' ij advances from 1 to 2, so the clap fires once per charge.
                 Me.ij = 2
-                HULKv.B5AAA(Me.hulk.Handle)
+                HULKv.escalateWantedLevel(Me.hulk.Handle)
 
             End If
         End Sub

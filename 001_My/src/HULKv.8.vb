@@ -136,7 +136,7 @@ Partial Public Class HULKv
                                     Dim k As Short = 0
 
                                     Do
-                                        If HULKv.cg.NextDouble() < 0.5 Then
+                                        If HULKv.mRandom.NextDouble() < 0.5 Then
                                             nearVeh.BreakDoor(CType(k, VehicleDoor))
                                         End If
                                         k += 1S
@@ -151,8 +151,8 @@ Partial Public Class HULKv
                         Catch
                         End Try
                     Next
-                    ' When HULKv.cn is set, props are not touched at all.
-                    If Not HULKv.cn Then
+                    ' When HULKv.bImpactsLeavePropsAlone is set, props are not touched at all.
+                    If Not HULKv.bImpactsLeavePropsAlone Then
                         For Each nearProp As Prop In World.GetNearbyProps(Me.hulk.Position, CSng(System.Math.Min(20.0, 10.0 * Me.il)))
                             Try
                                 ' Props listed in io are left alone.
@@ -197,10 +197,10 @@ Partial Public Class HULKv
                 ' Each finished slam raises madAmount by il * 0.1.
                 Me.madAmount += Me.il * 0.1
             End If
-            ' While a slam is active the ped faces the camera (a player ped with ew false) or the
-            ' kr direction.
+            ' While a slam is active the ped faces the camera (a player ped with isLookingBehind false)
+            ' or the kr direction.
             If Me.ij > -1 Then
-                If Me.bPlayer AndAlso Not HULKv.ew() Then
+                If Me.bPlayer AndAlso Not HULKv.isLookingBehind() Then
                     Me.hulk.Heading = CSng(THelper.directionToHeading(GameplayCamera.Direction))
                 Else
                     Me.hulk.Heading = CSng(THelper.directionToHeading(Me.kr(Nothing)))
@@ -270,7 +270,7 @@ Partial Public Class HULKv
                 End If
                 If Me.isLifting() Then
                     Dim vector As Vector3
-                    If Me.bPlayer AndAlso Not HULKv.ew() Then
+                    If Me.bPlayer AndAlso Not HULKv.isLookingBehind() Then
                         vector = GameplayCamera.Direction
                     Else
                         vector = Me.kr(Nothing)
@@ -287,7 +287,7 @@ Partial Public Class HULKv
                         Return
                     End If
                     If THelper.Exists(Me.baseball) Then
-                        HULKv.B5AAA(Me.hulk.Handle)
+                        HULKv.escalateWantedLevel(Me.hulk.Handle)
                         Me.lf(eTarget)
                     Else
                         ' The moves are built only while iq is empty. Each move's times run start
@@ -399,7 +399,7 @@ Partial Public Class HULKv
                             Me.ip.Clear()
 
                             Do While Me.ip.Count = 0
-                                Dim num As Short = CShort(HULKv.cg.[Next](0, Me.iq.Count))
+                                Dim num As Short = CShort(HULKv.mRandom.[Next](0, Me.iq.Count))
                                 If Me.iq(num).bGroundSpotAttack AndAlso Not Me.ip.Contains(Me.iq(num)) Then
                                     Me.ip.Add(Me.iq(num))
                                     Exit Do
@@ -410,7 +410,7 @@ Partial Public Class HULKv
                             ' Otherwise ip is refilled only once emptied, with every move in
                             ' random order, so no move repeats before all have played.
                             Do While Me.ip.Count < Me.iq.Count
-                                Dim num As Short = CShort(HULKv.cg.[Next](0, Me.iq.Count))
+                                Dim num As Short = CShort(HULKv.mRandom.[Next](0, Me.iq.Count))
                                 If Not Me.ip.Contains(Me.iq(num)) Then
                                     Me.ip.Add(Me.iq(num))
                                 End If
@@ -440,7 +440,7 @@ Partial Public Class HULKv
                                 Return
                             End If
                             Dim rotation As Vector3 = GameplayCamera.Rotation
-                            If Not Me.bPlayer OrElse HULKv.ew() Then
+                            If Not Me.bPlayer OrElse HULKv.isLookingBehind() Then
                                 rotation = THelper.directionToRotation(Me.kr(eTarget), 0.0)
                             End If
                             rotation.X += 35.0F

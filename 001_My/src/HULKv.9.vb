@@ -349,8 +349,8 @@ Partial Public Class HULKv
 
             ' No shove within 300 ms of timerIgnoreShove.
             If Now.Subtract(timerIgnoreShove).TotalMilliseconds < 300 Then Exit Sub
-            ' Runs when both ef and ee are set, or else only when hb is set.
-            If HULKv.ef AndAlso HULKv.ee Then
+            ' Runs when both bMoveUpPressed and bSprintPressed are set, or else only when hb is set.
+            If HULKv.bMoveUpPressed AndAlso HULKv.bSprintPressed Then
             ElseIf Not hb Then
                 Exit Sub
             End If
@@ -410,7 +410,7 @@ Partial Public Class HULKv
                 Dim attack As Integer
                 ' Gives 0–13: hook 4/14, shove 3/14, running shove 5/14, kick 2/14. Above speed 7
                 ' the cap at 11 rules out the kick.
-                attack = cg.Next(0, 14)
+                attack = mRandom.Next(0, 14)
                 If forwardVel.Length > 7 Then
                     attack = System.Math.Min(11, attack)
                 End If

@@ -5,37 +5,37 @@ Imports System.Windows.Forms
 
 Partial Public Class HULKv
     Inherits Script
-    Dim cc As String = "HULK script mod v1.1 by PelriRia"
+    Dim mModName As String = "HULK script mod v1.1 by PelriRia"
     Dim cd As String = "HULKV"
     Dim ce As String = "xxxxxxxxxx"
     Dim cf As String = ""
-    Shared cg As System.Random
+    Shared mRandom As System.Random
     Public mMenu As TMenu
 
-    Private ch As CustomIniFile
+    Private mSharedIni As CustomIniFile
 
-    Private Shared ck As Int16 = 5
-    Shared cn As Boolean = False
-    Shared co As Integer = 5000
-    Shared cp As Integer = 5000
-    Shared cq As Boolean = False
+    Private Shared mInterval As Int16 = 5
+    Shared bImpactsLeavePropsAlone As Boolean = False
+    Shared playerHulkHealth As Integer = 5000
+    Shared enemyHulkHealth As Integer = 5000
+    Shared bNoArmyVehicles As Boolean = False
 
     Shared cr As Integer = 25
 
-    Private ci As Date = Now
-    Private cj As Keys = Keys.N
-    Private B40AA As Keys = Keys.LControlKey
-    Private Shared C40A1 As CustomIniFile
+    Private mLastScriptNameCheck As Date = Now
+    Private mShowMenuHotkey As Keys = Keys.N
+    Private mShowMenuHotkeyTwo As Keys = Keys.LControlKey
+    Private Shared mIni As CustomIniFile
 
-    Private cl As Boolean = True
-    Private cm As Date
+    Private bFirstTick As Boolean = True
+    Private mStartTime As Date
 
-    Shared cu As String = "u_m_y_babyd"
-    Private cs As Keys = Keys.None
-    Private ct As Keys = Keys.None
+    Shared hulkModel As String = "u_m_y_babyd"
+    Private mToggleHotkey As Keys = Keys.None
+    Private mToggleHotkeyTwo As Keys = Keys.None
 
-    Private B50AA As Keys = Keys.T
-    Private C50A1 As Keys = Keys.E
+    Private mThunderClapHotkey As Keys = Keys.T
+    Private mLiftHotkey As Keys = Keys.E
 
 
     Partial Private Class THulk
@@ -251,11 +251,11 @@ Partial Public Class HULKv
 
     Shared B60AA As THelper.TAnimDict
     Shared C60A1 As THelper.TAnimDict
-    Shared B70AA As THulk = Nothing
-    Shared C70A1 As New List(Of THulk)
-    Shared cv As Model
+    Shared playerHulk As THulk = Nothing
+    Shared hulkList As New List(Of THulk)
+    Shared hulkPedModel As Model
     Shared cw As Model
-    Shared cx As Model
+    Shared originalPlayerModel As Model
     Shared cz As THelper.TAnimDict
     Shared da As THelper.TAnimDict
     Shared db As THelper.TAnimDict
@@ -275,23 +275,23 @@ Partial Public Class HULKv
     Shared ds As Date
 
 
-    Shared cy As New List(Of Model)
+    Shared troopModelList As New List(Of Model)
 
     Public Sub New()
-        ' The tick interval doubles as the step for the dz counter, so dz advances by 5 each tick,
-        ' and the dz Mod checks below are written against that step.
-        Interval = ck
-        cl = True
-        cm = Now
+        ' The tick interval doubles as the step for mTickCounter, so it advances by 5 each tick,
+        ' and the mTickCounter Mod checks below are written against that step.
+        Interval = mInterval
+        bFirstTick = True
+        mStartTime = Now
     End Sub
 
-    Private Sub eq()
+    Private Sub updateScriptName()
         ' Checked at most once a second. The INI key is cleared before the menu reopens, so one
         ' request opens the menu once and is not repeated every second.
-        If Now.Subtract(ci).TotalMilliseconds > 1000 Then
-            ci = Now
-            If ch.settingsGetString("menu", "display", "", True) = THelper.getScriptname() Then
-                ch.WriteINI("menu", "display", "")
+        If Now.Subtract(mLastScriptNameCheck).TotalMilliseconds > 1000 Then
+            mLastScriptNameCheck = Now
+            If mSharedIni.settingsGetString("menu", "display", "", True) = THelper.getScriptname() Then
+                mSharedIni.WriteINI("menu", "display", "")
                 mMenu.closeMenu()
                 mMenu.showMenu()
             End If
@@ -301,106 +301,106 @@ Partial Public Class HULKv
     ''' <summary>
     ''' Runs setup once, 200 ms after start, and returns False until then.
     ''' </summary>
-    Private Function er() As Boolean
-        If cl Then
-            If Now.Subtract(cm).TotalMilliseconds < 200 Then
+    Private Function isDllInitialized() As Boolean
+        If bFirstTick Then
+            If Now.Subtract(mStartTime).TotalMilliseconds < 200 Then
                 Return False
             End If
-            cl = False
+            bFirstTick = False
 
-            cg = New System.Random(Now.Millisecond)
-            ch = New CustomIniFile(".\scripts\FenvoVia.ini")
-            cj = ch.settingsGetKey("hkShowMenu", "hotkeys", cj, True)
-            B40AA = ch.settingsGetKey("hkShowMenuKeyTwo", "hotkeys", B40AA, True)
+            mRandom = New System.Random(Now.Millisecond)
+            mSharedIni = New CustomIniFile(".\scripts\FenvoVia.ini")
+            mShowMenuHotkey = mSharedIni.settingsGetKey("hkShowMenu", "hotkeys", mShowMenuHotkey, True)
+            mShowMenuHotkeyTwo = mSharedIni.settingsGetKey("hkShowMenuKeyTwo", "hotkeys", mShowMenuHotkeyTwo, True)
 
             Dim scriptStartedIndicator As New System.IO.StreamWriter(".\Scripts\" & THelper.getScriptname() & ".qualanix")
-            scriptStartedIndicator.Write(cc)
+            scriptStartedIndicator.Write(mModName)
             scriptStartedIndicator.Close()
 
-            C40A1 = New CustomIniFile("")
-            cs = C40A1.settingsGetKey("hkToggle", "hotkeys", cs, True)
-            ct = C40A1.settingsGetKey("hkToggleKeyTwo", "hotkeys", ct, True)
-            B50AA = C40A1.settingsGetKey("hkThunderClap", "hotkeys", B50AA, True)
-            C50A1 = C40A1.settingsGetKey("hkLift", "hotkeys", C50A1, True)
-            co = C40A1.settingsGetInt32("playerHulkHealth", "general", co, True)
-            cp = C40A1.settingsGetInt32("enemyHulkHealth", "general", cp, True)
-            cn = C40A1.settingsGetString("bImpactsLeavePropsAlone", "general", If(cn, "1", "0"), True) = "1"
-            cq = C40A1.settingsGetString("bNoArmyVehicles", "general", If(cq, "1", "0"), True) = "1"
-            Dim defaultModel As String = cu
-            cu = C40A1.settingsGetString("hulkModel", "general", cu, True)
-            dy = C40A1.settingsGetString("bPlayerCustomProps", "general", If(dy, "1", "0"), True) = "1"
-            B80AA = C40A1.settingsGetString("bEnemyCustomProps", "general", If(B80AA, "1", "0"), True) = "1"
+            mIni = New CustomIniFile("")
+            mToggleHotkey = mIni.settingsGetKey("hkToggle", "hotkeys", mToggleHotkey, True)
+            mToggleHotkeyTwo = mIni.settingsGetKey("hkToggleKeyTwo", "hotkeys", mToggleHotkeyTwo, True)
+            mThunderClapHotkey = mIni.settingsGetKey("hkThunderClap", "hotkeys", mThunderClapHotkey, True)
+            mLiftHotkey = mIni.settingsGetKey("hkLift", "hotkeys", mLiftHotkey, True)
+            playerHulkHealth = mIni.settingsGetInt32("playerHulkHealth", "general", playerHulkHealth, True)
+            enemyHulkHealth = mIni.settingsGetInt32("enemyHulkHealth", "general", enemyHulkHealth, True)
+            bImpactsLeavePropsAlone = mIni.settingsGetString("bImpactsLeavePropsAlone", "general", If(bImpactsLeavePropsAlone, "1", "0"), True) = "1"
+            bNoArmyVehicles = mIni.settingsGetString("bNoArmyVehicles", "general", If(bNoArmyVehicles, "1", "0"), True) = "1"
+            Dim defaultModel As String = hulkModel
+            hulkModel = mIni.settingsGetString("hulkModel", "general", hulkModel, True)
+            bPlayerCustomProps = mIni.settingsGetString("bPlayerCustomProps", "general", If(bPlayerCustomProps, "1", "0"), True) = "1"
+            bEnemyCustomProps = mIni.settingsGetString("bEnemyCustomProps", "general", If(bEnemyCustomProps, "1", "0"), True) = "1"
 
             ' An empty hulkModel keeps the player's own character; enemies then use the default.
-            cv = New Model(If(cu = "", defaultModel, cu))
-            cy.Add(New Model("s_m_y_marine_01"))
-            cy.Add(New Model("s_m_y_marine_03"))
-            cy.Add(New Model("s_m_m_marine_01"))
-            dq.Add(New Model("prop_streetlight_01").Hash)
-            dq.Add(New Model("prop_streetlight_03").Hash)
-            dq.Add(New Model("prop_traffic_01a").Hash)
+            hulkPedModel = New Model(If(hulkModel = "", defaultModel, hulkModel))
+            troopModelList.Add(New Model("s_m_y_marine_01"))
+            troopModelList.Add(New Model("s_m_y_marine_03"))
+            troopModelList.Add(New Model("s_m_m_marine_01"))
+            lampPoleHashList.Add(New Model("prop_streetlight_01").Hash)
+            lampPoleHashList.Add(New Model("prop_streetlight_03").Hash)
+            lampPoleHashList.Add(New Model("prop_traffic_01a").Hash)
             liftPropHashList_Add(New Model("prop_dumpster_01a").Hash, New Vector3(1.2, 0, 0), New Vector3(0, 90, 0))
             liftPropHashList_Add(New Model("prop_dumpster_02a").Hash, New Vector3(1.2, 0, 0), New Vector3(0, 90, 0))
 
-            ' du holds the support troops, dv the enemy hulks.
-            du = World.AddRelationshipGroup("HULKV_TROOPS")
-            dv = World.AddRelationshipGroup("HULKV_HULKS")
-            World.SetRelationshipBetweenGroups(Relationship.Hate, du, dv)
-            World.SetRelationshipBetweenGroups(Relationship.Hate, dv, du)
+            ' relGroupTroops holds the support troops, relGroupHulks the enemy hulks.
+            relGroupTroops = World.AddRelationshipGroup("HULKV_TROOPS")
+            relGroupHulks = World.AddRelationshipGroup("HULKV_HULKS")
+            World.SetRelationshipBetweenGroups(Relationship.Hate, relGroupTroops, relGroupHulks)
+            World.SetRelationshipBetweenGroups(Relationship.Hate, relGroupHulks, relGroupTroops)
 
             ep = THelper.getHashKey("WEAPON_PISTOL")
-            ev()
+            requestAnimAssets()
 
             ' Item names must match the branches in Form_KeyDown.
-            mMenu = New TMenu(cc)
+            mMenu = New TMenu(mModName)
             mMenu.addItem("toggle", "Toggle HULK powers", "", -1)
             mMenu.addItem("spawn", "Spawn enemy HULK", "", -1)
-            mMenu.addItem("model", "HULK model: ", es(), -1)
+            mMenu.addItem("model", "HULK model: ", getHulkModelLabel(), -1)
             mMenu.addItem("close", "Close", "", -1)
         End If
         Return True
     End Function
 
-    Shared dp As Boolean = True
+    Shared bRequestPtfxAssets As Boolean = True
 
-    Private Function es()
-        If cu <> "" Then
-            Return cu
+    Private Function getHulkModelLabel()
+        If hulkModel <> "" Then
+            Return hulkModel
         Else
             Return "Player char."
         End If
     End Function
-    Private Sub et()
+    Private Sub togglePowers()
         Native.Function.Call(CType(&HD465A8599DFF6814UL, Hash), Game.Player, True)
-        ' Wanted escalation restarts from the current wanted level. Clearing eb keeps a target
+        ' Wanted escalation restarts from the current wanted level. Clearing entTargeted keeps a target
         ' picked in the old state from being carried over.
-        dt = Game.Player.WantedLevel
-        eb = Nothing
+        wantedLevelProgress = Game.Player.WantedLevel
+        entTargeted = Nothing
         GameplayCamera.StopShaking()
         Try
             ' The powers are swapped while the screen is faded out. If that throws, the Catch
             ' shows the message and fades the screen back in.
             Game.FadeScreenOut(500)
             Wait(500)
-            If B70AA IsNot Nothing Then
-                B70AA.disablePowers()
-                B70AA = Nothing
+            If playerHulk IsNot Nothing Then
+                playerHulk.disablePowers()
+                playerHulk = Nothing
                 UI.ShowSubtitle("HULK powers OFF")
             Else
-                B70AA = New THulk(Game.Player.Character)
+                playerHulk = New THulk(Game.Player.Character)
                 UI.ShowSubtitle("HULK powers ON")
             End If
             Wait(300)
             Game.FadeScreenIn(500)
-            If B70AA IsNot Nothing Then
-                B70AA.shout()
+            If playerHulk IsNot Nothing Then
+                playerHulk.shout()
             End If
         Catch ex As Exception
             UI.ShowSubtitle("Error: " & ex.Message)
             Game.FadeScreenIn(500)
         End Try
     End Sub
-    Private Sub eu()
+    Private Sub spawnEnemyHulk()
         Dim Hulk As THulk = New THulk(Nothing)
         UI.ShowSubtitle("Hulk enemy created!")
     End Sub
@@ -408,14 +408,14 @@ Partial Public Class HULKv
     End Sub
     Private Sub Form_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         ' With no second key set, the first key alone is enough.
-        If e.KeyCode = cj Then
-            If B40AA = Keys.None OrElse THelper._iskeyPressed(B40AA) Then
+        If e.KeyCode = mShowMenuHotkey Then
+            If mShowMenuHotkeyTwo = Keys.None OrElse THelper._iskeyPressed(mShowMenuHotkeyTwo) Then
                 If mMenu.bMenuOn Then mMenu.closeMenu() Else mMenu.showMenu()
             End If
         End If
-        If e.KeyCode = cs Then
-            If ct = Keys.None OrElse THelper._iskeyPressed(ct) Then
-                et()
+        If e.KeyCode = mToggleHotkey Then
+            If mToggleHotkeyTwo = Keys.None OrElse THelper._iskeyPressed(mToggleHotkeyTwo) Then
+                togglePowers()
             End If
         End If
 
@@ -425,16 +425,16 @@ Partial Public Class HULKv
         End If
         If mMenu.keyDown(e.KeyCode) = TMenu.menuResult.selectItem Then
             If mMenu.selectedItem().name = "toggle" Then
-                et()
+                togglePowers()
                 mMenu.closeMenu()
             ElseIf mMenu.selectedItem().name = "spawn" Then
-                eu()
+                spawnEnemyHulk()
             ElseIf mMenu.selectedItem().name = "model" Then
-                mMenu.selectedItem().value = es()
+                mMenu.selectedItem().value = getHulkModelLabel()
             End If
         End If
     End Sub
-    Private Sub ev()
+    Private Sub requestAnimAssets()
         Native.Function.Call(CType(&HD3BD40951412FEF6UL, Hash), "move_m@fat@a")
         Native.Function.Call(Hash.REQUEST_ANIM_SET, "move_m@fat@a")
         cz = New THelper.TAnimDict("skydive@base")
@@ -477,10 +477,10 @@ Partial Public Class HULKv
 
 
 
-    Shared dq As New List(Of Integer)
+    Shared lampPoleHashList As New List(Of Integer)
 
 
-    Shared dr As New List(Of TLiftProp)
+    Shared liftPropHashList As New List(Of TLiftProp)
 
 
     ''' <summary>
@@ -488,7 +488,7 @@ Partial Public Class HULKv
     ''' duplicates, so a later entry for the same hash is never returned.
     ''' </summary>
     Shared Function liftPropHashList_Contains(hash As Integer) As Boolean
-        For Each p In dr
+        For Each p In liftPropHashList
             If p.hash = hash Then
                 Return True
             End If
@@ -500,7 +500,7 @@ Partial Public Class HULKv
     ''' read.
     ''' </summary>
     Shared Function getLiftPropData(ent As Entity) As TLiftProp
-        For Each p In dr
+        For Each p In liftPropHashList
             If p.hash = ent.Model.Hash Then
                 Return p
             End If
@@ -509,22 +509,22 @@ Partial Public Class HULKv
     End Function
     Shared Sub liftPropHashList_Add(pHash As Integer, Optional pOffset As Vector3 = Nothing, Optional pRotation As Vector3 = Nothing)
         Dim p = New TLiftProp(pHash, pOffset, pRotation)
-        dr.Add(p)
+        liftPropHashList.Add(p)
     End Sub
 
-    Shared dt As Double = 0
+    Shared wantedLevelProgress As Double = 0
 
     ''' <summary>
     ''' True for 100 ms after the last look-behind press (ds is set in the tick). While it holds,
     ''' the target marker and the target scan are suppressed.
     ''' </summary>
-    Private Shared Function ew() As Boolean
+    Private Shared Function isLookingBehind() As Boolean
         Return Now.Subtract(ds).TotalMilliseconds < 100
     End Function
-    Private Shared Sub B5AAA(pedHandle As Integer)
+    Private Shared Sub escalateWantedLevel(pedHandle As Integer)
         ' Only the player's powered ped raises the response. At most one law ped is counted per
         ' call: the Exit Sub stops after the first living cop, army or SWAT ped within 50.
-        If B70AA IsNot Nothing AndAlso B70AA.hulk.Handle = pedHandle Then
+        If playerHulk IsNot Nothing AndAlso playerHulk.hulk.Handle = pedHandle Then
             Dim blnTriggered As Boolean = False
             For Each ped In World.GetNearbyPeds(Game.Player.Character, 50)
                 ' A ped that vanishes mid-scan throws. The error is swallowed so the remaining
@@ -536,13 +536,13 @@ Partial Public Class HULKv
                             Case THelper.pedType.Cop, THelper.pedType.Army, THelper.pedType.SWAT
 
 
-                                ' The wanted level is the ceiling of dt and is only ever raised.
-                                ' Example: at wanted 2, dt goes from 2.0 to 2.1, so the level
-                                ' becomes 3 on the first sighting. dt stops growing once it
-                                ' reaches 6.
-                                If dt < 6.0 Then dt += 0.1
-                                If System.Math.Ceiling(dt) > Game.Player.WantedLevel Then
-                                    Game.Player.WantedLevel = CInt(System.Math.Ceiling(dt))
+                                ' The wanted level is the ceiling of wantedLevelProgress and is only
+                                ' ever raised. Example: at wanted 2, wantedLevelProgress goes from 2.0
+                                ' to 2.1, so the level becomes 3 on the first sighting.
+                                ' wantedLevelProgress stops growing once it reaches 6.
+                                If wantedLevelProgress < 6.0 Then wantedLevelProgress += 0.1
+                                If System.Math.Ceiling(wantedLevelProgress) > Game.Player.WantedLevel Then
+                                    Game.Player.WantedLevel = CInt(System.Math.Ceiling(wantedLevelProgress))
                                 End If
                                 Exit Sub
                             Case Else
@@ -557,37 +557,37 @@ Partial Public Class HULKv
         End If
     End Sub
 
-    Private Sub C5AA1()
+    Private Sub checkJumpInput()
         If THelper.isButtonPressed(THelper.controls.INPUT_JUMP) Then
-            B70AA.jump(Vector3.Zero, eb, THelper.isButtonPressed(THelper.controls.INPUT_MOVE_UP_ONLY))
+            playerHulk.jump(Vector3.Zero, entTargeted, THelper.isButtonPressed(THelper.controls.INPUT_MOVE_UP_ONLY))
         End If
 
     End Sub
-    Shared du As Integer
-    Shared dv As Integer
+    Shared relGroupTroops As Integer
+    Shared relGroupHulks As Integer
     Shared dw As Boolean = False
     Shared dx As Boolean = False
-    Shared dy As Boolean = False
-    Dim dz As Int16 = 0
-    Dim ea As Vector3
-    Shared B80AA As Boolean = False
-    Dim eb As Entity = Nothing
-    Dim ec As Entity = Nothing
+    Shared bPlayerCustomProps As Boolean = False
+    Dim mTickCounter As Int16 = 0
+    Dim targetRayEnd As Vector3
+    Shared bEnemyCustomProps As Boolean = False
+    Dim entTargeted As Entity = Nothing
+    Dim entClose As Entity = Nothing
     Dim eh As Double = 1
     Dim ei As Double = 0.01
-    Shared ed As Boolean = False
-    Shared ee As Boolean = False
-    Shared ef As Boolean = False
-    Shared eg As Boolean = False
+    Shared bAimPressed As Boolean = False
+    Shared bSprintPressed As Boolean = False
+    Shared bMoveUpPressed As Boolean = False
+    Shared bAttackPressed As Boolean = False
 
-    Private Sub ex()
-        If ew() Then Exit Sub
+    Private Sub drawTargetMarker()
+        If isLookingBehind() Then Exit Sub
 
-        ' Far end of the 75-unit targeting ray used by ey. ex runs before ey in the tick, so ey
-        ' sees this tick's camera.
-        ea = GameplayCamera.Position + THelper.RotationToDirection(GameplayCamera.Rotation) * 75
-        If THelper.Exists(eb) Then
-            Dim eDist As Double = eb.Position.DistanceTo(GameplayCamera.Position)
+        ' Far end of the 75-unit targeting ray used by updateTarget. drawTargetMarker runs before
+        ' updateTarget in the tick, so updateTarget sees this tick's camera.
+        targetRayEnd = GameplayCamera.Position + THelper.RotationToDirection(GameplayCamera.Rotation) * 75
+        If THelper.Exists(entTargeted) Then
+            Dim eDist As Double = entTargeted.Position.DistanceTo(GameplayCamera.Position)
             ' The marker size scales with camera distance, clamped to 0.1..1. Examples: 4 m gives
             ' 0.1, 20 m gives 0.5, and 40 m or more gives 1.
             Dim radius As Double = System.Math.Max(0.1, System.Math.Min(1, eDist * 0.025))
@@ -595,14 +595,14 @@ Partial Public Class HULKv
             Dim radiusVect As New Vector3(1, 1, 1)
             radiusVect = radiusVect * radius
 
-            Dim dimensions As Vector3 = eb.Model.GetDimensions()
-            Dim pos As Vector3 = eb.Position
-            If eb.Model.IsPed Then
+            Dim dimensions As Vector3 = entTargeted.Model.GetDimensions()
+            Dim pos As Vector3 = entTargeted.Position
+            If entTargeted.Model.IsPed Then
                 ' For peds the marker sits 0.5 above a bone position rather than above the model's
                 ' full height.
                 dimensions.Z = 0.5
 
-                pos = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, eb, 31086, 0, 0, 0)
+                pos = Native.Function.Call(Of Vector3)(Hash.GET_PED_BONE_COORDS, entTargeted, 31086, 0, 0, 0)
             End If
 
             World.DrawMarker(MarkerType.UpsideDownCone, pos + Vector3.WorldUp * dimensions.Z, THelper.RotationToDirection(GameplayCamera.Rotation), Vector3.Zero, radiusVect, Drawing.Color.FromArgb(150, 200, 0, 0))
@@ -610,34 +610,34 @@ Partial Public Class HULKv
 
     End Sub
 
-    Private Shared B90AA As Double = 0
-    Private Shared C90A1 As Double = 0
+    Private Shared liftCamOffsetForward As Double = 0
+    Private Shared liftCamOffsetUp As Double = 0
 
-    Private Shared ek As Double = -2
-    Private Shared el As Double = 2
+    Private Shared liftCamTargetForward As Double = -2
+    Private Shared liftCamTargetUp As Double = 2
 
-    Private Sub ey()
-        ' The scan runs only when dz is a multiple of 100, which is every 20th tick.
-        If dz Mod 100 <> 0 Then Exit Sub
+    Private Sub updateTarget()
+        ' The scan runs only when mTickCounter is a multiple of 100, which is every 20th tick.
+        If mTickCounter Mod 100 <> 0 Then Exit Sub
 
-        If ew() Then
-            eb = Nothing
-            ec = Nothing
+        If isLookingBehind() Then
+            entTargeted = Nothing
+            entClose = Nothing
             Exit Sub
         End If
 
-        If Not B70AA.inAir Then
+        If Not playerHulk.inAir Then
             ' The lifted entity and the hand object are excluded, so neither can become the next
             ' target.
             Dim exclList As List(Of Integer) = New List(Of Integer)
-            If THelper.Exists(B70AA.entLifted) Then
-                exclList.Add(B70AA.entLifted.Handle)
+            If THelper.Exists(playerHulk.entLifted) Then
+                exclList.Add(playerHulk.entLifted.Handle)
             End If
-            If THelper.Exists(B70AA.handObject) Then
-                exclList.Add(B70AA.handObject.Handle)
+            If THelper.Exists(playerHulk.handObject) Then
+                exclList.Add(playerHulk.handObject.Handle)
             End If
 
-            eb = THelper.getTargetedDistEntity(GameplayCamera.Position, ea, 75, Game.Player.Character, 0)
+            entTargeted = THelper.getTargetedDistEntity(GameplayCamera.Position, targetRayEnd, 75, Game.Player.Character, 0)
 
             Dim vectDir As Vector3 = GameplayCamera.Direction
             ' The direction is flattened but not renormalised, so the forward offset shrinks as
@@ -646,104 +646,104 @@ Partial Public Class HULKv
             Dim pos As Vector3 = Game.Player.Character.Position + vectDir * 0.4 + Vector3.WorldUp * 0.2
 
             ' A zero-length capsule of radius 0.5 just ahead of the character finds a close
-            ' object. When present, ec wins over eb at lift time.
+            ' object. When present, entClose wins over entTargeted at lift time.
             Dim res As RaycastResult = World.RaycastCapsule(pos, pos, 0.5, IntersectOptions.Everything, Game.Player.Character)
 
-            ec = Nothing
-            If res.DitHitEntity Then ec = res.HitEntity
+            entClose = Nothing
+            If res.DitHitEntity Then entClose = res.HitEntity
 
 
-            If THelper.Exists(eb) Then
+            If THelper.Exists(entTargeted) Then
                 Dim isCachegObj As Boolean = False
                 For Each h As Integer In exclList
-                    If h = eb.Handle Then
+                    If h = entTargeted.Handle Then
                         isCachegObj = True
                         Exit For
                     End If
                 Next
                 ' A ray hit that is nearer the camera than the character lies between them, so it
                 ' is dropped.
-                If isCachegObj OrElse (eb.Position.DistanceTo(GameplayCamera.Position) < eb.Position.DistanceTo(Game.Player.Character.Position)) Then
-                    eb = Nothing
+                If isCachegObj OrElse (entTargeted.Position.DistanceTo(GameplayCamera.Position) < entTargeted.Position.DistanceTo(Game.Player.Character.Position)) Then
+                    entTargeted = Nothing
                 End If
             End If
 
 
-            If (Not THelper.Exists(eb)) Then
+            If (Not THelper.Exists(entTargeted)) Then
                 THelper.reloadEntitiesAround(Game.Player.Character, 35, True, False)
                 ' Fallback: a short 3-unit search around the character, using the same exclusions.
-                eb = THelper.getTargetedEntity(Nothing, 3, True, True, True, exclList)
+                entTargeted = THelper.getTargetedEntity(Nothing, 3, True, True, True, exclList)
             End If
         Else
-            eb = Nothing
-            ec = Nothing
+            entTargeted = Nothing
+            entClose = Nothing
         End If
 
     End Sub
 
-    Private Sub ez()
+    Private Sub liftCamTick()
 
-        ' em is true in first-person view. In that case the lift camera is dropped at once instead
-        ' of eased out.
-        If em Then
-            fa(True)
+        ' bFirstPersonView is true in first-person view. In that case the lift camera is dropped at once
+        ' instead of eased out.
+        If bFirstPersonView Then
+            releaseLiftCam(True)
         Else
-            If Not Native.Function.Call(Of Boolean)(Hash.DOES_CAM_EXIST, ej) Then
+            If Not Native.Function.Call(Of Boolean)(Hash.DOES_CAM_EXIST, liftCam) Then
                 ' Creation only; rendering starts on the next call.
-                ej = World.CreateCamera(GameplayCamera.Position, GameplayCamera.Rotation, GameplayCamera.FieldOfView)
+                liftCam = World.CreateCamera(GameplayCamera.Position, GameplayCamera.Rotation, GameplayCamera.FieldOfView)
             Else
                 ' Each tick closes 10% of the gap to the target offsets. From 0 toward -2: -0.2,
                 ' -0.38, -0.54 ...
-                B90AA += (ek - B90AA) * 0.1
-                C90A1 += (el - C90A1) * 0.1
-                fb()
+                liftCamOffsetForward += (liftCamTargetForward - liftCamOffsetForward) * 0.1
+                liftCamOffsetUp += (liftCamTargetUp - liftCamOffsetUp) * 0.1
+                updateLiftCamPos()
             End If
         End If
 
     End Sub
 
-    Shared ej As Camera = Nothing
+    Shared liftCam As Camera = Nothing
 
-    Private Shared Sub fa(force As Boolean)
+    Private Shared Sub releaseLiftCam(force As Boolean)
         ' Each tick decays both offsets by 10%. From 0.9 it takes about 43 ticks to reach 0.01 and
         ' release the camera.
-        B90AA += B90AA * -1 * 0.1
-        C90A1 += C90A1 * -1 * 0.1
+        liftCamOffsetForward += liftCamOffsetForward * -1 * 0.1
+        liftCamOffsetUp += liftCamOffsetUp * -1 * 0.1
         Try
-            If force OrElse (B90AA <= 0.01 AndAlso C90A1 <= 0.01) Then
-                If Native.Function.Call(Of Boolean)(Hash.DOES_CAM_EXIST, ej) Then
+            If force OrElse (liftCamOffsetForward <= 0.01 AndAlso liftCamOffsetUp <= 0.01) Then
+                If Native.Function.Call(Of Boolean)(Hash.DOES_CAM_EXIST, liftCam) Then
                     World.RenderingCamera = Nothing
-                    ej.Destroy()
-                    ej = Nothing
+                    liftCam.Destroy()
+                    liftCam = Nothing
                 End If
             Else
-                fb()
+                updateLiftCamPos()
             End If
         Catch
         End Try
     End Sub
 
-    Private Shared Sub fb()
-        World.RenderingCamera = ej
-        If ej.IsActive Then
-            ' B90AA moves along the view direction, so a negative value places the camera behind.
-            ' C90A1 raises it.
-            ej.Position = GameplayCamera.Position + GameplayCamera.Direction * B90AA + Vector3.WorldUp * C90A1
-            ej.Rotation = GameplayCamera.Rotation
+    Private Shared Sub updateLiftCamPos()
+        World.RenderingCamera = liftCam
+        If liftCam.IsActive Then
+            ' liftCamOffsetForward moves along the view direction, so a negative value places the camera
+            ' behind. liftCamOffsetUp raises it.
+            liftCam.Position = GameplayCamera.Position + GameplayCamera.Direction * liftCamOffsetForward + Vector3.WorldUp * liftCamOffsetUp
+            liftCam.Rotation = GameplayCamera.Rotation
         End If
     End Sub
 
     Private Sub fc()
-        If C70A1.Count > 0 Then
+        If hulkList.Count > 0 Then
             If en Is Nothing Then
                 ' Created here, positioned from the next call on, and destroyed once no enemies
                 ' remain.
-                en = World.CreateCamera(GameplayCamera.Position, C70A1(0).hulk.Position, 50)
+                en = World.CreateCamera(GameplayCamera.Position, hulkList(0).hulk.Position, 50)
             Else
                 World.RenderingCamera = en
                 If en.IsActive Then
-                    en.Position = C70A1(0).hulk.GetOffsetInWorldCoords(Vector3.RelativeBack * 5 + Vector3.RelativeTop * 1)
-                    en.Rotation = C70A1(0).hulk.Rotation
+                    en.Position = hulkList(0).hulk.GetOffsetInWorldCoords(Vector3.RelativeBack * 5 + Vector3.RelativeTop * 1)
+                    en.Rotation = hulkList(0).hulk.Rotation
                 End If
 
             End If
@@ -760,25 +760,25 @@ Partial Public Class HULKv
 
     Private Sub fd(sender As Object, e As EventArgs) Handles Me.Tick
 
-        If Not er() Then Exit Sub
+        If Not isDllInitialized() Then Exit Sub
 
-        eq()
+        updateScriptName()
 
         mMenu.menuTick()
-        THelper.heavyCarsTick(ck)
-        dz += ck
-        ' dz is an Int16, kept small by this reset. The first-person check (view mode 4) is
+        THelper.heavyCarsTick(mInterval)
+        mTickCounter += mInterval
+        ' mTickCounter is an Int16, kept small by this reset. The first-person check (view mode 4) is
         ' refreshed once per cycle, not every tick.
-        If dz > 1000 Then
-            dz = 0
-            em = Native.Function.Call(Of Integer)(Hash.GET_FOLLOW_PED_CAM_VIEW_MODE) = 4
+        If mTickCounter > 1000 Then
+            mTickCounter = 0
+            bFirstPersonView = Native.Function.Call(Of Integer)(Hash.GET_FOLLOW_PED_CAM_VIEW_MODE) = 4
         End If
         THelper.avoidRagdollTick()
 
-        If B70AA IsNot Nothing Then
-            C5AA1()
+        If playerHulk IsNot Nothing Then
+            checkJumpInput()
 
-            If dz Mod 500 = 0 Then
+            If mTickCounter Mod 500 = 0 Then
                 If Game.Player.WantedLevel = 0 Then
                     If THelper.getHeavyCarsList(Game.Player.Character).Count > 0 Then
                     End If
@@ -787,70 +787,70 @@ Partial Public Class HULKv
 
             ' AndAlso order matters: entLifted is read only after isLifting passes. Peds and lamp
             ' poles never get the shoulder camera.
-            If B70AA.isLifting AndAlso Not B70AA.bLiftEnt_IsLampPole AndAlso Not B70AA.liftedEntIsped AndAlso B70AA.entLifted.IsAttached Then
+            If playerHulk.isLifting AndAlso Not playerHulk.bLiftEnt_IsLampPole AndAlso Not playerHulk.liftedEntIsped AndAlso playerHulk.entLifted.IsAttached Then
 
-                Dim mDimensions As Vector3 = B70AA.entLifted.Model.GetDimensions
+                Dim mDimensions As Vector3 = playerHulk.entLifted.Model.GetDimensions
                 ' The camera sits behind and above in proportion to the load. Example: a body 4.5
-                ' long and 1.5 high gives ek -2.25 and el 0.9.
-                el = mDimensions.Z * 0.6
-                ek = mDimensions.Y * -0.5
+                ' long and 1.5 high gives liftCamTargetForward -2.25 and liftCamTargetUp 0.9.
+                liftCamTargetUp = mDimensions.Z * 0.6
+                liftCamTargetForward = mDimensions.Y * -0.5
 
-                ez()
+                liftCamTick()
             Else
-                fa(False)
+                releaseLiftCam(False)
             End If
 
 
         End If
 
         ' Iterating backwards keeps the loop valid if an entry is removed during its own update.
-        For n As Integer = C70A1.Count - 1 To 0 Step -1
-            C70A1(n).htick()
+        For n As Integer = hulkList.Count - 1 To 0 Step -1
+            hulkList(n).htick()
         Next
 
         If THelper.isButtonPressed(THelper.controls.INPUT_LOOK_BEHIND) Then
             ds = Now
         End If
 
-        If B70AA IsNot Nothing AndAlso B70AA.bPowersOn Then
-            ed = THelper.isButtonPressed(THelper.controls.INPUT_AIM)
-            ef = THelper.isButtonPressed(THelper.controls.INPUT_MOVE_UP_ONLY)
-            ee = THelper.isButtonPressed(THelper.controls.INPUT_SPRINT)
+        If playerHulk IsNot Nothing AndAlso playerHulk.bPowersOn Then
+            bAimPressed = THelper.isButtonPressed(THelper.controls.INPUT_AIM)
+            bMoveUpPressed = THelper.isButtonPressed(THelper.controls.INPUT_MOVE_UP_ONLY)
+            bSprintPressed = THelper.isButtonPressed(THelper.controls.INPUT_SPRINT)
 
             ' AndAlso binds tighter than OrElse, so this reads: attack, or (controller and
             ' reload). The same holds for the two tests below.
-            eg = THelper.isButtonPressed(THelper.controls.INPUT_ATTACK) OrElse THelper.usingController() AndAlso THelper.isButtonPressed(THelper.controls.INPUT_RELOAD)
-            If eg Then
-                B70AA.timerAttacking = Now
-                B70AA.meleeAttack(eb, 1, False)
+            bAttackPressed = THelper.isButtonPressed(THelper.controls.INPUT_ATTACK) OrElse THelper.usingController() AndAlso THelper.isButtonPressed(THelper.controls.INPUT_RELOAD)
+            If bAttackPressed Then
+                playerHulk.timerAttacking = Now
+                playerHulk.meleeAttack(entTargeted, 1, False)
             End If
 
-            If THelper._iskeyPressed(B50AA) OrElse THelper.usingController() AndAlso THelper.isButtonPressed(THelper.controls.INPUT_COVER) Then
-                B70AA.thunderClapStart()
+            If THelper._iskeyPressed(mThunderClapHotkey) OrElse THelper.usingController() AndAlso THelper.isButtonPressed(THelper.controls.INPUT_COVER) Then
+                playerHulk.thunderClapStart()
             Else
-                B70AA.performThunderClap(B70AA.timerChargingThunderClap)
+                playerHulk.performThunderClap(playerHulk.timerChargingThunderClap)
                 ' The timer is reset on every tick the key is up. At release it therefore holds
                 ' the moment the press began, so the charge equals the time held.
-                B70AA.timerChargingThunderClap = Now
+                playerHulk.timerChargingThunderClap = Now
             End If
 
-            If THelper._iskeyPressed(C50A1) OrElse THelper.usingController() AndAlso THelper.isButtonPressed(THelper.controls.INPUT_AIM) Then
-                B70AA.timerIgnoreShove = Now
+            If THelper._iskeyPressed(mLiftHotkey) OrElse THelper.usingController() AndAlso THelper.isButtonPressed(THelper.controls.INPUT_AIM) Then
+                playerHulk.timerIgnoreShove = Now
                 ' For 500 ms after the baseball is discarded, targets are cleared, so the same
                 ' press cannot immediately lift something.
-                If Now.Subtract(B70AA.timerIgnoreLift).TotalMilliseconds < 500 Then
-                    eb = Nothing
-                    ec = Nothing
+                If Now.Subtract(playerHulk.timerIgnoreLift).TotalMilliseconds < 500 Then
+                    entTargeted = Nothing
+                    entClose = Nothing
                 Else
-                    If THelper.Exists(ec) Then
-                        B70AA.liftEntity(ec)
+                    If THelper.Exists(entClose) Then
+                        playerHulk.liftEntity(entClose)
                     Else
-                        If THelper.Exists(eb) Then
-                            B70AA.liftEntity(eb)
+                        If THelper.Exists(entTargeted) Then
+                            playerHulk.liftEntity(entTargeted)
                         Else
-                            If THelper.Exists(B70AA.baseball) Then
-                                B70AA.discardBaseball()
-                                B70AA.timerIgnoreLift = Now
+                            If THelper.Exists(playerHulk.baseball) Then
+                                playerHulk.discardBaseball()
+                                playerHulk.timerIgnoreLift = Now
                             End If
                         End If
                     End If
@@ -858,37 +858,37 @@ Partial Public Class HULKv
 
             End If
 
-            ex()
+            drawTargetMarker()
 
-            ey()
+            updateTarget()
 
-            If dz Mod 500 = 0 Then
-                ' Every 500 dz units, a wanted level of 1 is raised to 2.
+            If mTickCounter Mod 500 = 0 Then
+                ' Every 500 mTickCounter units, a wanted level of 1 is raised to 2.
                 If Game.Player.WantedLevel = 1 Then Game.Player.WantedLevel = 2
                 Native.Function.Call(CType(&HD465A8599DFF6814UL, Hash), Game.Player, False)
             End If
         Else
-            eb = Nothing
+            entTargeted = Nothing
         End If
 
         ' Each victim's error is swallowed so one failure does not stop the others. Finished
         ' victims are removed afterwards by clearDoneVictims.
-        For m As Integer = eo.Count - 1 To 0 Step -1
+        For m As Integer = victimList.Count - 1 To 0 Step -1
             Try
-                eo(m).tick()
+                victimList(m).tick()
             Catch
 
             End Try
         Next
 
         THelper.update3DSoundPos(Game.Player.Character.Position)
-        THelper.clearDoneVictims(eo)
+        THelper.clearDoneVictims(victimList)
 
     End Sub
 
-    Shared em As Boolean = False
+    Shared bFirstPersonView As Boolean = False
     Dim en As Camera
-    Shared eo As New List(Of THelper.TVictim)
+    Shared victimList As New List(Of THelper.TVictim)
     Shared ep As Integer
 
 

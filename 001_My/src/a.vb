@@ -164,39 +164,39 @@ Partial Public Class HULKv
 
         ''' <summary>
         ''' With the player's ped, gives the player the hulk powers; with Nothing, creates an enemy
-        ''' hulk near the player. Either way the instance registers in C70A1, which htick runs
+        ''' hulk near the player. Either way the instance registers in hulkList, which htick runs
         ''' through.
         ''' </summary>
         Public Sub New(p As Ped)
             If p IsNot Nothing Then
                 ' The model, clothes and weapons are stored under the player's own model hash,
                 ' which disablePowers restores by.
-                cx = p.Model
+                originalPlayerModel = p.Model
                 THelper.storeUserClothes(p, p.Model.Hash)
                 THelper.storePedWeapons(p, p.Model.Hash)
                 ' An empty hulkModel keeps the player's own character.
-                If cu <> "" Then
-                    cv.Request()
-                    Native.Function.Call(Native.Hash.SET_PLAYER_MODEL, Game.Player, cv.Hash)
+                If hulkModel <> "" Then
+                    hulkPedModel.Request()
+                    Native.Function.Call(Native.Hash.SET_PLAYER_MODEL, Game.Player, hulkPedModel.Hash)
                     Script.Wait(500)
                 End If
                 hulk = Game.Player.Character
                 bPlayer = True
-                Native.Function.Call(Native.Hash.SET_PED_MAX_HEALTH, hulk, co)
-                hulk.Health = co
+                Native.Function.Call(Native.Hash.SET_PED_MAX_HEALTH, hulk, playerHulkHealth)
+                hulk.Health = playerHulkHealth
             Else
-                cv.Request()
-                hulk = World.CreatePed(cv, THelper.getGroundPos(Game.Player.Character.Position.Around(20) + Vector3.WorldUp * 50) + Vector3.WorldUp)
+                hulkPedModel.Request()
+                hulk = World.CreatePed(hulkPedModel, THelper.getGroundPos(Game.Player.Character.Position.Around(20) + Vector3.WorldUp * 50) + Vector3.WorldUp)
                 Script.Wait(10)
                 If Not THelper.Exists(hulk) Then Return
                 fg = hulk.AddBlip()
                 If THelper.blipExists(fg) Then
                     fg.Color = BlipColor.Green
                 End If
-                Native.Function.Call(Native.Hash.SET_PED_RELATIONSHIP_GROUP_HASH, hulk, dv)
+                Native.Function.Call(Native.Hash.SET_PED_RELATIONSHIP_GROUP_HASH, hulk, relGroupHulks)
                 bPlayer = False
-                Native.Function.Call(Native.Hash.SET_PED_MAX_HEALTH, hulk, cp)
-                hulk.Health = cp
+                Native.Function.Call(Native.Hash.SET_PED_MAX_HEALTH, hulk, enemyHulkHealth)
+                hulk.Health = enemyHulkHealth
             End If
             gv = hulk.Health
             alive = hulk.IsAlive
@@ -230,12 +230,12 @@ Partial Public Class HULKv
             End If
 
             If bPlayer Then
-                loadCustomHulkProp(dy)
+                loadCustomHulkProp(bPlayerCustomProps)
             Else
-                loadCustomHulkProp(B80AA)
+                loadCustomHulkProp(bEnemyCustomProps)
             End If
 
-            C70A1.Add(Me)
+            hulkList.Add(Me)
         End Sub
 
         ''' <summary>
@@ -255,8 +255,8 @@ Partial Public Class HULKv
         ''' </summary>
         Public Sub loadCustomHulkProp(b As Boolean)
             If Not b Then Return
-            For n As Integer = 1 To C40A1.settingsGetInt32("propCount", "customHulkProps", 0, True)
-                Dim s() As String = C40A1.settingsGetString("prop" & n, "customHulkProps", "", True).Split(","c)
+            For n As Integer = 1 To mIni.settingsGetInt32("propCount", "customHulkProps", 0, True)
+                Dim s() As String = mIni.settingsGetString("prop" & n, "customHulkProps", "", True).Split(","c)
                 If s.Length < 9 Then Continue For
                 Dim m As New Model(s(0))
                 m.Request()

@@ -83,7 +83,7 @@ Partial Public Class HULKv
                 fo = Now
                 ai_bPickupEntTarget = False
                 ' Draws a random delay of 35000 to 55000 ms into B9AAA, timed from CBAA1.
-                B9AAA = cg.Next(35000, 55000)
+                B9AAA = mRandom.Next(35000, 55000)
                 CBAA1 = Now
 
                 ' A lamp pole is deleted rather than lifted, unless B1AAA accepts it.
@@ -106,9 +106,9 @@ Partial Public Class HULKv
         Private Function B0AAA(ByVal maxDist As Double) As Prop
             Dim hulkPos = hulk.Position
 
-            ' Returns the first prop found for the first model in dq that has one, not the nearest
-            ' prop across all models.
-            For Each propModel In dq
+            ' Returns the first prop found for the first model in lampPoleHashList that has one, not the
+            ' nearest prop across all models.
+            For Each propModel In lampPoleHashList
                 Dim closestProp = THelper.getClosestProp(propModel, hulkPos, maxDist, False)
 
                 If THelper.Exists(closestProp) Then
@@ -329,7 +329,7 @@ Partial Public Class HULKv
                                 propModel.attach(hulk)
                             End If
 
-                            If em AndAlso propModel.hideInFPS Then
+                            If bFirstPersonView AndAlso propModel.hideInFPS Then
                                 If propModel.obj.IsVisible Then
                                     propModel.obj.IsVisible = False
                                 End If
@@ -342,15 +342,15 @@ Partial Public Class HULKv
                     End Try
                 Next
 
-                ' If every prop failed, the set is reloaded: dy for the player hulk, B80AA for
-                ' others.
+                ' If every prop failed, the set is reloaded: bPlayerCustomProps for the player hulk,
+                ' bEnemyCustomProps for others.
                 If gk.Count = 0 Then
                     removeProps()
 
                     If bPlayer Then
-                        loadCustomHulkProp(dy)
+                        loadCustomHulkProp(bPlayerCustomProps)
                     Else
-                        loadCustomHulkProp(B80AA)
+                        loadCustomHulkProp(bEnemyCustomProps)
                     End If
                 End If
             ElseIf Not hulk.IsVisible Then
@@ -388,7 +388,7 @@ Partial Public Class HULKv
                 ' The ground point is sampled from the dead hulk before it is deleted. The new ped
                 ' is created elsewhere and then moved there.
                 Dim groundPos = THelper.getGroundPos(hulk.Position + Vector3.WorldUp * 2.0F)
-                Dim newPed = GTA.World.CreatePed(cv, THelper.getCreationPos(15.0, 15.0))
+                Dim newPed = GTA.World.CreatePed(hulkPedModel, THelper.getCreationPos(15.0, 15.0))
                 Wait(10)
 
                 ' If creation fails, the dead hulk is kept and only reset below.
@@ -401,7 +401,7 @@ Partial Public Class HULKv
                     hulk = newPed
 
                     If Not THelper.Exists(hulk) Then
-                        C70A1.Remove(Me)
+                        hulkList.Remove(Me)
                         Return
                     End If
 
@@ -416,7 +416,7 @@ Partial Public Class HULKv
                 End If
             End If
 
-            Native.Function.Call(CType(&HF5F6378C4F3419D3UL, Hash), hulk, cp)
+            Native.Function.Call(CType(&HF5F6378C4F3419D3UL, Hash), hulk, enemyHulkHealth)
             ' Health is set to gv - 100. For example, gv = 1100 gives 1000.
             hulk.Health = CInt(gv - 100.0)
             Wait(0)
@@ -445,8 +445,8 @@ Partial Public Class HULKv
                     Dim groupPed = gx(i)
 
                     If THelper.Exists(groupPed) Then
-                        Call Native.Function.Call(CType(&HC80A74AC829DDD92UL, Hash), groupPed, du)
-                        Call Native.Function.Call(CType(&HBF25EB89375A37ADUL, Hash), 5, du, dv)
+                        Call Native.Function.Call(CType(&HC80A74AC829DDD92UL, Hash), groupPed, relGroupTroops)
+                        Call Native.Function.Call(CType(&HBF25EB89375A37ADUL, Hash), 5, relGroupTroops, relGroupHulks)
 
                         If isNewAttacker AndAlso groupPed.Handle = attacker.Handle Then
                             isNewAttacker = False
@@ -461,20 +461,20 @@ Partial Public Class HULKv
 
             If isNewAttacker Then
                 gx.Add(attacker)
-                Call Native.Function.Call(CType(&HC80A74AC829DDD92UL, Hash), attacker, du)
-                Call Native.Function.Call(CType(&HBF25EB89375A37ADUL, Hash), 5, du, dv)
+                Call Native.Function.Call(CType(&HC80A74AC829DDD92UL, Hash), attacker, relGroupTroops)
+                Call Native.Function.Call(CType(&HBF25EB89375A37ADUL, Hash), 5, relGroupTroops, relGroupHulks)
             End If
         End Sub
 
         Private Sub la()
-            If cq Then
+            If bNoArmyVehicles Then
                 Return
             End If
 
             ' A player hulk gets no dispatch while another, non-player hulk is targeting the
             ' player.
-            If bPlayer AndAlso C70A1.Count > 1 Then
-                For Each other In C70A1
+            If bPlayer AndAlso hulkList.Count > 1 Then
+                For Each other In hulkList
                     If Not other.bPlayer AndAlso THelper.Exists(other.hulk) AndAlso THelper.Exists(other.ai_targetEntity) AndAlso other.ai_targetEntity.Handle = GTA.Game.Player.Character.Handle Then
                         Return
                     End If
@@ -488,9 +488,9 @@ Partial Public Class HULKv
                 Dim sinceDispatch = nowTime.Subtract(gz)
 
                 ' The 50000 to 65000 ms threshold is re-rolled on every check.
-                If sinceDispatch.TotalMilliseconds > cg.Next(50000, 65000) Then
+                If sinceDispatch.TotalMilliseconds > mRandom.Next(50000, 65000) Then
                     gz = Now
-                    Dim roll = cg.NextDouble()
+                    Dim roll = mRandom.NextDouble()
                     THelper.heavyHeliDistFronGround = 15
                     ' Every dispatch sends an insurgent. The roll then adds one more vehicle: 30%
                     ' / 33% / 37%. For example, a roll of 0.5 adds a valkyrie.

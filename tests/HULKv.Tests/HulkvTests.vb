@@ -7,18 +7,18 @@ Imports GTA.Math
 Imports GTA.Native
 Imports Xunit
 
-' HULKv keeps the player's hulk (B70AA) and every hulk (C70A1) in Shared fields, as the one script
+' HULKv keeps the player's hulk (playerHulk) and every hulk (hulkList) in Shared fields, as the one script
 ' of a game session does; tests of one run empty them so a hulk of one test does not act in the next.
 Public Module HulkvState
     Public Sub Clear()
         Dim f As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Static
-        GetType(HULKv).GetField("B70AA", f).SetValue(Nothing, Nothing)
-        CType(GetType(HULKv).GetField("C70A1", f).GetValue(Nothing), IList).Clear()
+        GetType(HULKv).GetField("playerHulk", f).SetValue(Nothing, Nothing)
+        CType(GetType(HULKv).GetField("hulkList", f).GetValue(Nothing), IList).Clear()
     End Sub
 
-    ' HULKv's random choices (cg), seeded so they are the same every run.
+    ' HULKv's random choices (mRandom), seeded so they are the same every run.
     Public Sub SeedRandom()
-        GetType(HULKv).GetField("cg", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, New Random(0))
+        GetType(HULKv).GetField("mRandom", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, New Random(0))
     End Sub
 
     ' A started HULKv with the player's powers on, toggled with F5 as a player would.
