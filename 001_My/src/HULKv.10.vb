@@ -10,7 +10,7 @@ Partial Public Class HULKv
 
         Shared fh As Boolean
 
-        Private Sub mf()
+        Private Sub fallAndLandingTick()
 
             Dim base As Boolean = False
             Dim veh As Vehicle = Nothing
@@ -51,7 +51,7 @@ Partial Public Class HULKv
             ' Touching a vehicle or ped stops B00AA from being refreshed, so more than 50 ms of
             ' contact ends the airborne state and runs the landing branch, just as reaching the
             ' ground does.
-            If (inAir OrElse kf OrElse inAirAux) AndAlso [me]() AndAlso Now.Subtract(B00AA).TotalMilliseconds < 50 AndAlso Not inWater Then
+            If (inAir OrElse kf OrElse inAirAux) AndAlso canAct() AndAlso Now.Subtract(B00AA).TotalMilliseconds < 50 AndAlso Not inWater Then
 
                 ' Once the landing branch has run, the airborne branch waits 300 ms after jm
                 ' before it can run again. Inside 1000 ms of ki that wait is skipped.
@@ -232,7 +232,7 @@ Partial Public Class HULKv
                         attackLanding = True
                         hj = Vector3.WorldDown
                         hk = 0
-                        lk()
+                        performSmashHit()
 
                         hn = True
                         CEAA1 = Now
@@ -312,7 +312,7 @@ Partial Public Class HULKv
                         For Each C As Vehicle In World.GetNearbyVehicles(hulk, radius)
                             Try
                                 If Exists(C) Then
-                                    lv(C)
+                                    derailTrain(C)
                                     Dim dims As Vector3 = C.Model.GetDimensions()
                                     ' Vehicle force is 1.5 at the centre and 1.0 at 15 m when the
                                     ' coefficient is 1. At coefficient 0.3 even a vehicle at the
@@ -407,7 +407,7 @@ Partial Public Class HULKv
 
                             For Each obj As Entity In World.GetNearbyProps(hulk.Position, System.Math.Min(20, 10 * impactScale))
                                 Try
-                                    If Exists(obj) AndAlso Not C2AA1(obj) Then
+                                    If Exists(obj) AndAlso Not isOwnEntity(obj) Then
                                         Dim attachedTo As Entity = obj.GetEntityAttachedTo
                                         ' Props held by a ped are left alone.
                                         If Exists(attachedTo) AndAlso attachedTo.Model.IsPed Then

@@ -47,9 +47,9 @@ Partial Public Class HULKv
 
         Private Sub jumpTick()
             Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, hulk, kh)
-            ' kf is true only while me() holds, the leap began under 1000 ms ago, kj was refreshed
+            ' kf is true only while canAct() holds, the leap began under 1000 ms ago, kj was refreshed
             ' in the last 100 ms and the ped is not falling faster than 1 m/s.
-            kf = [me]() AndAlso Now.Subtract(ki).TotalMilliseconds < 1000 AndAlso
+            kf = canAct() AndAlso Now.Subtract(ki).TotalMilliseconds < 1000 AndAlso
                 Now.Subtract(kj).TotalMilliseconds < 100 AndAlso hulk.Velocity.Z > -1.0F
             ' The vertical part of the leap force shrinks every tick, more slowly while B20AA is
             ' set. Starting from Z = 5, three ticks give about 2.1 at 0.75 and 3.6 at 0.9.
@@ -138,13 +138,13 @@ Partial Public Class HULKv
         End Sub
 
         ''' <summary>
-        ''' Nothing happens while in a vehicle. Unless kk is set, the ped must pass me(), and an
+        ''' Nothing happens while in a vehicle. Unless kk is set, the ped must pass canAct(), and an
         ''' airborne call inside the kf window only extends the current leap.
         ''' </summary>
         Public Sub jump(pTargetPos As GTA.Math.Vector3, pTargetEnt As GTA.Entity, bForwardJump As Boolean)
             If Not Exists(currentVeh) Then
                 If Not kk Then
-                    If Not [me]() Then
+                    If Not canAct() Then
                         Return
                     End If
                     If inAir OrElse inAirAux Then
@@ -168,7 +168,7 @@ Partial Public Class HULKv
                 gs = pTargetEnt
                 jy = 0
                 jj = 0.0#
-                Dim jumpDir As GTA.Math.Vector3 = kr(Nothing)
+                Dim jumpDir As GTA.Math.Vector3 = directionToTarget(Nothing)
                 If bPlayer AndAlso Not HULKv.isLookingBehind() Then jumpDir = GTA.GameplayCamera.Direction
                 Dim curVel As GTA.Math.Vector3 = velocity
                 ' Speed is capped at 80 before it is used below.
@@ -237,7 +237,7 @@ Partial Public Class HULKv
                         If bPlayer AndAlso Not HULKv.isLookingBehind() Then
                             hulk.Heading = CSng(directionToHeading(GTA.GameplayCamera.Direction))
                         Else
-                            hulk.Heading = CSng(directionToHeading(kr(Nothing)))
+                            hulk.Heading = CSng(directionToHeading(directionToTarget(Nothing)))
                         End If
                     Else
                         hulk.Heading = CSng(directionToHeading(jumpDir))
@@ -379,12 +379,12 @@ Partial Public Class HULKv
             Public Sub New(veh As GTA.Vehicle, pHitAmount As Double)
                 target = veh
                 ' A handle already in ii is skipped entirely. Otherwise a hit on a vehicle already
-                ' in CGAA1 adds to that instance, and only the first instance is kept.
+                ' in vehicleImpactList adds to that instance, and only the first instance is kept.
                 If Exists(target) AndAlso Not ii.Contains(target.Handle) Then
                     ii.Add(target.Handle)
                     Dim isNewVeh As Boolean = True
                     'check if it has existing collision instance on list
-                    For Each _inst In CGAA1
+                    For Each _inst In vehicleImpactList
                         If Exists(_inst.target) AndAlso _inst.target.Handle = target.Handle Then
                             _inst.damageSum += pHitAmount
                             isNewVeh = False
@@ -394,7 +394,7 @@ Partial Public Class HULKv
                     If isNewVeh Then
                         damageSum = pHitAmount
                         timerCollisionBugFix = Now
-                        CGAA1.Add(Me)
+                        vehicleImpactList.Add(Me)
                     End If
                 End If
             End Sub
@@ -409,7 +409,7 @@ Partial Public Class HULKv
                         Throw New Exception("done")
                     End If
                 Catch e As Exception
-                    CGAA1.Remove(Me)
+                    vehicleImpactList.Remove(Me)
                 End Try
             End Sub
         End Class
@@ -427,7 +427,7 @@ Partial Public Class HULKv
                     ' The target speed is 1.25 times the speed at throw time.
                     vel = train.Velocity * 1.25
                     timer = Now
-                    CHAA1.Add(Me)
+                    thrownTrainList.Add(Me)
                 End If
             End Sub
 
@@ -461,7 +461,7 @@ Partial Public Class HULKv
                         End If
                     End If
                 Catch
-                    CHAA1.Remove(Me)
+                    thrownTrainList.Remove(Me)
                 End Try
             End Sub
         End Class

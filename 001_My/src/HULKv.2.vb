@@ -136,7 +136,7 @@ Partial Public Class HULKv
             m.addItem(
                 "", "bShoutInprogress ", meleeAttack_attackInProgress, -1)
             m.addItem(
-                "", "meleeAttackInProgres ", ls(), -1)
+                "", "meleeAttackInProgres ", isPerformingMeleeMove(), -1)
             m.addItem(
                 "", "ai_jumpAttack ", ai_bJumpAttack, -1)
 
@@ -467,14 +467,14 @@ Partial Public Class HULKv
                             End If
 
                             If ai_bPickupEntTarget = False Then
-                                ku()
+                                engageTarget()
                             Else
-                                kv()
+                                approachPickupTarget()
                             End If
 
 
                         Else
-                            kq()
+                            findTarget()
                         End If
                     End If
 

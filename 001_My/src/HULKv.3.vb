@@ -23,7 +23,7 @@ Partial Public Class HULKv
         ''' the hulk, the nearest ped, a heavy car chasing the hulk, a vehicle that damaged him, and
         ''' then the nearest vehicle.
         ''' </summary>
-        Private Sub kq()
+        Private Sub findTarget()
 
             If Not Exists(ai_targetEntity) Then
 
@@ -174,7 +174,7 @@ Partial Public Class HULKv
         ''' Returns a unit vector toward the target, or along the hulk's facing if the target is
         ''' gone.
         ''' </summary>
-        Private Function kr(Optional target As Entity = Nothing) As Vector3
+        Private Function directionToTarget(Optional target As Entity = Nothing) As Vector3
 
             If target Is Nothing Then target = ai_targetEntity
 
@@ -185,11 +185,11 @@ Partial Public Class HULKv
             End If
         End Function
 
-        Private Function ks() As Boolean
-            Return [me]() AndAlso Not inAir AndAlso Not jo AndAlso ij = -1 AndAlso Not hm AndAlso Not ls() AndAlso Not thrownEntInProgress
+        Private Function isFreeToMove() As Boolean
+            Return canAct() AndAlso Not inAir AndAlso Not jo AndAlso ij = -1 AndAlso Not hm AndAlso Not isPerformingMeleeMove() AndAlso Not thrownEntInProgress
         End Function
 
-        Private Function kt(targetPos As Vector3, target As Entity, jumpFlag As Boolean) As Boolean
+        Private Function tryJumpTo(targetPos As Vector3, target As Entity, jumpFlag As Boolean) As Boolean
 
             If isLifting() Then Return False
 
@@ -210,26 +210,26 @@ Partial Public Class HULKv
             Return False
         End Function
 
-        Private Sub ku()
+        Private Sub engageTarget()
             ' Nothing in this method runs unless bPickingUpEntStep is 0, liftEntStep is -1 and thrownEntInProgress is false.
             If bPickingUpEntStep <> 0 OrElse liftEntStep <> -1 OrElse thrownEntInProgress Then Return
 
             Dim targetPos = ai_targetEntity.Position
             Dim distance As Double = targetPos.DistanceTo(hulk.Position)
-            ' When ly(ai_targetEntity) holds, the distance counts as 2. That skips the chase branch and rules
-            ' out a thunderclap.
-            If distance > 2 AndAlso ly(ai_targetEntity) Then distance = 2
+            ' When isEntityAhead(ai_targetEntity) holds, the distance counts as 2. That skips the chase
+            ' branch and rules out a thunderclap.
+            If distance > 2 AndAlso isEntityAhead(ai_targetEntity) Then distance = 2
 
             ' A queued jump position is used only once. It is then cleared, and the stuck timer
             ' restarts.
-            If ai_bJumpAttack AndAlso ks() Then
+            If ai_bJumpAttack AndAlso isFreeToMove() Then
                 ai_bJumpAttack = False
-                kt(ft, Nothing, False)
+                tryJumpTo(ft, Nothing, False)
                 ft = Vector3.Zero
                 fo = Now
             ElseIf distance > 2 Then
 
-                If ks() Then
+                If isFreeToMove() Then
 
                     ' The go-to task is re-issued only if the target has moved more than 2 m since
                     ' the last order or the hulk has almost stopped. Otherwise the task would
@@ -245,13 +245,13 @@ Partial Public Class HULKv
                         ' target. fo is reset whenever he is moving.
                         If Now.Subtract(fo).TotalMilliseconds > 3000 Then
                             fo = Now
-                            kt(Nothing, ai_targetEntity, False)
+                            tryJumpTo(Nothing, ai_targetEntity, False)
                         End If
                     Else
                         fo = Now
                         ' This uses the real distance, not the clamped one, so a target more than
                         ' 50 m away is jumped at even while the hulk is walking.
-                        If ai_targetEntity.Position.DistanceTo(hulk.Position) > 50 AndAlso Not isLifting() Then kt(Nothing, ai_targetEntity, False)
+                        If ai_targetEntity.Position.DistanceTo(hulk.Position) > 50 AndAlso Not isLifting() Then tryJumpTo(Nothing, ai_targetEntity, False)
                     End If
 
                     hb = distance > 6
@@ -273,7 +273,7 @@ Partial Public Class HULKv
                     attackRange = 20
                 End If
             End If
-            If (distance < attackRange OrElse isLifting()) AndAlso [me]() Then
+            If (distance < attackRange OrElse isLifting()) AndAlso canAct() Then
                 If thunderClap Then 'thunderclap
                     If Not ai_bChargingThunderClap Then
                         ai_bChargingThunderClap = True
@@ -281,7 +281,7 @@ Partial Public Class HULKv
                         thunderClapStart()
                     End If
                 Else
-                    C0AA1()
+                    aiAttackTarget()
                 End If
             End If
 
@@ -395,8 +395,8 @@ Partial Public Class HULKv
                 ' weapon.
                 If Not ai_bPickupEntTarget AndAlso Now.Subtract(fu).TotalSeconds > 25 AndAlso Not Exists(baseball) AndAlso Not isLifting() Then
                     '----------------find weapon-----------------
-                    Dim foundWeapon = B0AAA(ai_targetEntity.Position.DistanceTo(hulk.Position) * weaponRange * 2.5)
-                    If Exists(foundWeapon) AndAlso li(foundWeapon) Then setPickupTarget(foundWeapon, False)
+                    Dim foundWeapon = findLampPole(ai_targetEntity.Position.DistanceTo(hulk.Position) * weaponRange * 2.5)
+                    If Exists(foundWeapon) AndAlso isIntact(foundWeapon) Then setPickupTarget(foundWeapon, False)
                 End If
             End If
         End Sub

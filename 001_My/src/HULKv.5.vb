@@ -7,8 +7,8 @@ Partial Public Class HULKv
 
     Partial Private Class THulk
 
-        Private Shared CGAA1 As New List(Of TVehicleImpact)
-        Private Shared CHAA1 As New List(Of TThrownTrain)
+        Private Shared vehicleImpactList As New List(Of TVehicleImpact)
+        Private Shared thrownTrainList As New List(Of TThrownTrain)
         Private Shared ix As New List(Of TTimedEntity)
 
         Public Sub htick()
@@ -35,7 +35,7 @@ Partial Public Class HULKv
 
                 If bPowersOn Then
 
-                    la()
+                    dispatchMilitary()
 
                     Dim bSuperHeavy As Boolean = False
 
@@ -90,7 +90,7 @@ Partial Public Class HULKv
 
                                 If Exists(newPed) Then
 
-                                    kz(newPed)
+                                    addAttacker(newPed)
 
                                     ' 30% carbine, 70% assault rifle, each with 1000 rounds.
                                     If mRandom.NextDouble() < 0.3 Then
@@ -106,7 +106,7 @@ Partial Public Class HULKv
                             For Each nearbyPed As Ped In World.GetNearbyPeds(hulk, 15)
 
                                 If Exists(nearbyPed) AndAlso (getPedType(nearbyPed) = pedType.Cop OrElse getPedType(nearbyPed) = pedType.Army OrElse getPedType(nearbyPed) = pedType.SWAT) Then
-                                    kz(nearbyPed)
+                                    addAttacker(nearbyPed)
                                 End If
 
                             Next
@@ -159,15 +159,15 @@ Partial Public Class HULKv
             forwardVel = velocity
             forwardVel.Z = 0
 
-            ll()
-            lm()
+            checkExplosionDamage()
+            thrownEntityHitTick()
 
             ' Iterate backwards with per-item catches so one failing ticker neither stops the rest
             ' nor breaks the loop if it removes itself.
-            For i = CGAA1.Count - 1 To 0 Step -1
+            For i = vehicleImpactList.Count - 1 To 0 Step -1
 
                 Try
-                    CGAA1(i).tick()
+                    vehicleImpactList(i).tick()
                 Catch ex As Exception
 
                 End Try
@@ -216,10 +216,10 @@ Partial Public Class HULKv
 
                     If hulk.IsDead Then
 
-                        ' gv holds last cycle's health. A drop larger than gw in one step calls ky
-                        ' and ends the tick on both branches.
+                        ' gv holds last cycle's health. A drop larger than gw in one step calls
+                        ' recoverHulk and ends the tick on both branches.
                         If gv - hulk.Health > gw Then
-                            ky()
+                            recoverHulk()
                             If Exists(hulk) Then
                                 Exit Sub
                             Else
@@ -241,7 +241,7 @@ Partial Public Class HULKv
                     Else
 
                         If gv - hulk.Health > gw Then
-                            ky()
+                            recoverHulk()
                             If Exists(hulk) Then
                                 Exit Sub
                             End If
@@ -264,23 +264,23 @@ Partial Public Class HULKv
                 ' gt stays true for 200 ms after timerAttacking.
                 gt = Now.Subtract(timerAttacking).TotalMilliseconds < 200
 
-                mf()
+                fallAndLandingTick()
                 jumpTick()
-                lt()
-                B3AAA()
-                mc(False)
-                lr()
-                B2AAA()
+                checkVehicleContacts()
+                checkShoveTargets()
+                shoveAttackTick(False)
+                meleeMovesTick()
+                thunderClapTick()
                 updateLiftedEntity()
-                kx()
-                lj()
-                ld()
-                lc()
+                shoutTick()
+                baseballAttackTick()
+                sprintBoostTick()
+                footstepTick()
 
                 'YANG NO NECESITAN EJECUTARSE 100%
 
                 If tickSinceLastJump Mod 500 = 0 Then
-                    lb()
+                    thrownTrainsTick()
                 End If
 
                 aiTick()
@@ -313,7 +313,7 @@ Partial Public Class HULKv
                 End If
 
                 ' madAmount is reset even when the 5000 ms cooldown since gm suppresses the shout.
-                If madAmount >= 1 AndAlso Not jo AndAlso Now.Subtract(gu).TotalMilliseconds > 500 AndAlso liftEntStep = -1 AndAlso Not thrownEntInProgress AndAlso Not ls() AndAlso [me]() Then
+                If madAmount >= 1 AndAlso Not jo AndAlso Now.Subtract(gu).TotalMilliseconds > 500 AndAlso liftEntStep = -1 AndAlso Not thrownEntInProgress AndAlso Not isPerformingMeleeMove() AndAlso canAct() Then
 
                     madAmount = 0
 
@@ -330,7 +330,7 @@ Partial Public Class HULKv
                 End If
 
                 If tickSinceLastJump Mod 500 = 0 Then
-                    lq()
+                    pruneOwnEntities()
                     customModelPropTick(True)
                 End If
 
@@ -351,12 +351,12 @@ Partial Public Class HULKv
 
         End Sub
 
-        Private Sub lb()
+        Private Sub thrownTrainsTick()
 
-            For i = CHAA1.Count - 1 To 0 Step -1
+            For i = thrownTrainList.Count - 1 To 0 Step -1
 
                 Try
-                    CHAA1(i).tick()
+                    thrownTrainList(i).tick()
                 Catch ex As Exception
 
                 End Try
@@ -365,7 +365,7 @@ Partial Public Class HULKv
 
         End Sub
 
-        Private Sub lc()
+        Private Sub footstepTick()
 
             Dim step2err As Double = 1
             Dim step2err2 As Double = 35
@@ -403,11 +403,11 @@ Partial Public Class HULKv
 
         End Sub
 
-        Private Sub ld()
+        Private Sub sprintBoostTick()
 
-            ' The boost needs bMoveUpPressed and bSprintPressed for a player, or hb, plus [me](), and
+            ' The boost needs bMoveUpPressed and bSprintPressed for a player, or hb, plus canAct(), and
             ' the character must be on the ground.
-            If (bPlayer AndAlso bMoveUpPressed AndAlso bSprintPressed OrElse hb) AndAlso [me]() AndAlso Not inAir Then
+            If (bPlayer AndAlso bMoveUpPressed AndAlso bSprintPressed OrElse hb) AndAlso canAct() AndAlso Not inAir Then
 
                 Dim direction As Vector3 = RotationToDirection(hulk.Rotation)
 
@@ -441,15 +441,15 @@ Partial Public Class HULKv
                         End If
 
                     Else
-                        le()
+                        decaySprintBoost()
                     End If
 
                 Else
-                    le()
+                    decaySprintBoost()
                 End If
 
             Else
-                le()
+                decaySprintBoost()
             End If
 
         End Sub
@@ -457,13 +457,13 @@ Partial Public Class HULKv
         ''' <summary>
         ''' Decays the boost by 0.035 per frame, about 58 frames from 2 to 0.
         ''' </summary>
-        Private Sub le()
+        Private Sub decaySprintBoost()
             If hc > 0 Then
                 hc -= 0.035
             End If
         End Sub
 
-        Private Sub lf(ByVal target As Entity)
+        Private Sub startBaseballAttack(ByVal target As Entity)
 
             ' Starts at most once per 500 ms, never while an attack is flagged by hm, and never
             ' while inAir.
@@ -521,14 +521,14 @@ Partial Public Class HULKv
             If bPlayer AndAlso Not isLookingBehind() Then
                 hulk.Heading = directionToHeading(GameplayCamera.Direction) + hk
             Else
-                hulk.Heading = directionToHeading(kr(Nothing)) + hk
+                hulk.Heading = directionToHeading(directionToTarget(Nothing)) + hk
             End If
 
             anim_playPedAnimSecure(hulk, dn.dict, he, 8, animFlags.normal, False)
 
             customModelPropTick(True)
 
-            ' hm blocks another start until lg clears it.
+            ' hm blocks another start until endBaseballAttack clears it.
             hm = True
 
         End Sub
@@ -537,16 +537,16 @@ Partial Public Class HULKv
         ''' Creates the hidden stretch vehicle once and reuses it afterwards. Script.Wait yields to
         ''' the game while the model loads and the entity spawns.
         ''' </summary>
-        Private Function C1AA1() As Boolean
+        Private Function ensureImpactVehicle() As Boolean
 
             If Not Exists(hd) Then
 
-                Dim ml As New Model("stretch")
-                ml.Request()
+                Dim stretchModel As New Model("stretch")
+                stretchModel.Request()
 
                 Script.Wait(10)
 
-                hd = World.CreateVehicle(ml, getCreationPos(15, 15))
+                hd = World.CreateVehicle(stretchModel, getCreationPos(15, 15))
 
                 Script.Wait(10)
 
@@ -565,9 +565,9 @@ Partial Public Class HULKv
 
                 Native.Function.Call(CType(5507947388011886209UL, Hash), hd, False)
 
-                ' Adds the vehicle to io only if C2AA1 rejects it, so repeated calls avoid
+                ' Adds the vehicle to io only if isOwnEntity rejects it, so repeated calls avoid
                 ' duplicates.
-                If Not C2AA1(hd) Then
+                If Not isOwnEntity(hd) Then
                     io.Add(hd)
                 End If
 
@@ -581,7 +581,7 @@ Partial Public Class HULKv
         ''' Ends an attack: clears hm, re-poses the baseball and parks the hidden vehicle frozen at
         ''' the origin. Parking is skipped if the vehicle cannot be created.
         ''' </summary>
-        Private Sub lg()
+        Private Sub endBaseballAttack()
 
             hm = False
 
@@ -589,7 +589,7 @@ Partial Public Class HULKv
                 attachEntToEnt(baseball, hulk, 0, getPedBoneIndex(hulk, Bone.SKEL_R_Hand), BDAAA, New Vector3(-85, 100, 0), False, False, False, False, True)
             End If
 
-            If Not C1AA1() Then
+            If Not ensureImpactVehicle() Then
 
                 Exit Sub
 
@@ -603,11 +603,11 @@ Partial Public Class HULKv
         End Sub
 
         ''' <summary>
-        ''' lg runs first so any attack ends before the baseball is released.
+        ''' endBaseballAttack runs first so any attack ends before the baseball is released.
         ''' </summary>
         Public Sub discardBaseball()
 
-            lg()
+            endBaseballAttack()
 
             If Exists(baseball) Then
 
@@ -672,7 +672,7 @@ Partial Public Class HULKv
         ''' <summary>
         ''' Returns Nothing when no shout sounds are set or playback throws.
         ''' </summary>
-        Private Function lh() As T3DSoundPlayer
+        Private Function playShoutSound() As T3DSoundPlayer
             If shoutSoundList.Count > 0 Then
                 Try
                     Return play3DSound(shoutSoundList(mRandom.Next(0, shoutSoundList.Count)), hulk.Position, False, bPlayer)
@@ -683,7 +683,7 @@ Partial Public Class HULKv
             Return Nothing
         End Function
 
-        Private Function li(ByVal target As Entity) As Boolean
+        Private Function isIntact(ByVal target As Entity) As Boolean
             If Exists(target) AndAlso _
                 Native.Function.Call(Of Double)(CType(13185410543173567894UL, Hash), target, 1) > 0.5 Then
                 Return True
@@ -691,13 +691,13 @@ Partial Public Class HULKv
             Return False
         End Function
 
-        Private Sub lj()
+        Private Sub baseballAttackTick()
 
             If hn Then
                 ' hn expires 1000 ms after CEAA1 and then ends the attack.
                 If Now.Subtract(CEAA1).TotalMilliseconds > 1000 Then
                     hn = False
-                    lg()
+                    endBaseballAttack()
                 End If
             End If
 
@@ -716,8 +716,8 @@ Partial Public Class HULKv
                         End If
                     End If
 
-                    ' The baseball is kept only while li accepts it and the character lives.
-                    If li(baseball) AndAlso Not hulk.IsDead Then
+                    ' The baseball is kept only while isIntact accepts it and the character lives.
+                    If isIntact(baseball) AndAlso Not hulk.IsDead Then
                     Else
                         discardBaseball()
                         Exit Sub
@@ -727,37 +727,35 @@ Partial Public Class HULKv
 
                         customModelPropTick(True)
 
-                        ' This local ff is not the tick counter tickSinceLastJump; it holds the animation
-                        ' time and leaves the counter untouched.
-                        Dim ff As Double = anim_getAnimTime(hulk, dn.dict, he)
+                        Dim attackAnimTime As Double = anim_getAnimTime(hulk, dn.dict, he)
 
-                        If ff > hh Then
+                        If attackAnimTime > hh Then
                             anim_stopPedAnim(hulk, dn.dict, he, 2)
                             addExplosion(hulk.Position + Vector3.WorldDown * 15, TExplosionType.Bike, 0.1, 0, False, False, hulk)
-                            lg()
+                            endBaseballAttack()
 
                         End If
 
-                        If ff < hf Then
+                        If attackAnimTime < hf Then
                             anim_setAnimTime(hulk, dn.dict, he, hf)
                         End If
 
                         ' Slow-motion window: once the time just passes hl by less than 0.005, the
                         ' clip plays at 0.25 speed, otherwise at hi. In ground_attack_0, hl equals
                         ' hg, so the slowdown lands on the hit.
-                        If hl < 1 AndAlso ff > hl AndAlso System.Math.Abs(ff - hl) < 0.005 Then
+                        If hl < 1 AndAlso attackAnimTime > hl AndAlso System.Math.Abs(attackAnimTime - hl) < 0.005 Then
                             anim_setAnimSpeed(hulk, dn.dict, he, 0.25)
                         Else
                             anim_setAnimSpeed(hulk, dn.dict, he, hi)
                         End If
 
-                        ' CDAA1 works as an edge flag. The sound and lk fire once when the time
-                        ' crosses hg, and the flag re-arms while the time is below hg.
-                        If ff > hg Then
+                        ' CDAA1 works as an edge flag. The sound and performSmashHit fire once when the
+                        ' time crosses hg, and the flag re-arms while the time is below hg.
+                        If attackAnimTime > hg Then
                             If Me.CDAA1 Then
                                 Me.CDAA1 = False
                                 playAttackSound()
-                                lk()
+                                performSmashHit()
                             End If
                         Else
                             Me.CDAA1 = True
@@ -766,10 +764,10 @@ Partial Public Class HULKv
                     Else
 
                         ' If the clip ended after the hit had fired, re-arm the flag and end the
-                        ' attack through lg once.
+                        ' attack through endBaseballAttack once.
                         If Me.CDAA1 = False Then
                             Me.CDAA1 = True
-                            lg()
+                            endBaseballAttack()
                         End If
 
                         hm = False

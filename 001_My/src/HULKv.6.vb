@@ -10,18 +10,18 @@ Partial Public Class HULKv
     Inherits Script
     Partial Private Class THulk
         Private Shared ii As New List(Of Integer)
-        Private Sub lk()
+        Private Sub performSmashHit()
             THelper.playSoundFromEntity(-1, "CAR_DROP_WRAP", hulk, "")
             THelper.playSoundFromEntity(-1, "CRASH", hulk, "PAPARAZZO_03A")
             If (bPlayer) Then
                 GameplayCamera.Shake(CameraShake.MediumExplosion, 0.1)
             End If
-            If (C1AA1()) Then
+            If (ensureImpactVehicle()) Then
                 Dim newpos As Vector3 = (hulk.Position + GameplayCamera.Direction * 3.5)
-                ' NPCs, and the player when isLookingBehind() is true, use kr's direction instead of the
-                ' camera.
+                ' NPCs, and the player when isLookingBehind() is true, use directionToTarget's direction
+                ' instead of the camera.
                 If (Not bPlayer OrElse isLookingBehind()) Then
-                    newpos = (hulk.Position + kr(Nothing) * 3.5)
+                    newpos = (hulk.Position + directionToTarget(Nothing) * 3.5)
                 End If
                 ' Height is fixed at 3 m above the slammer whatever the camera pitch.
                 newpos.Z = hulk.Position.Z + 3
@@ -54,7 +54,7 @@ Partial Public Class HULKv
             For i As Integer = 0 To arr.Length - 1
                 Dim pEntity As Entity = arr(i)
                 Try
-                    If (THelper.Exists(pEntity) AndAlso pEntity.Handle <> hulk.Handle AndAlso Not C2AA1(pEntity)) Then
+                    If (THelper.Exists(pEntity) AndAlso pEntity.Handle <> hulk.Handle AndAlso Not isOwnEntity(pEntity)) Then
                         Dim pAttachedTo As Entity = pEntity.GetEntityAttachedTo()
                         ' Skips anything carried by a ped, such as an entity another brawler is
                         ' lifting.
@@ -145,14 +145,14 @@ Partial Public Class HULKv
                 ie = 5
             End If
         End Sub
-        Private Sub ll()
+        Private Sub checkExplosionDamage()
             ' Takes at most one hit of explosion damage per second.
             If (Now.Subtract(gy).TotalMilliseconds > 1000 AndAlso THelper.realExplosionInArea(hulk.Position, 10)) Then
                 gy = Now
                 THelper.damagePed(hulk, 100, 1)
             End If
         End Sub
-        Private Sub lm()
+        Private Sub thrownEntityHitTick()
             ' The 5 s timeout below is checked only inside this guard, so a projectile that has
             ' slowed to 4 m/s or less stays in ig until the next throw replaces it.
             If (THelper.Exists(ig) AndAlso Not ig.IsAttached AndAlso ig.Velocity.Length > 4) Then
@@ -242,13 +242,13 @@ Partial Public Class HULKv
             End If
             liftedEntIsped = THelper.isPed(ent)
             Dim distLift As Double = 2
-            ' Props and peds must be within 1.5 m, vehicles within 2 m, unless touching, ly()
+            ' Props and peds must be within 1.5 m, vehicles within 2 m, unless touching, isEntityAhead()
             ' passes, or the capsule probe hits this entity.
             If (THelper.isObject(ent) OrElse THelper.isPed(ent)) Then
                 distLift = 1.5
             End If
             If (ent.Position.DistanceTo(hulk.Position) > distLift AndAlso
-                Not ent.IsTouching(hulk) AndAlso Not hulk.IsTouching(ent) AndAlso Not ly(ent)) Then
+                Not ent.IsTouching(hulk) AndAlso Not hulk.IsTouching(ent) AndAlso Not isEntityAhead(ent)) Then
                 Dim vDir As Vector3 = THelper.RotationToDirection(hulk.Rotation)
                 Dim vPos As Vector3 = hulk.Position + vDir * 0.4 + Vector3.WorldUp * 0.2
                 Dim ray As RaycastResult = World.RaycastCapsule(vPos, vPos, 0.5, IntersectOptions.Everything, hulk)
@@ -284,7 +284,7 @@ Partial Public Class HULKv
                 hz = 0.617
                 hy = 0.0
             End If
-            If (Not C2AA1(entLifted)) Then
+            If (Not isOwnEntity(entLifted)) Then
                 io.Add(entLifted)
             End If
             THelper.anim_playPedAnim(hulk, CFAA1.dict, hx, 8.0, THelper.animFlags.normal, False)

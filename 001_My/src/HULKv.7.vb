@@ -278,11 +278,11 @@ Partial Public Class HULKv
                                         THelper.setCollision(Me.entLifted, False, True)
                                     Else
 
-                                        ' Objects that are not liftable props go to B1AAA and are
-                                        ' not held.
+                                        ' Objects that are not liftable props go to equipBaseball and
+                                        ' are not held.
                                         If THelper.isObject(Me.entLifted) Then
 
-                                            B1AAA(Me.entLifted)
+                                            equipBaseball(Me.entLifted)
                                             Me.entLifted.IsVisible = True
                                             Me.entLifted.ResetAlpha()
                                             Me.entLifted = Nothing
@@ -499,8 +499,8 @@ Partial Public Class HULKv
 
                 Me.handObject.AttachTo(Me.hulk, THelper.getPedBoneIndex(Me.hulk, 57005), New Vector3(0.18, 0, 0.37), Vector3.Zero)
             End If
-            ' The hand object is added to io unless C2AA1 returns true for it.
-            If THelper.Exists(Me.handObject) AndAlso Not C2AA1(Me.handObject) Then
+            ' The hand object is added to io unless isOwnEntity returns true for it.
+            If THelper.Exists(Me.handObject) AndAlso Not isOwnEntity(Me.handObject) Then
                 Me.io.Add(Me.handObject)
             End If
         End Sub

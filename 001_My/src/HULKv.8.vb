@@ -13,7 +13,7 @@ Partial Public Class HULKv
         ''' ms, and 4 waits a further 500 ms and then ends. Each call advances at most one stage.
         ''' While meleeAttack_attackInProgress is set, the state is forced to idle on every call.
         ''' </summary>
-        Private Sub B2AAA()
+        Private Sub thunderClapTick()
             If Me.meleeAttack_attackInProgress Then
                 Me.ij = -1
             ElseIf Me.ij = 0 Then
@@ -156,7 +156,7 @@ Partial Public Class HULKv
                         For Each nearProp As Prop In World.GetNearbyProps(Me.hulk.Position, CSng(System.Math.Min(20.0, 10.0 * Me.il)))
                             Try
                                 ' Props listed in io are left alone.
-                                If THelper.Exists(nearProp) AndAlso Not Me.C2AA1(nearProp) Then
+                                If THelper.Exists(nearProp) AndAlso Not Me.isOwnEntity(nearProp) Then
                                     Dim entityAttachedTo As Entity = nearProp.GetEntityAttachedTo()
                                     ' Props attached to a ped are skipped.
                                     If THelper.Exists(entityAttachedTo) AndAlso entityAttachedTo.Model.IsPed Then
@@ -198,12 +198,12 @@ Partial Public Class HULKv
                 Me.madAmount += Me.il * 0.1
             End If
             ' While a slam is active the ped faces the camera (a player ped with isLookingBehind false)
-            ' or the kr direction.
+            ' or the directionToTarget direction.
             If Me.ij > -1 Then
                 If Me.bPlayer AndAlso Not HULKv.isLookingBehind() Then
                     Me.hulk.Heading = CSng(THelper.directionToHeading(GameplayCamera.Direction))
                 Else
-                    Me.hulk.Heading = CSng(THelper.directionToHeading(Me.kr(Nothing)))
+                    Me.hulk.Heading = CSng(THelper.directionToHeading(Me.directionToTarget(Nothing)))
                 End If
             End If
         End Sub
@@ -212,7 +212,7 @@ Partial Public Class HULKv
         ''' True only when an entry of io still exists and has prp's handle. Entries that throw are
         ''' ignored.
         ''' </summary>
-        Private Function C2AA1(ByVal prp As Entity) As Boolean
+        Private Function isOwnEntity(ByVal prp As Entity) As Boolean
             For Each current As Entity In Me.io
                 Try
                     If THelper.Exists(current) AndAlso current.Handle = prp.Handle Then
@@ -224,7 +224,7 @@ Partial Public Class HULKv
             Return False
         End Function
 
-        Private Sub lq()
+        Private Sub pruneOwnEntities()
             ' The list is walked backwards so RemoveAt does not shift entries not yet visited.
             ' Throwing into the Catch removes both missing entities and entities whose check
             ' throws.
@@ -239,7 +239,7 @@ Partial Public Class HULKv
             Next
         End Sub
 
-        Private Sub lr()
+        Private Sub meleeMovesTick()
             For Each meleeMove As TMeleeAttack In Me.iq
                 meleeMove.tick()
             Next
@@ -248,7 +248,7 @@ Partial Public Class HULKv
         ''' <summary>
         ''' True while any move is mid-attack. meleeAttack will not start another while this holds.
         ''' </summary>
-        Private Function ls() As Boolean
+        Private Function isPerformingMeleeMove() As Boolean
             For Each meleeMove As TMeleeAttack In Me.iq
                 If meleeMove.bPerformingMeleeAttack Then
                     Return True
@@ -273,14 +273,14 @@ Partial Public Class HULKv
                     If Me.bPlayer AndAlso Not HULKv.isLookingBehind() Then
                         vector = GameplayCamera.Direction
                     Else
-                        vector = Me.kr(Nothing)
+                        vector = Me.directionToTarget(Nothing)
                     End If
                     Me.thrownEnt(vector, eTarget)
                 Else
                     If Me.kf OrElse Me.jo OrElse Me.kk OrElse Me.inAir Then
                         Return
                     End If
-                    If Me.ls() Then
+                    If Me.isPerformingMeleeMove() Then
                         Return
                     End If
                     If Now.Subtract(Me.gu).TotalMilliseconds < 500.0 AndAlso Not bAutoCall Then
@@ -288,7 +288,7 @@ Partial Public Class HULKv
                     End If
                     If THelper.Exists(Me.baseball) Then
                         HULKv.escalateWantedLevel(Me.hulk.Handle)
-                        Me.lf(eTarget)
+                        Me.startBaseballAttack(eTarget)
                     Else
                         ' The moves are built only while iq is empty. Each move's times run start
                         ' < hit < endAttack < endFinish.
@@ -441,7 +441,7 @@ Partial Public Class HULKv
                             End If
                             Dim rotation As Vector3 = GameplayCamera.Rotation
                             If Not Me.bPlayer OrElse HULKv.isLookingBehind() Then
-                                rotation = THelper.directionToRotation(Me.kr(eTarget), 0.0)
+                                rotation = THelper.directionToRotation(Me.directionToTarget(eTarget), 0.0)
                             End If
                             rotation.X += 35.0F
                             ' A non-player ped uses its own rotation, which replaces the aimed and
@@ -471,18 +471,18 @@ Partial Public Class HULKv
 
         ''' <summary>
         ''' A zero-length capsule of radius 1, 0.5 above the ped, that ignores the ped itself. The
-        ''' hit entity and every vehicle within 10 go to lu. Only the vehicle calls are guarded
-        ''' against exceptions.
+        ''' hit entity and every vehicle within 10 go to handleVehicleContact. Only the vehicle calls
+        ''' are guarded against exceptions.
         ''' </summary>
-        Private Sub lt()
+        Private Sub checkVehicleContacts()
             Dim vector As Vector3 = Me.hulk.Position + Vector3.WorldUp * 0.5F
             Dim rayResult As RaycastResult = World.RaycastCapsule(vector, vector, 1.0F, IntersectOptions.Everything, Me.hulk)
             If rayResult.DitHitEntity Then
-                Me.lu(rayResult.HitEntity)
+                Me.handleVehicleContact(rayResult.HitEntity)
             End If
             For Each veh As Vehicle In World.GetNearbyVehicles(Me.hulk, 10.0F)
                 Try
-                    Me.lu(veh)
+                    Me.handleVehicleContact(veh)
                 Catch
                 End Try
             Next

@@ -10,10 +10,10 @@ Partial Public Class HULKv
 
     Partial Private Class THulk
 
-        Private Sub lu(ent As Entity)
+        Private Sub handleVehicleContact(ent As Entity)
             Dim touchedByHulk As Boolean
             Dim touchesHulk As Boolean
-            If ls() Then Exit Sub
+            If isPerformingMeleeMove() Then Exit Sub
             If Exists(ai_pickupEntTarget) AndAlso ai_pickupEntTarget.Handle = ent.Handle Then Exit Sub
             If Not Exists(ent) OrElse Not isVehicle(ent) OrElse (Exists(currentVeh) AndAlso currentVeh.Handle = ent.Handle) Then Exit Sub
             Dim veh As Vehicle
@@ -23,18 +23,18 @@ Partial Public Class HULKv
             touchesHulk = veh.IsTouching(hulk)
 
             ' A car is pushed only when the hero touches it and it lies in his forward sample grid
-            ' from ly.
-            If touchedByHulk AndAlso ly(veh) Then
+            ' from isEntityAhead.
+            If touchedByHulk AndAlso isEntityAhead(veh) Then
                 Dim force, offset, fallPoint, hulkPos, direction, vehVelocity As Vector3
-                ' The same native model check gates the wreck swap in lv; a car faster than 5 that
-                ' is also in the way knocks the hero down for 2000 ms and is then replaced.
+                ' The same native model check gates the wreck swap in derailTrain; a car faster than 5
+                ' that is also in the way knocks the hero down for 2000 ms and is then replaced.
                 If Native.Function.Call(Of Boolean)(CType(12363314968004559403UL, Hash), veh.Model.Hash) AndAlso veh.Speed > 5 Then
                     vehVelocity = veh.Velocity
                     If isVehInTheWay(veh, hulk) Then
                         allowRagdoll(hulk)
                         setPedToRagdoll(hulk, 2000, 2000, 0, True, True, False)
                         hulk.ApplyForce(vehVelocity * 2.0F, Vector3.WorldNorth + Vector3.WorldEast)
-                        veh = lv(veh)
+                        veh = derailTrain(veh)
                     End If
                 End If
                 hulkPos = hulk.Position
@@ -60,12 +60,12 @@ Partial Public Class HULKv
             ' Damage applies whenever either side reports contact, even when the car is not in
             ' front.
             If touchedByHulk OrElse touchesHulk Then
-                lx(veh)
+                damageVehicleAtContact(veh)
             End If
 
         End Sub
 
-        Private Function lv(veh As Vehicle) As Vehicle
+        Private Function derailTrain(veh As Vehicle) As Vehicle
             Try
                 If Not Native.Function.Call(Of Boolean)(CType(12363314968004559403UL, Hash), veh.Model.Hash) Then Return veh
                 ' Each handle is wrecked once; replacement handles are added too, so a wreck is
@@ -241,7 +241,7 @@ Partial Public Class HULKv
             Return veh
         End Function
 
-        Private Sub lw(veh As Vehicle, Optional forceScale As Double = 1)
+        Private Sub shoveVehicle(veh As Vehicle, Optional forceScale As Double = 1)
             Dim force, hulkPos, fallPoint As Vector3
 
             hulkPos = hulk.Position
@@ -255,12 +255,12 @@ Partial Public Class HULKv
                 veh.Velocity = Vector3.Zero
                 veh.ApplyForce(Vector3.WorldUp * CSng(getMassCoef(veh)), Vector3.WorldNorth * (-20.0F))
             Else
-                md(veh, force * 0.15F * CSng(forceScale), fallPoint)
+                pushEntity(veh, force * 0.15F * CSng(forceScale), fallPoint)
             End If
-            lx(veh)
+            damageVehicleAtContact(veh)
         End Sub
 
-        Private Sub lx(veh As Vehicle)
+        Private Sub damageVehicleAtContact(veh As Vehicle)
             ' Nothing happens when both the car and the hero move at 1 or less.
             If veh.Velocity.Length <= 1.0F AndAlso velocity.Length <= 1.0F Then Exit Sub
             ' Crash sounds play at most once per 500 ms.
@@ -292,7 +292,7 @@ Partial Public Class HULKv
             Native.Function.Call(CType(11663533030030266153UL, Hash), veh, fallPoint.X, fallPoint.Y, fallPoint.Z, 200.0 * scale, 200.0 * scale, 1)
         End Sub
 
-        Private Function ly(ent As Entity) As Boolean
+        Private Function isEntityAhead(ent As Entity) As Boolean
             Dim side, height As Double
             Dim found As Entity
             Dim origin, target As Vector3
@@ -316,13 +316,13 @@ Partial Public Class HULKv
             ' A ped in a vehicle counts as hit when its vehicle is in front. The vehicle is not a
             ' ped, so this recurses only once.
             If isPed(ent) AndAlso Exists(CType(ent, Ped).CurrentVehicle) Then
-                isTarget = ly(CType(ent, Ped).CurrentVehicle)
+                isTarget = isEntityAhead(CType(ent, Ped).CurrentVehicle)
                 If isTarget Then Return True
             End If
             Return False
         End Function
 
-        Private Sub lz()
+        Private Sub scanEntitiesAhead()
             ' iw holds only this call's hits.
             iw.Clear()
 
@@ -345,7 +345,7 @@ Partial Public Class HULKv
             Next
         End Sub
 
-        Private Sub B3AAA()
+        Private Sub checkShoveTargets()
 
             ' No shove within 300 ms of timerIgnoreShove.
             If Now.Subtract(timerIgnoreShove).TotalMilliseconds < 300 Then Exit Sub
@@ -356,7 +356,7 @@ Partial Public Class HULKv
             End If
             If velocity.Length <= 2 Then Exit Sub
 
-            lz()
+            scanEntitiesAhead()
 
             Dim target As Entity
             Dim tracked As TTimedEntity
@@ -364,7 +364,7 @@ Partial Public Class HULKv
             For Each target In iw
                 Try
                     ' Skips entities already in ix and all vehicles.
-                    If Not Exists(target) OrElse C3AA1(target) OrElse isVehicle(target) Then Continue For
+                    If Not Exists(target) OrElse isRecentlyShoved(target) OrElse isVehicle(target) Then Continue For
 
                     If Not isPed(target) OrElse Not Native.Function.Call(Of Boolean)(CType(11812460267229133275UL, Hash), target) Then
                         Dim targetModel As Model
@@ -382,11 +382,11 @@ Partial Public Class HULKv
                 End Try
             Next
             If found Then
-                ma()
+                startShoveAttack()
             End If
         End Sub
 
-        Private Function C3AA1(ent As Entity) As Boolean
+        Private Function isRecentlyShoved(ent As Entity) As Boolean
             Dim entry As TTimedEntity
             For Each entry In ix
                 If entry.ent.Handle = ent.Handle Then Return True
@@ -394,14 +394,14 @@ Partial Public Class HULKv
             Return False
         End Function
 
-        Private Sub ma()
+        Private Sub startShoveAttack()
             If isLifting() Then Exit Sub
 
             ' No new attack within 500 ms of je, for a non-player, or while ij is not -1. A fast
-            ' hero still gets mc(True).
+            ' hero still gets shoveAttackTick(True).
             If Now.Subtract(je).TotalMilliseconds < 500 OrElse Not bPlayer OrElse ij <> -1 Then
                 If forwardVel.Length() > 5 Then
-                    mc(True)
+                    shoveAttackTick(True)
                 End If
                 Exit Sub
             End If
@@ -455,7 +455,7 @@ Partial Public Class HULKv
             End If
         End Sub
 
-        Private Function mb() As Boolean
+        Private Function isShoveAnimPlaying() As Boolean
             ' True while the chosen clip iy of dictionary iz is playing on the hero.
             Return anim_isPlayingPedAnim(hulk, iz.dict, iy, 1)
         End Function

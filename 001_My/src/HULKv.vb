@@ -48,7 +48,7 @@ Partial Public Class HULKv
         Private B7AAA As Prop
 
         Dim C7AA1 As THelper.T3DSoundPlayer
-        Private ff As Double
+        Private attackAnimTime As Double
         Private fg As Blip
         Public shoutSoundList As New List(Of String)
         Public attackSoundList As New List(Of String)

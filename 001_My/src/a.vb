@@ -33,7 +33,7 @@ Partial Public Class HULKv
 
         Private Shared ji As New List(Of TObjectPush)
 
-        Private Sub mc(Optional ByVal force As Boolean = False)
+        Private Sub shoveAttackTick(Optional ByVal force As Boolean = False)
             Dim GM As Double
             If force OrElse THelper.anim_isPlayingPedAnim(hulk, iz.dict, iy, jd) OrElse isLifting() Then
 
@@ -98,12 +98,12 @@ Partial Public Class HULKv
                             End If
 
                             If THelper.isObject(l) Then
-                                md(l, ((l.Position + (Vector3.WorldUp * 0.5F)) - hulk.Position) * 10.0F * CSng(e), Vector3.WorldNorth + Vector3.WorldEast)
+                                pushEntity(l, ((l.Position + (Vector3.WorldUp * 0.5F)) - hulk.Position) * 10.0F * CSng(e), Vector3.WorldNorth + Vector3.WorldEast)
                                 Continue For
                             End If
 
                             If THelper.isVehicle(l) Then
-                                lw(l, 1.5 * e)
+                                shoveVehicle(l, 1.5 * e)
 
                                 THelper.playSoundFromEntity(-1, "CAR_DROP_WRAP", l, "")
                                 THelper.playSoundFromEntity(-1, "CRASH", l, "PAPARAZZO_03A")
@@ -123,7 +123,7 @@ Partial Public Class HULKv
                 If CA0A1 Then CA0A1 = False : Me.hulk.Task.ClearAnimation(Me.iz.dict, Me.iy) : Me.iv.Clear()
 
                 If jf Then
-                    jf = Not mb() AndAlso Not isRagdoll
+                    jf = Not isShoveAnimPlaying() AndAlso Not isRagdoll
                     If jf Then
                         ' The held attack is replayed at most every 200 ms.
                         If Now.Subtract(jg).TotalMilliseconds > 200 Then
@@ -145,7 +145,7 @@ Partial Public Class HULKv
 
         End Sub
 
-        Private Sub md(ByVal ent As Entity, ByVal vel As Vector3, ByVal offset As Vector3)
+        Private Sub pushEntity(ByVal ent As Entity, ByVal vel As Vector3, ByVal offset As Vector3)
             ' Entities already in ji or held as ai_pickupEntTarget are not thrown again.
             For Each c As TObjectPush In ji
                 If c.obj.Handle = ent.Handle Then Exit Sub
@@ -157,7 +157,7 @@ Partial Public Class HULKv
         ''' <summary>
         ''' True only when alive and in none of these states.
         ''' </summary>
-        Private Function [me]() As Boolean
+        Private Function canAct() As Boolean
             Return alive AndAlso Not (isGettingUp OrElse isGettingIntoVeh OrElse isRagdoll OrElse THelper.Exists(currentVeh) OrElse
                 meleeAttack_attackInProgress)
         End Function
@@ -241,7 +241,7 @@ Partial Public Class HULKv
         ''' <summary>
         ''' Makes ent (a lamp pole or other prop) the hand-held baseball. False when it is gone.
         ''' </summary>
-        Private Function B1AAA(ent As Entity) As Boolean
+        Private Function equipBaseball(ent As Entity) As Boolean
             If Not THelper.Exists(ent) Then Return False
             ent.Detach()
             baseball = ent

@@ -7,7 +7,7 @@ Partial Public Class HULKv
 
     Partial Private Class THulk
 
-        Private Sub kv()
+        Private Sub approachPickupTarget()
             Dim destination As New Vector3
 
             If ai_bPickupEntTarget = False Then
@@ -19,13 +19,14 @@ Partial Public Class HULKv
             If THelper.Exists(ai_targetEntity) AndAlso liftEntStep = -1 Then
                 Dim targetPos = ai_targetEntity.Position
                 Dim targetDist = targetPos.DistanceTo(hulk.Position)
-                If targetDist < 4 AndAlso [me]() Then
-                    C0AA1()
+                If targetDist < 4 AndAlso canAct() Then
+                    aiAttackTarget()
                 End If
             End If
 
             ' Drops the pickup when the target is gone, the hulk is ragdolling or the target moves
-            ' faster than 15. Resetting ai_iWntChargeCount restarts the baseball and setPickupTarget hit count in C0AA1.
+            ' faster than 15. Resetting ai_iWntChargeCount restarts the baseball and setPickupTarget hit
+            ' count in aiAttackTarget.
             If Not THelper.Exists(ai_pickupEntTarget) OrElse hulk.IsRagdoll OrElse ai_pickupEntTarget.Velocity.Length > 15.0F Then
                 ai_bPickupEntTarget = False
                 ai_pickupEntTarget = Nothing
@@ -38,12 +39,12 @@ Partial Public Class HULKv
 
             ' Contact counts as being in reach, so a large object whose centre is more than 2 away
             ' can still be picked up.
-            If pickupDist > 2 AndAlso (ly(ai_pickupEntTarget) OrElse ai_pickupEntTarget.IsTouching(hulk) OrElse hulk.IsTouching(ai_pickupEntTarget)) Then
+            If pickupDist > 2 AndAlso (isEntityAhead(ai_pickupEntTarget) OrElse ai_pickupEntTarget.IsTouching(hulk) OrElse hulk.IsTouching(ai_pickupEntTarget)) Then
                 pickupDist = 2.0
             End If
 
             If pickupDist > 2 Then
-                If [me]() AndAlso inAir = False AndAlso jo = False AndAlso ij = -1 AndAlso hm = False AndAlso ls() = False AndAlso thrownEntInProgress = False Then
+                If canAct() AndAlso inAir = False AndAlso jo = False AndAlso ij = -1 AndAlso hm = False AndAlso isPerformingMeleeMove() = False AndAlso thrownEntInProgress = False Then
                     Dim direction = Vector3.Normalize(hulk.Position - ai_pickupEntTarget.Position)
 
                     ' Re-issues the go-to task only when the target has moved more than 2 from
@@ -56,21 +57,22 @@ Partial Public Class HULKv
                     End If
 
                     ' fo is refreshed on every tick with a forward speed of at least 1. Below that
-                    ' speed, kt is called only after 3000 ms without such a refresh.
+                    ' speed, tryJumpTo is called only after 3000 ms without such a refresh.
                     If forwardVel.Length < 1.0F Then
                         Dim nowTime = Now
                         Dim stuckTime = nowTime.Subtract(fo)
 
                         If stuckTime.TotalMilliseconds > CDbl(3000) Then
                             fo = Now
-                            kt(destination, ai_pickupEntTarget, False)
+                            tryJumpTo(destination, ai_pickupEntTarget, False)
                         End If
                     Else
                         fo = Now
 
-                        ' A target more than 50 away also calls kt, even while the hulk is moving.
+                        ' A target more than 50 away also calls tryJumpTo, even while the hulk is
+                        ' moving.
                         If ai_pickupEntTarget.Position.DistanceTo(hulk.Position) > 50 Then
-                            kt(destination, ai_pickupEntTarget, False)
+                            tryJumpTo(destination, ai_pickupEntTarget, False)
                         End If
                     End If
 
@@ -86,14 +88,14 @@ Partial Public Class HULKv
                 B9AAA = mRandom.Next(35000, 55000)
                 CBAA1 = Now
 
-                ' A lamp pole is deleted rather than lifted, unless B1AAA accepts it.
+                ' A lamp pole is deleted rather than lifted, unless equipBaseball accepts it.
                 If ai_eChargeEntTarget = THitTargetType.lampPole Then
-                    If Not B1AAA(ai_pickupEntTarget) Then
+                    If Not equipBaseball(ai_pickupEntTarget) Then
                         ai_pickupEntTarget.Delete()
                     End If
                 ElseIf ai_eChargeEntTarget = THitTargetType.veh OrElse ai_eChargeEntTarget = THitTargetType.ped OrElse ai_eChargeEntTarget = THitTargetType.prop Then
                     liftEntity(ai_pickupEntTarget)
-                    ' Sets a 2000 ms window after the lift, which C0AA1 uses through fx.
+                    ' Sets a 2000 ms window after the lift, which aiAttackTarget uses through fx.
                     fv = Now
                     fw = 2000
                     fx = True
@@ -103,7 +105,7 @@ Partial Public Class HULKv
             End If
         End Sub
 
-        Private Function B0AAA(ByVal maxDist As Double) As Prop
+        Private Function findLampPole(ByVal maxDist As Double) As Prop
             Dim hulkPos = hulk.Position
 
             ' Returns the first prop found for the first model in lampPoleHashList that has one, not the
@@ -120,7 +122,7 @@ Partial Public Class HULKv
             Return Nothing
         End Function
 
-        Private Sub C0AA1()
+        Private Sub aiAttackTarget()
             If ai_bChargingThunderClap Then
                 Return
             End If
@@ -203,7 +205,7 @@ Partial Public Class HULKv
             gk.Clear()
         End Sub
 
-        Private Sub kw()
+        Private Sub stopShoutSound()
             Try
                 If go IsNot Nothing Then
                     go.stopPlay()
@@ -221,18 +223,18 @@ Partial Public Class HULKv
             Dim sinceLast = nowTime.Subtract(gu)
 
             ' Shouting is skipped within 500 ms of gu, or while any of the listed actions is busy.
-            If Not (sinceLast.TotalMilliseconds < CDbl(500) OrElse jo OrElse liftEntStep <> -1 OrElse thrownEntInProgress OrElse ls() OrElse [me]() = False) Then
+            If Not (sinceLast.TotalMilliseconds < CDbl(500) OrElse jo OrElse liftEntStep <> -1 OrElse thrownEntInProgress OrElse isPerformingMeleeMove() OrElse canAct() = False) Then
                 gm = Now
                 meleeAttack_attackInProgress = True
                 gp = "balcony_fight_female"
                 THelper.anim_playPedAnim(hulk, dj.dict, gp, 8.0, THelper.animFlags.normal, False)
-                ' A non-zero gr marks that kx has not yet started the sound and facial animation
+                ' A non-zero gr marks that shoutTick has not yet started the sound and facial animation
                 ' for this shout.
                 gr = CType(-1, Bone)
             End If
         End Sub
 
-        Private Sub kx()
+        Private Sub shoutTick()
             If meleeAttack_attackInProgress Then
                 Dim animTime = THelper.anim_getAnimTime(hulk, dj.dict, gp)
                 Dim nowTime = Now
@@ -253,7 +255,7 @@ Partial Public Class HULKv
 
                         ' Stops the sound only when the shout was cut off before phase 0.6.
                         If animTime < 0.6 Then
-                            kw()
+                            stopShoutSound()
                         End If
 
                         Return
@@ -269,7 +271,7 @@ Partial Public Class HULKv
                     ' Runs once per shout because gr is set to 0 here.
                     If CInt(gr) <> 0 Then
                         gr = CType(0, Bone)
-                        go = lh()
+                        go = playShoutSound()
                         Dim trainDict As New THelper.TAnimDict("missexile3@train_")
                         trainDict.request()
                         THelper.anim_playPedAnim(hulk, trainDict.dict, "ex03_train_bike_scene_facial", 8.0, THelper.animFlags.LOOP + THelper.animFlags.SECONDARY_AND_STARTAURPHASE, False)
@@ -371,7 +373,7 @@ Partial Public Class HULKv
             End If
         End Sub
 
-        Private Sub ky()
+        Private Sub recoverHulk()
             ' Lifted objects and the baseball are released before any respawn so they are not left
             ' attached.
             If isLifting() Then
@@ -432,7 +434,7 @@ Partial Public Class HULKv
             jump(hulk.Position.Around(50.0F) + Vector3.WorldUp * 50.0F, Nothing, False)
         End Sub
 
-        Private Sub kz(ByVal attacker As Ped)
+        Private Sub addAttacker(ByVal attacker As Ped)
             Dim isNewAttacker As Boolean = True
             attacker.AlwaysKeepTask = True
             attacker.Task.FightAgainst(hulk)
@@ -466,7 +468,7 @@ Partial Public Class HULKv
             End If
         End Sub
 
-        Private Sub la()
+        Private Sub dispatchMilitary()
             If bNoArmyVehicles Then
                 Return
             End If
