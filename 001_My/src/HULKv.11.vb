@@ -108,7 +108,7 @@ Partial Public Class HULKv
                     If distTarget < 3 OrElse distTargetNext < distTarget Then
                         If gs.Model.IsHelicopter Then
                             ' This call is made only for helicopter targets, and only on arrival.
-                            Native.Function.Call(CType(&HF19D095E42D430CCUL, Hash), gs, True, True)
+                            Native.Function.Call(Hash.SET_VEHICLE_OUT_OF_CONTROL, gs, True, True)
                         End If
                         gs = Nothing
                         jy = 3
@@ -290,7 +290,7 @@ Partial Public Class HULKv
             Native.Function.Call(Hash.SET_PED_MAX_HEALTH, hulk, 200)
             allowRagdoll(hulk)
             If hulk.IsAlive Then hulk.Health = 200
-            Native.Function.Call(CType(&HAA74EC0CB0AAEA2CUL, Hash), hulk)
+            Native.Function.Call(Hash.RESET_PED_MOVEMENT_CLIPSET, hulk)
             hulk.IsVisible = True
             If fe Then fe = False
         End Sub
@@ -405,7 +405,7 @@ Partial Public Class HULKv
                     ' once. The instance then removes itself, as it does on any error.
                     If damageSum >= 1.0# AndAlso
                         Now.Subtract(timerCollisionBugFix).TotalMilliseconds > 350 Then
-                        Native.Function.Call(CType(&HF19D095E42D430CCUL, Hash), target, True, True)
+                        Native.Function.Call(Hash.SET_VEHICLE_OUT_OF_CONTROL, target, True, True)
                         Throw New Exception("done")
                     End If
                 Catch e As Exception

@@ -288,7 +288,7 @@ Partial Public Class HULKv
                 victimPed.Detach()
             End If
             THelper.setPedToRagdoll(victimPed, CShort(stunTime), CShort(stunTime), 0, True, True, False)
-            Native.Function.Call(CType(13590422653806206188UL, Hash), user)
+            Native.Function.Call(Hash.PLAY_PAIN, user)
             Dim hitPos As Vector3 = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, hitDir.X, hitDir.Y, hitDir.Z)
             Dim pushDir As Vector3 = Vector3.Normalize(hitPos - Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_IN_WORLD_COORDS, user, 0, 0, 0))
             ' vOffset is shared and only reset in attack, so each hit adds its unit push direction
@@ -351,13 +351,13 @@ Partial Public Class HULKv
             End If
         End Sub
         Private Sub hitProp(ByVal hitObject As Prop)
-            Native.Function.Call(CType(4639050633478990581UL, Hash), hitObject, 1)
+            Native.Function.Call(Hash.SET_ACTIVATE_OBJECT_PHYSICS_AS_SOON_AS_IT_IS_UNFROZEN, hitObject, 1)
             hitObject.Detach()
             hitObject.FreezePosition = False
             Dim pos As Vector3 = hitObject.Position
 
             Native.Function.Call(Hash.REQUEST_COLLISION_AT_COORD, pos.X, pos.Y, pos.Z)
-            Native.Function.Call(CType(14489608052167256554UL, Hash), pos.X, pos.Y, pos.Z)
+            Native.Function.Call(Hash.REQUEST_ADDITIONAL_COLLISION_AT_COORD, pos.X, pos.Y, pos.Z)
 
             ' The explosion is owned by user, so it is attributed to the attacker.
             Native.Function.Call(Hash.ADD_OWNED_EXPLOSION, user, pos.X, pos.Y, pos.Z, 10, 0.3, 0, 1, 0)

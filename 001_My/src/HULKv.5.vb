@@ -560,10 +560,10 @@ Partial Public Class HULKv
 
                 attachEntToEnt(hd, hulk, 0, 0, Vector3.WorldUp * 4 + Vector3.RelativeFront * 3.5 + Vector3.RelativeLeft * 0.2, Vector3.Zero, False, False, False, False, True)
 
-                Native.Function.Call(CType(1028689870813569457UL, Hash), hd, 1000.0)
+                Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, hd, 1000.0)
                 setEntityProofs(hd, True, True, True, True, True, True, False, False)
 
-                Native.Function.Call(CType(5507947388011886209UL, Hash), hd, False)
+                Native.Function.Call(Hash.SET_VEHICLE_CAN_BE_VISIBLY_DAMAGED, hd, False)
 
                 ' Adds the vehicle to io only if isOwnEntity rejects it, so repeated calls avoid
                 ' duplicates.
@@ -685,7 +685,7 @@ Partial Public Class HULKv
 
         Private Function isIntact(ByVal target As Entity) As Boolean
             If Exists(target) AndAlso _
-                Native.Function.Call(Of Double)(CType(13185410543173567894UL, Hash), target, 1) > 0.5 Then
+                Native.Function.Call(Of Double)(Hash.GET_OBJECT_FRAGMENT_DAMAGE_HEALTH, target, 1) > 0.5 Then
                 Return True
             End If
             Return False

@@ -36,7 +36,7 @@ Partial Public Class HULKv
                 Call hd.Detach()
                 hd.FreezePosition = False
                 Native.Function.Call(Hash.SET_ENTITY_NO_COLLISION_ENTITY, hd, hulk, True)
-                Native.Function.Call(CType(&H7F0DD2EBBB651AFFUL, Hash), hd)
+                Native.Function.Call(Hash.STOP_ENTITY_FIRE, hd)
                 Script.Wait(0)
                 Dim rot As Vector3 = hulk.Rotation
                 rot.Y = 180

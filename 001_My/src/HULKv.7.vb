@@ -111,7 +111,7 @@ Partial Public Class HULKv
 
 
                                 If Me.liftedEntIsped Then
-                                    Native.Function.Call(CType(&HE46A3FCBDE2A1B1L, Hash), New InputArgument() {Me.entLifted, 1000.0})
+                                    Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, New InputArgument() {Me.entLifted, 1000.0})
                                     ' Launch speed is hs * 75 scaled by the mass coefficient. With
                                     ' a unit hs and a coefficient of 1 this is 75 units/s.
                                     Me.entLifted.Velocity = ((Me.hs * 75.0!) * CSng(THelper.getMassCoef(Me.entLifted)))
@@ -121,7 +121,7 @@ Partial Public Class HULKv
 
                                 Else
                                     If Me.bLiftEnt_IsProp Then
-                                        Native.Function.Call(CType(&HE46A3FCBDE2A1B1L, Hash), New InputArgument() {Me.entLifted, 1000.0})
+                                        Native.Function.Call(Hash.SET_ENTITY_MAX_SPEED, New InputArgument() {Me.entLifted, 1000.0})
                                     End If
 
                                     Dim affectedObject As New THelper.TVictim(Me.entLifted)
@@ -210,8 +210,8 @@ Partial Public Class HULKv
                                 ' bone found by the name "wheel_lr". Their absolute difference is
                                 ' added to the attach offset, so a difference of 0.4 gives an X
                                 ' offset of 1.35.
-                                Dim vehMinX As Single = Native.Function.Call(Of Vector3)(CType(&H44A8FCB8ED227738L, Hash), New InputArgument() {Me.entLifted, 0}).Z
-                                Dim bootMinX As Single = Native.Function.Call(Of Vector3)(CType(&H44A8FCB8ED227738L, Hash), New InputArgument() {Me.entLifted, Native.Function.Call(Of Integer)(CType(&HFB71170B7E76ACBAUL, Hash), New InputArgument() {Me.entLifted, "wheel_lr"})}).Z
+                                Dim vehMinX As Single = Native.Function.Call(Of Vector3)(Hash.GET_WORLD_POSITION_OF_ENTITY_BONE, New InputArgument() {Me.entLifted, 0}).Z
+                                Dim bootMinX As Single = Native.Function.Call(Of Vector3)(Hash.GET_WORLD_POSITION_OF_ENTITY_BONE, New InputArgument() {Me.entLifted, Native.Function.Call(Of Integer)(Hash.GET_ENTITY_BONE_INDEX_BY_NAME, New InputArgument() {Me.entLifted, "wheel_lr"})}).Z
                                 Dim diff As Single = System.Math.Abs(vehMinX - bootMinX)
 
 
@@ -251,7 +251,7 @@ Partial Public Class HULKv
                                     ' Yields to the game before the physical attach.
                                     Script.Wait(10)
 
-                                    THelper.attachEntToEntPhysically(Me.entLifted, Me.handObject, THelper.getPedBoneIndex(CType(Me.entLifted, Ped), 14201), Native.Function.Call(Of Integer)(CType(&HFB71170B7E76ACBAUL, Hash), New InputArgument() {Me.handObject, "chassis"}), Vector3.Zero, Vector3.Zero, Vector3.Zero, False, 0.0, False, False, False, 0)
+                                    THelper.attachEntToEntPhysically(Me.entLifted, Me.handObject, THelper.getPedBoneIndex(CType(Me.entLifted, Ped), 14201), Native.Function.Call(Of Integer)(Hash.GET_ENTITY_BONE_INDEX_BY_NAME, New InputArgument() {Me.handObject, "chassis"}), Vector3.Zero, Vector3.Zero, Vector3.Zero, False, 0.0, False, False, False, 0)
 
                                     THelper.playScream(CType(Me.entLifted, Ped))
 
@@ -413,7 +413,7 @@ Partial Public Class HULKv
                     Else
                         ' A held ped is dropped as soon as it is no longer attached or the native
                         ' check on it returns false.
-                        If Not CType(Me.entLifted, GTA.Entity).IsAttached OrElse Not Native.Function.Call(Of Boolean)(CType(&H47E4E977581C5B55L, Hash), New InputArgument() {Me.entLifted}) Then
+                        If Not CType(Me.entLifted, GTA.Entity).IsAttached OrElse Not Native.Function.Call(Of Boolean)(Hash.IS_PED_RAGDOLL, New InputArgument() {Me.entLifted}) Then
 
                             Me.bPickingUpEntStep = 0
 

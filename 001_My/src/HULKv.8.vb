@@ -98,7 +98,7 @@ Partial Public Class HULKv
                                 ' length grows with distance. For example, d = 5, num2 = 2 and il
                                 ' = 1 give roughly 5.4 * 2 * 3 ≈ 32.
                                 nearPed.ApplyForce((nearPed.Position + Vector3.WorldUp * 2.0F - Me.hulk.Position) * CSng(num2) * 3.0F * CSng(Me.il), Vector3.WorldEast + Vector3.WorldNorth)
-                                Dim weaponEntity As Entity = Native.Function.[Call](Of Entity)(CType(&HCAE1DC9A0E22A16DUL, Hash), New InputArgument() {nearPed, 1})
+                                Dim weaponEntity As Entity = Native.Function.[Call](Of Entity)(Hash.GET_WEAPON_OBJECT_FROM_PED, New InputArgument() {nearPed, 1})
                                 ' When the call returns an existing entity, the ped's current
                                 ' weapon is emptied and removed.
                                 If THelper.Exists(weaponEntity) Then
@@ -119,8 +119,8 @@ Partial Public Class HULKv
 
                                 Do
                                     Dim vector As Vector3 = nearVeh.Position + Vector3.Normalize(Me.hulk.Position - nearVeh.Position) * 2.0F
-                                    vector = Native.Function.[Call](Of Vector3)(CType(2482816124249826099L, Hash), New InputArgument() {nearVeh, vector.X, vector.Y, vector.Z + num3})
-                                    Native.Function.[Call](CType(&HA1DD317EA8FD4F29UL, Hash), New InputArgument() {nearVeh, vector.X, vector.Y, vector.Z, 400.0, 400.0, 1})
+                                    vector = Native.Function.[Call](Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, New InputArgument() {nearVeh, vector.X, vector.Y, vector.Z + num3})
+                                    Native.Function.[Call](Hash.SET_VEHICLE_DAMAGE, New InputArgument() {nearVeh, vector.X, vector.Y, vector.Z, 400.0, 400.0, 1})
                                     num3 += 0.25
                                 Loop While num3 <= 0.5
                                 THelper.ptfx_triggerOnEntity(nearVeh, "scr_carsteal4_tyre_spiked", "scr_carsteal3", Vector3.Zero, Vector3.Zero, 1)
@@ -388,8 +388,8 @@ Partial Public Class HULKv
                         ' The same bone id is read on target and ped. A target bone more than 0.5
                         ' lower marks the target as down.
                         If THelper.Exists(eTarget) AndAlso THelper.isPed(eTarget) Then
-                            Dim targetBonePos As Vector3 = Native.Function.[Call](Of Vector3)(CType(1711508347870014286L, Hash), New InputArgument() {eTarget, 24818, 0, 0, 0})
-                            Dim ownBonePos As Vector3 = Native.Function.[Call](Of Vector3)(CType(1711508347870014286L, Hash), New InputArgument() {Me.hulk, 24818, 0, 0, 0})
+                            Dim targetBonePos As Vector3 = Native.Function.[Call](Of Vector3)(Hash.GET_PED_BONE_COORDS, New InputArgument() {eTarget, 24818, 0, 0, 0})
+                            Dim ownBonePos As Vector3 = Native.Function.[Call](Of Vector3)(Hash.GET_PED_BONE_COORDS, New InputArgument() {Me.hulk, 24818, 0, 0, 0})
                             flag = (targetBonePos.Z - ownBonePos.Z < -0.5)
                         End If
                         If flag Then

@@ -28,7 +28,7 @@ Partial Public Class HULKv
                 Dim force, offset, fallPoint, hulkPos, direction, vehVelocity As Vector3
                 ' The same native model check gates the wreck swap in derailTrain; a car faster than 5
                 ' that is also in the way knocks the hero down for 2000 ms and is then replaced.
-                If Native.Function.Call(Of Boolean)(CType(12363314968004559403UL, Hash), veh.Model.Hash) AndAlso veh.Speed > 5 Then
+                If Native.Function.Call(Of Boolean)(Hash.IS_THIS_MODEL_A_TRAIN, veh.Model.Hash) AndAlso veh.Speed > 5 Then
                     vehVelocity = veh.Velocity
                     If isVehInTheWay(veh, hulk) Then
                         allowRagdoll(hulk)
@@ -43,7 +43,7 @@ Partial Public Class HULKv
                 ' At least 1 unit of push even when the hero is standing still. A hero speed of
                 ' 0.3 gives length 1, a speed of 6 gives length 6.
                 force = System.Math.Max(1.0F, velocity.Length) * Vector3.Normalize(veh.Position - hulkPos)
-                fallPoint = Native.Function.Call(Of Vector3)(CType(2482816124249826099UL, Hash), veh, hulkPos.X, hulkPos.Y, hulkPos.Z)
+                fallPoint = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, veh, hulkPos.X, hulkPos.Y, hulkPos.Z)
                 direction = Vector3.Normalize(veh.Velocity)
                 If veh.Velocity.Length > 10.0F AndAlso System.Math.Abs(headingDiff(directionToHeading(direction), directionToHeading(Vector3.Normalize(force)))) > 90 Then
                     veh.Velocity = Vector3.Zero
@@ -67,7 +67,7 @@ Partial Public Class HULKv
 
         Private Function derailTrain(veh As Vehicle) As Vehicle
             Try
-                If Not Native.Function.Call(Of Boolean)(CType(12363314968004559403UL, Hash), veh.Model.Hash) Then Return veh
+                If Not Native.Function.Call(Of Boolean)(Hash.IS_THIS_MODEL_A_TRAIN, veh.Model.Hash) Then Return veh
                 ' Each handle is wrecked once; replacement handles are added too, so a wreck is
                 ' never swapped again.
                 If BHAAA.Contains(veh.Handle) Then Return veh
@@ -92,7 +92,7 @@ Partial Public Class HULKv
                 ' swapped. Each has its own Try, so one failure does not stop the rest.
                 For Each nearVeh In World.GetNearbyVehicles(hulk, 100)
                     Try
-                        If Exists(nearVeh) AndAlso Native.Function.Call(Of Boolean)(CType(12363314968004559403UL, Hash), nearVeh.Model.Hash) AndAlso nearVeh.Handle <> veh.Handle Then
+                        If Exists(nearVeh) AndAlso Native.Function.Call(Of Boolean)(Hash.IS_THIS_MODEL_A_TRAIN, nearVeh.Model.Hash) AndAlso nearVeh.Handle <> veh.Handle Then
                             vehPos = nearVeh.Position
                             vehHeading = nearVeh.Heading
                             vehModel = nearVeh.Model
@@ -144,7 +144,7 @@ Partial Public Class HULKv
                                     If Exists(occupant) Then
                                         occupant.FreezePosition = False
                                         occupant.IsVisible = True
-                                        Native.Function.Call(CType(17823854667459462717UL, Hash), occupant, newVeh, CInt(seats(occupants.IndexOf(occupant))))
+                                        Native.Function.Call(Hash.SET_PED_INTO_VEHICLE, occupant, newVeh, CInt(seats(occupants.IndexOf(occupant))))
                                         occupant.Kill()
                                     End If
                                 Catch : End Try
@@ -198,7 +198,7 @@ Partial Public Class HULKv
 
                 veh.Detach()
                 veh.Delete()
-                Native.Function.Call(CType(8316584479950085245UL, Hash))
+                Native.Function.Call(Hash.DELETE_ALL_TRAINS)
 
                 ' From here veh holds the replacement, which is what gets returned. Early returns
                 ' hand back the argument.
@@ -217,7 +217,7 @@ Partial Public Class HULKv
                             If Exists(occupant) Then
                                 occupant.FreezePosition = False
                                 occupant.IsVisible = True
-                                Native.Function.Call(CType(17823854667459462717UL, Hash), occupant, veh, CInt(seats(occupants.IndexOf(occupant))))
+                                Native.Function.Call(Hash.SET_PED_INTO_VEHICLE, occupant, veh, CInt(seats(occupants.IndexOf(occupant))))
                                 occupant.Kill()
                             End If
                         Catch : End Try
@@ -231,9 +231,9 @@ Partial Public Class HULKv
                     Dim effect As New TThrownTrain(veh)
                 End If
                 ' The native is switched off for exactly one frame, then back on.
-                Native.Function.Call(CType(9284723967894636505UL, Hash), False)
+                Native.Function.Call(Hash.SET_RANDOM_TRAINS, False)
                 Script.Wait(0)
-                Native.Function.Call(CType(9284723967894636505UL, Hash), True)
+                Native.Function.Call(Hash.SET_RANDOM_TRAINS, True)
             Catch ex As Exception
 
             End Try
@@ -248,7 +248,7 @@ Partial Public Class HULKv
             ' Aims one unit above the car, so the push lifts it. A hero speed of 4 gives 10 × 5 =
             ' 50, which becomes 7.5 × forceScale after the 0.15 factor below.
             force = System.Math.Max(10.0F, velocity.Length) * Vector3.Normalize((veh.Position + Vector3.WorldUp) - hulkPos) * 5.0F
-            fallPoint = Native.Function.Call(Of Vector3)(CType(2482816124249826099UL, Hash), veh, hulkPos.X, hulkPos.Y, hulkPos.Z)
+            fallPoint = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, veh, hulkPos.X, hulkPos.Y, hulkPos.Z)
             Dim direction As Vector3
             direction = Vector3.Normalize(veh.Velocity)
             If veh.Velocity.Length > 10.0F AndAlso System.Math.Abs(headingDiff(directionToHeading(direction), directionToHeading(Vector3.Normalize(force)))) > 90 Then
@@ -281,7 +281,7 @@ Partial Public Class HULKv
             If hit.DitHitEntity Then
                 origin = hit.HitCoords
             End If
-            fallPoint = Native.Function.Call(Of Vector3)(CType(2482816124249826099UL, Hash), veh, origin.X, origin.Y, origin.Z)
+            fallPoint = Native.Function.Call(Of Vector3)(Hash.GET_OFFSET_FROM_ENTITY_GIVEN_WORLD_COORDS, veh, origin.X, origin.Y, origin.Z)
             scale = 1.0
             If hit.DitHitEntity Then
                 ' A contact more than 0.8 below the hero halves the damage, from 200 to 100.
@@ -289,7 +289,7 @@ Partial Public Class HULKv
                     scale = 0.5
                 End If
             End If
-            Native.Function.Call(CType(11663533030030266153UL, Hash), veh, fallPoint.X, fallPoint.Y, fallPoint.Z, 200.0 * scale, 200.0 * scale, 1)
+            Native.Function.Call(Hash.SET_VEHICLE_DAMAGE, veh, fallPoint.X, fallPoint.Y, fallPoint.Z, 200.0 * scale, 200.0 * scale, 1)
         End Sub
 
         Private Function isEntityAhead(ent As Entity) As Boolean
@@ -366,7 +366,7 @@ Partial Public Class HULKv
                     ' Skips entities already in ix and all vehicles.
                     If Not Exists(target) OrElse isRecentlyShoved(target) OrElse isVehicle(target) Then Continue For
 
-                    If Not isPed(target) OrElse Not Native.Function.Call(Of Boolean)(CType(11812460267229133275UL, Hash), target) Then
+                    If Not isPed(target) OrElse Not Native.Function.Call(Of Boolean)(Hash.IS_PED_IN_VEHICLE, target) Then
                         Dim targetModel As Model
                         Dim size As Vector3
                         targetModel = target.Model

@@ -371,7 +371,7 @@ Partial Public Class HULKv
         End If
     End Function
     Private Sub togglePowers()
-        Native.Function.Call(CType(&HD465A8599DFF6814UL, Hash), Game.Player, True)
+        Native.Function.Call(Hash.SET_PLAYER_CAN_USE_COVER, Game.Player, True)
         ' Wanted escalation restarts from the current wanted level. Clearing entTargeted keeps a target
         ' picked in the old state from being carried over.
         wantedLevelProgress = Game.Player.WantedLevel
@@ -435,7 +435,7 @@ Partial Public Class HULKv
         End If
     End Sub
     Private Sub requestAnimAssets()
-        Native.Function.Call(CType(&HD3BD40951412FEF6UL, Hash), "move_m@fat@a")
+        Native.Function.Call(Hash.REQUEST_ANIM_DICT, "move_m@fat@a")
         Native.Function.Call(Hash.REQUEST_ANIM_SET, "move_m@fat@a")
         cz = New THelper.TAnimDict("skydive@base")
         cz.request()
@@ -865,7 +865,7 @@ Partial Public Class HULKv
             If mTickCounter Mod 500 = 0 Then
                 ' Every 500 mTickCounter units, a wanted level of 1 is raised to 2.
                 If Game.Player.WantedLevel = 1 Then Game.Player.WantedLevel = 2
-                Native.Function.Call(CType(&HD465A8599DFF6814UL, Hash), Game.Player, False)
+                Native.Function.Call(Hash.SET_PLAYER_CAN_USE_COVER, Game.Player, False)
             End If
         Else
             entTargeted = Nothing

@@ -52,7 +52,7 @@ Partial Public Class HULKv
                     ' every tick would keep restarting the task.
                     If THelper.timeSinceLastAnimPlay() > 200 AndAlso (BBAAA.DistanceTo(ai_pickupEntTarget.Position) > 2.0F OrElse forwardVel.Length < 0.5) Then
                         hulk.AlwaysKeepTask = True
-                        Native.Function.Call(CType(7640095384362883202L, Hash), hulk, ai_pickupEntTarget, -1, 0.5, 100.0, 0, 1)
+                        Native.Function.Call(Hash.TASK_GO_TO_ENTITY, hulk, ai_pickupEntTarget, -1, 0.5, 100.0, 0, 1)
                         BBAAA = ai_pickupEntTarget.Position
                     End If
 
@@ -418,18 +418,18 @@ Partial Public Class HULKv
                 End If
             End If
 
-            Native.Function.Call(CType(&HF5F6378C4F3419D3UL, Hash), hulk, enemyHulkHealth)
+            Native.Function.Call(Hash.SET_PED_MAX_HEALTH, hulk, enemyHulkHealth)
             ' Health is set to gv - 100. For example, gv = 1100 gives 1000.
             hulk.Health = CInt(gv - 100.0)
             Wait(0)
             THelper.disablePedAmbAnims(hulk)
             THelper.setEntityProofs(hulk, False, True, True, True, True, False, False, False)
-            Native.Function.Call(CType(&HEBD76F2359F190ACUL, Hash), hulk, False)
-            Native.Function.Call(CType(7744612924842995801L, Hash), hulk, False)
-            Native.Function.Call(CType(&HF0A4F1BBF4FA7497UL, Hash), hulk, False)
-            Native.Function.Call(CType(6255201556019755998L, Hash), hulk, False)
-            Native.Function.Call(CType(&HEEB64139BA29A7CFUL, Hash), hulk, False)
-            Native.Function.Call(CType(6604407477447426083L, Hash), hulk, False)
+            Native.Function.Call(Hash.SET_PED_SUFFERS_CRITICAL_HITS, hulk, False)
+            Native.Function.Call(Hash.SET_PED_CAN_EVASIVE_DIVE, hulk, False)
+            Native.Function.Call(Hash.SET_PED_RAGDOLL_ON_COLLISION, hulk, False)
+            Native.Function.Call(Hash.SET_PED_DIES_IN_WATER, hulk, False)
+            Native.Function.Call(Hash.SET_PED_DIES_INSTANTLY_IN_WATER, hulk, False)
+            Native.Function.Call(Hash.SET_PED_DIES_WHEN_INJURED, hulk, False)
             ' Ends the reset with a jump to a random point within 50 and 50 up.
             jump(hulk.Position.Around(50.0F) + Vector3.WorldUp * 50.0F, Nothing, False)
         End Sub
@@ -447,8 +447,8 @@ Partial Public Class HULKv
                     Dim groupPed = gx(i)
 
                     If THelper.Exists(groupPed) Then
-                        Call Native.Function.Call(CType(&HC80A74AC829DDD92UL, Hash), groupPed, relGroupTroops)
-                        Call Native.Function.Call(CType(&HBF25EB89375A37ADUL, Hash), 5, relGroupTroops, relGroupHulks)
+                        Call Native.Function.Call(Hash.SET_PED_RELATIONSHIP_GROUP_HASH, groupPed, relGroupTroops)
+                        Call Native.Function.Call(Hash.SET_RELATIONSHIP_BETWEEN_GROUPS, 5, relGroupTroops, relGroupHulks)
 
                         If isNewAttacker AndAlso groupPed.Handle = attacker.Handle Then
                             isNewAttacker = False
@@ -463,8 +463,8 @@ Partial Public Class HULKv
 
             If isNewAttacker Then
                 gx.Add(attacker)
-                Call Native.Function.Call(CType(&HC80A74AC829DDD92UL, Hash), attacker, relGroupTroops)
-                Call Native.Function.Call(CType(&HBF25EB89375A37ADUL, Hash), 5, relGroupTroops, relGroupHulks)
+                Call Native.Function.Call(Hash.SET_PED_RELATIONSHIP_GROUP_HASH, attacker, relGroupTroops)
+                Call Native.Function.Call(Hash.SET_RELATIONSHIP_BETWEEN_GROUPS, 5, relGroupTroops, relGroupHulks)
             End If
         End Sub
 
